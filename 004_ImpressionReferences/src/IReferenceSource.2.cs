@@ -5,25 +5,6 @@ using System.Threading.Tasks;
 
 namespace Impression.References
 {
-    /// <summary>
-    /// A searchable store of reference documents. Capabilities state which of the optional calls,
-    /// such as sections and page images, the store supports.
-    /// </summary>
-    public interface IReferenceSource
-    {
-        string Name { get; }
-
-        ReferenceSourceCapabilities Capabilities { get; }
-
-        IReadOnlyList<ReferenceDocument> Documents { get; }
-
-        Task<ReferenceSearchResult> SearchAsync(ReferenceQuery query, CancellationToken token);
-
-        Task<ReferenceSection> GetSectionAsync(string hitId, CancellationToken token);
-
-        Task<ReferencePageImage> GetPageImageAsync(string documentId, int page, CancellationToken token);
-    }
-
     /// <summary>The kinds a search hit can be.</summary>
     public static class ReferenceKinds
     {

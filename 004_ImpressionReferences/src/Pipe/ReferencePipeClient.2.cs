@@ -12,7 +12,7 @@ namespace Impression.References.Pipe
     /// and then make requests. The library can also call back into the client for figure
     /// descriptions, embeddings and change notices.
     /// </summary>
-    public sealed class ReferencePipeClient : IDisposable
+    public sealed partial class ReferencePipeClient : IDisposable
     {
         private readonly string _projectIdentity;
         private System.Func<DescribeFiguresRequest, CancellationToken, Task<DescribeFiguresResponse>> _describe;

@@ -9,14 +9,12 @@ namespace Impression.References.Pipe
     /// <summary>
     /// Client for the Reference Library's pipe protocol.
     /// </summary>
-    public sealed class ReferencePipeClient : IDisposable
+    public sealed partial class ReferencePipeClient : IDisposable
     {
         /// <summary>
         /// HelloAsync rejects a peer reporting any other version.
         /// </summary>
         public const int ProtocolVersion = 1;
-
-        private readonly PipeChannel _channel;
 
         public ReferencePipeClient(PipeChannel channel)
         {
@@ -29,7 +27,7 @@ namespace Impression.References.Pipe
             // Overwrites whatever version the caller set, so the handshake always states this
             // client's version.
             request.ProtocolVersion = ProtocolVersion;
-            var response = await _channel.RequestAsync<HelloRequest, HelloResponse>(PipeProtocol.Hello, request, token).ConfigureAwait(false);
+            var response = await _channel.RequestAsync<HelloRequest, HelloResponse>(PipeMethods.Hello, request, token).ConfigureAwait(false);
             // A null response passes unchecked; only an explicit version mismatch is rejected.
             if (response != null && response.ProtocolVersion != ProtocolVersion)
             {
@@ -38,24 +36,6 @@ namespace Impression.References.Pipe
             }
             return response;
         }
-
-        public Task<ImportStatusResponse> GetImportStatusAsync(CancellationToken token) =>
-            _channel.RequestAsync<object, ImportStatusResponse>(PipeProtocol.GetImportStatus, new object(), token);
-
-        public Task<SearchResponse> SearchAsync(SearchRequest request, CancellationToken token) =>
-            _channel.RequestAsync<SearchRequest, SearchResponse>(PipeProtocol.Search, request, token);
-
-        public Task<SectionResponse> GetSectionAsync(string hitId, CancellationToken token) =>
-            _channel.RequestAsync<SectionRequest, SectionResponse>(PipeProtocol.GetSection, new SectionRequest { HitId = hitId }, token);
-
-        public Task<PageImageResponse> GetPageImageAsync(string documentId, int page, CancellationToken token) =>
-            _channel.RequestAsync<PageImageRequest, PageImageResponse>(PipeProtocol.GetPageImage,
-                new PageImageRequest { DocumentId = documentId, Page = page }, token);
-
-        /// <summary>
-        /// Disposing the client closes the channel and fails every pending request.
-        /// </summary>
-        public void Dispose() => _channel.Dispose();
     }
 
     public sealed class ReferencePipeException : Exception

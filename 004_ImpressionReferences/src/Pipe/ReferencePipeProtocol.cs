@@ -29,6 +29,17 @@ namespace Impression.References.Pipe
         [DataMember(Name = "error")] public string Error { get; set; }
         [DataMember(Name = "currentRevision", EmitDefaultValue = false)] public string CurrentRevision { get; set; }
         [DataMember(Name = "revisionCount")] public int RevisionCount { get; set; }
+        [DataMember(Name = "fileName", EmitDefaultValue = false)] public string FileName { get; set; }
+        [DataMember(Name = "contentHash", EmitDefaultValue = false)] public string ContentHash { get; set; }
+        [DataMember(Name = "figuresFound")] public int FiguresFound { get; set; }
+        [DataMember(Name = "figuresDescribed")] public int FiguresDescribed { get; set; }
+        /// <summary>The text file the reading wrote beside the library, with "[Page n]" lines.</summary>
+        [DataMember(Name = "companionFile", EmitDefaultValue = false)] public string CompanionFile { get; set; }
+        /// <summary>Set only on an excerpt: the document it was cut from, its pages and its topic.</summary>
+        [DataMember(Name = "parentId", EmitDefaultValue = false)] public string ParentId { get; set; }
+        [DataMember(Name = "pages", EmitDefaultValue = false)] public List<int> Pages { get; set; }
+        [DataMember(Name = "pagesText", EmitDefaultValue = false)] public string PagesText { get; set; }
+        [DataMember(Name = "topic", EmitDefaultValue = false)] public string Topic { get; set; }
     }
 
     [DataContract]
