@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Linq;
-using static ReportGenerator.DataLayoutSettings;
 
 namespace ReportGenerator
 {

@@ -223,7 +223,10 @@ namespace ReportGenerator
         Center,
 
         /// <summary>Only used if GraphicWidthPercentage is less than 100%</summary>
-        Bottom
+        Bottom,
+
+        /// <summary>Leaves the containing table cell's vertical alignment as it is</summary>
+        None
     }
 
     /// <summary>

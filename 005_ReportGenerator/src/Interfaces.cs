@@ -19,5 +19,10 @@ namespace ReportGenerator
         /// <summary>Gets instance of DocumentFormatCollection</summary>
         DocumentFormatCollection Children { get; }
     }
+
+    /// <summary>Marks the editor controls that MainWindow shows for a selected layout element</summary>
+    public interface IDocumentElementEditor
+    {
+    }
     #endregion Document generation
 }

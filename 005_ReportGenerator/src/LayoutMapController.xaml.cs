@@ -1,4 +1,3 @@
-using LanleTra.Utilities.DocumentObjectModel;
 using System;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
@@ -530,7 +529,7 @@ namespace ReportGenerator
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
                 // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Page) return false;
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;
@@ -548,7 +547,7 @@ namespace ReportGenerator
                 if (_layoutMapEditor.SelectedElement == null) return false;
 
                 // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Page) return true;
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return true;
 
                 // CASE 3: COlumn is selected
                 if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Column) return true;
@@ -569,7 +568,7 @@ namespace ReportGenerator
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
                 // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Page) return false;
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;
@@ -587,7 +586,7 @@ namespace ReportGenerator
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
                 // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Page) return false;
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;
@@ -609,7 +608,7 @@ namespace ReportGenerator
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
                 // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Page) return false;
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;

@@ -1167,7 +1167,7 @@ namespace ReportGenerator
             // when the editor's controls mark the routed events as handled.
             editor.AddHandler(System.Windows.Controls.Primitives.TextBoxBase.TextChangedEvent,
                 new TextChangedEventHandler(OnEditorTextChanged), true);
-            editor.AddHandler(Selector.SelectionChangedEvent, new SelectionChangedEventHandler(OnEditorSelectionChanged), true);
+            editor.AddHandler(Selector.SelectionChangedEvent, new System.Windows.Controls.SelectionChangedEventHandler(OnEditorSelectionChanged), true);
             editor.AddHandler(ToggleButton.CheckedEvent, new RoutedEventHandler(OnEditorChanged), true);
             editor.AddHandler(ToggleButton.UncheckedEvent, new RoutedEventHandler(OnEditorChanged), true);
 

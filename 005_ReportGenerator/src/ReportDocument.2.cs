@@ -11,7 +11,6 @@ using A = DocumentFormat.OpenXml.Drawing;
 using DW = DocumentFormat.OpenXml.Drawing.Wordprocessing;
 using Grid = Impression.Persistence.Grid;
 using List = Impression.Persistence.List;
-using Line = DocumentFormat.OpenXml.Drawing.Line;
 using PIC = DocumentFormat.OpenXml.Drawing.Pictures;
 using Size = Impression.Persistence.Size;
 using WpDrawing = DocumentFormat.OpenXml.Drawing.Wordprocessing;

@@ -258,7 +258,7 @@ public partial class ReportDocument
 
 									// Top is the cell default, so only other alignments are
 									// written.
-									if (columnElement.VerticalAlignment != VerticalAlignment.Top)
+									if (columnElement.VerticalAlignment != ColumnVerticalAlignment.Top)
 									{
 										oCellProperties.Append(new TableCellVerticalAlignment
 										{

@@ -115,8 +115,8 @@ namespace ReportGenerator
                     // their leading and trailing spaces.
                     TrimParagraphBoundaryWhitespace(
                         openXmlParagraph,
-                        isFirstRichParagraph: paragraphIndex == 0,
-                        isLastRichParagraph: paragraphIndex == paragraphs.Count - 1
+                        trimStart: paragraphIndex == 0,
+                        trimEnd: paragraphIndex == paragraphs.Count - 1
                     );
 
                     // A paragraph left without runs after trimming still gets an empty run, so it
@@ -234,7 +234,7 @@ namespace ReportGenerator
             XmlDocument document = storyboard.ToXml();
             foreach (
                 XmlElement stringProp in XmlHelper.FindDescendantsIgnoreCase(
-                    document,
+                    document.DocumentElement,
                     "stringProp"
                 )
             )
@@ -306,7 +306,7 @@ namespace ReportGenerator
 
             XmlDocument document = storyboard.ToXml();
             foreach (
-                XmlElement assetProp in XmlHelper.FindDescendantsIgnoreCase(document, "assetProp")
+                XmlElement assetProp in XmlHelper.FindDescendantsIgnoreCase(document.DocumentElement, "assetProp")
             )
             {
                 string filename = assetProp.GetAttribute("filename");

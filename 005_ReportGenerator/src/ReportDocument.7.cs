@@ -3,7 +3,6 @@ using System.Linq;
 using System.Windows.Documents;
 using Drawing = DocumentFormat.OpenXml.Drawing;
 using Word = DocumentFormat.OpenXml.Wordprocessing;
-using XamlToHtml;
 using Impression.Persistence;
 using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Packaging;
@@ -54,7 +53,7 @@ namespace ReportGenerator
         static void AddImageToContainer(OpenXmlElement parent,
                                         string relationshipId,
                                         double iHeight, double iWidth,          // intrinsic image size
-                                        int containerWidth,                    // available width (px)
+                                        int availableWidth,                    // available width (px)
                                         bool forceDimension = false,
                                         GraphicHorizontalAlignment horizontalAlignment = GraphicHorizontalAlignment.Left,
                                         GraphicVerticalAlignment verticalAlignment = GraphicVerticalAlignment.Top,
@@ -73,7 +72,7 @@ namespace ReportGenerator
                 SetTableCellVerticalAlignment(cell, verticalAlignment);
 
             // subtract margins from the available width
-            double usable = Math.Max(1, containerWidth 
+            double usable = Math.Max(1, availableWidth 
                                         - Math.Max(0, marginLeft) 
                                         - Math.Max(0, marginRight));
             double pxToEmu = EmuPerPixel * (usable / DocumentSizePerPixel);

@@ -46,7 +46,7 @@ namespace ReportGenerator
         {
             PageSize size = new PageSize();
             var useLandscape = project.ReportSettings.Orientation == PageOrientation.Landscape;
-            if (project.ReportSettings.PaperSize == PaperSizes.USLetter)
+            if (project.ReportSettings.PaperSize == PaperSizes.Letter)
             {
                 size.Width = useLandscape ? UInt32Value.FromUInt32(15840U) : UInt32Value.FromUInt32(12240U); //11in
                 size.Height = useLandscape ? UInt32Value.FromUInt32(12240U) : UInt32Value.FromUInt32(15840U); //8.5in
@@ -319,7 +319,7 @@ namespace ReportGenerator
 
                 if (element is GraphicElement graphicElement
                     && graphicElement.CurrentGraphicData != null
-                    && graphicElement.CurrentGraphicData.PropertyType != GraphicDataType.Unset)
+                    && graphicElement.CurrentGraphicData.PropertyType != PropertyTypes.None)
                 {
                     bound++;
                     if (!GraphicHasEmptyPropertyValue(graphicElement, storyboard))
@@ -624,7 +624,7 @@ namespace ReportGenerator
         /// </summary>
         static bool GraphicHasEmptyPropertyValue(GraphicElement graphicElement, Storyboard storyboard)
         {
-            if (graphicElement?.CurrentGraphicData == null || graphicElement.CurrentGraphicData.PropertyType == GraphicDataType.Unset)
+            if (graphicElement?.CurrentGraphicData == null || graphicElement.CurrentGraphicData.PropertyType == PropertyTypes.None)
             {
                 return false;
             }

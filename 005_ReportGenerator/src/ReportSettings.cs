@@ -26,7 +26,7 @@ namespace ReportGenerator
         public bool EnableSpellCheck { get; set; } = true;
         public bool ShowPageNumbers { get; set; }
         public PageNumberLocations PageNumberLocation { get; set; } = PageNumberLocations.Footer;
-        public PageBreakRules PageBreakRule { get; set; } = PageBreakRules.None;
+        public PageBreakRules PageBreakRule { get; set; } = PageBreakRules.Manual;
         public List<string> AllTemplateExclusions { get; set; } = new List<string>();
     }
 }

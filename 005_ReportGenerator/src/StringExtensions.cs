@@ -213,7 +213,7 @@ namespace ReportGenerator
             return rtfText;
         }
 
-        public static string ConvertTextToRTF(string text)
+        public static string ConvertTextToRTF(this string text)
         {
             // The HTML becomes a XAML Section first. GetFlowDocument moves its blocks into a
             // document that TextRange can save as RTF.
@@ -236,7 +236,7 @@ namespace ReportGenerator
             return RTFtext;
         }
 
-        public static bool IsRtfText(string text)
+        public static bool IsRtfText(this string text)
         {
             // Leading whitespace is ignored, and the marker check is case-sensitive.
             string trimmedRtf = text.TrimStart();
@@ -246,7 +246,7 @@ namespace ReportGenerator
                 return false;
         }
 
-        public static bool IsHtmlText(string text)
+        public static bool IsHtmlText(this string text)
         {
             // Any angle-bracketed tag, with quoted attributes allowed, counts as HTML, so text
             // like "a <x> b" also takes the HTML path.

@@ -15,6 +15,20 @@ namespace ReportGenerator
         public iDocumentElement DocumentElement { get; set; }
         public TreeViewElement Parent { get; set; }
         public ObservableCollection<TreeViewElement> Children { get; set; }
+        public bool IsSelected { get; set; }
+
+        /// <summary>
+        /// The text the layout tree shows: the element's description, or its kind while it has none.
+        /// </summary>
+        public string DisplayTitle
+        {
+            get
+            {
+                if (!String.IsNullOrWhiteSpace(DocumentElement?.Description))
+                    return DocumentElement.Description;
+                return DocumentElement?.Type == ElementTypes.PageBreak ? "Page Break" : DocumentElement?.Type.ToString();
+            }
+        }
 
         /// <summary>
         /// An empty or null id gets a new GUID, so ID is always set and unique unless a caller
