@@ -175,18 +175,6 @@ namespace ImpressionScribe
         }
     }
 
-    public class DataChangedEventArgs : EventArgs
-    {
-        public string PropertyName { get; protected set; }
-        public object ChangedData { get; protected set; }
-
-        public DataChangedEventArgs(string propertyName, object changedData)
-        {
-            PropertyName = propertyName;
-            ChangedData = changedData;
-        }
-    }
-
     public class StoryboardLayoutConversionStartEventArgs : EventArgs
     {
         public string StoryboardTitle { get; protected set; }

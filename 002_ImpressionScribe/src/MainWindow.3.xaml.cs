@@ -15,7 +15,6 @@ using ImpressionScribe.Dialogs;
 using ImpressionScribe.UserControls;
 using MiniExcelLibs;
 using Newtonsoft.Json;
-using Newtonsoft.Json.Schema.Generation;
 using OpenAI.RealtimeConversation;
 using System;
 using System.Collections.Generic;

@@ -12,7 +12,7 @@ namespace ImpressionScribe.Licensing
     {
         private readonly LicenseManager _licenseManager;
 
-        private const string ApiBaseUrl = "https://store.example/api";
+        private static readonly string ApiBaseUrl = Properties.Settings.Default.LicenseServerUrl;
 
         private const string SupportEmail = "support@store.example";
 
@@ -415,8 +415,8 @@ namespace ImpressionScribe.Licensing
             var window = new PaymentWindow(
                 new PaymentApiClient(ApiBaseUrl),
                 request,
-                successUrl: "https://store.example/api/payment-success.php",
-                cancelUrl: "https://store.example/api/payment-cancel.php")
+                successUrlPrefix: "https://store.example/api/payment-success.php",
+                cancelUrlPrefix: "https://store.example/api/payment-cancel.php")
             {
                 Owner = this
             };

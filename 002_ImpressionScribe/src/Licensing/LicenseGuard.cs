@@ -5,7 +5,7 @@ namespace ImpressionScribe.Licensing
 {
     internal static class LicenseGuard
     {
-        private const string ApiBaseUrl = "https://store.example/api";
+        private static readonly string ApiBaseUrl = Properties.Settings.Default.LicenseServerUrl;
 
         private static readonly long ExpirationTicks = new DateTimeOffset(2027, 1, 1, 0, 0, 0, TimeSpan.Zero).Ticks;
 

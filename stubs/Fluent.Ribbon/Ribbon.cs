@@ -1,0 +1,261 @@
+// Stand-in for Fluent.Ribbon (RibbonWindow, Ribbon, tabs, groups, backstage, ribbon buttons, PopupService):
+// plain WPF controls with the members the suite uses; the ribbon is a tab control with its menu (backstage) on top.
+using System;
+using System.Collections.ObjectModel;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Markup;
+
+[assembly: XmlnsDefinition("urn:fluent-ribbon", "Fluent")]
+[assembly: XmlnsPrefix("urn:fluent-ribbon", "Fluent")]
+[assembly: ThemeInfo(ResourceDictionaryLocation.None, ResourceDictionaryLocation.SourceAssembly)]
+
+namespace Fluent
+{
+    /// <summary>A window that hosts a ribbon.</summary>
+    public class RibbonWindow : Window
+    {
+    }
+
+    /// <summary>The ribbon: its tabs (RibbonTabItem), the application menu (a Backstage) and the quick access toolbar.</summary>
+    public class Ribbon : TabControl
+    {
+        static Ribbon()
+        {
+            DefaultStyleKeyProperty.OverrideMetadata(typeof(Ribbon), new FrameworkPropertyMetadata(typeof(Ribbon)));
+        }
+
+        public static readonly DependencyProperty MenuProperty =
+            DependencyProperty.Register(nameof(Menu), typeof(object), typeof(Ribbon), new PropertyMetadata(null));
+
+        public static readonly DependencyProperty QuickAccessToolBarProperty =
+            DependencyProperty.Register(nameof(QuickAccessToolBar), typeof(QuickAccessToolBar), typeof(Ribbon), new PropertyMetadata(null));
+
+        /// <summary>The application menu, shown left of the tabs (normally a Backstage).</summary>
+        public object Menu
+        {
+            get => GetValue(MenuProperty);
+            set => SetValue(MenuProperty, value);
+        }
+
+        public QuickAccessToolBar QuickAccessToolBar
+        {
+            get => (QuickAccessToolBar)GetValue(QuickAccessToolBarProperty);
+            set => SetValue(QuickAccessToolBarProperty, value);
+        }
+
+        public Ribbon()
+        {
+            QuickAccessToolBar = new QuickAccessToolBar();
+        }
+    }
+
+    public class QuickAccessToolBar : ToolBar
+    {
+    }
+
+    public class RibbonTabItem : TabItem
+    {
+    }
+
+    /// <summary>A titled group of controls on a ribbon tab.</summary>
+    public class RibbonGroupBox : HeaderedItemsControl
+    {
+        public RibbonGroupBox()
+        {
+            ItemsPanel = new ItemsPanelTemplate(new FrameworkElementFactory(typeof(WrapPanel)));
+        }
+    }
+
+    /// <summary>
+    /// The application menu button. While open, its content (a BackstageTabControl) is shown in a popup
+    /// over the owning window; IsOpenChanged tells of each change.
+    /// </summary>
+    [ContentProperty(nameof(Content))]
+    public class Backstage : System.Windows.Controls.Primitives.ToggleButton
+    {
+        public static readonly DependencyProperty IsOpenProperty =
+            DependencyProperty.Register(nameof(IsOpen), typeof(bool), typeof(Backstage),
+                new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, OnIsOpenPropertyChanged));
+
+        public static readonly DependencyProperty HeaderProperty =
+            DependencyProperty.Register(nameof(Header), typeof(object), typeof(Backstage), new PropertyMetadata("File"));
+
+        private readonly System.Windows.Controls.Primitives.Popup _popup = new System.Windows.Controls.Primitives.Popup { StaysOpen = true };
+        private readonly ContentControl _host = new ContentControl();
+
+        public event DependencyPropertyChangedEventHandler IsOpenChanged;
+
+        public bool IsOpen
+        {
+            get => (bool)GetValue(IsOpenProperty);
+            set => SetValue(IsOpenProperty, value);
+        }
+
+        public object Header
+        {
+            get => GetValue(HeaderProperty);
+            set => SetValue(HeaderProperty, value);
+        }
+
+        /// <summary>The backstage page, shown only while the backstage is open.</summary>
+        public new object Content
+        {
+            get => _host.Content;
+            set => _host.Content = value;
+        }
+
+        public Backstage()
+        {
+            base.Content = Header;
+            _popup.Child = _host;
+            _popup.PlacementTarget = this;
+            AddLogicalChild(_popup);
+        }
+
+        protected override void OnClick()
+        {
+            IsOpen = !IsOpen;
+        }
+
+        private static void OnIsOpenPropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+        {
+            var backstage = (Backstage)d;
+            backstage.IsChecked = (bool)e.NewValue;
+            Window owner = Window.GetWindow(backstage);
+            if (owner != null)
+            {
+                backstage._host.Width = owner.ActualWidth;
+                backstage._host.Height = owner.ActualHeight;
+            }
+            backstage._popup.IsOpen = (bool)e.NewValue;
+            backstage.IsOpenChanged?.Invoke(backstage, e);
+        }
+    }
+
+    /// <summary>The pages of the backstage, with the page list on the left.</summary>
+    public class BackstageTabControl : TabControl
+    {
+        public BackstageTabControl()
+        {
+            TabStripPlacement = Dock.Left;
+        }
+    }
+
+    public class BackstageTabItem : TabItem
+    {
+    }
+
+    /// <summary>Shared look of the ribbon buttons: a header and small/large icons.</summary>
+    internal static class RibbonControl
+    {
+        internal static readonly DependencyProperty HeaderProperty =
+            DependencyProperty.RegisterAttached("Header", typeof(object), typeof(RibbonControl), new PropertyMetadata(null, OnHeaderChanged));
+
+        internal static readonly DependencyProperty IconProperty =
+            DependencyProperty.RegisterAttached("Icon", typeof(object), typeof(RibbonControl), new PropertyMetadata(null));
+
+        internal static readonly DependencyProperty LargeIconProperty =
+            DependencyProperty.RegisterAttached("LargeIcon", typeof(object), typeof(RibbonControl), new PropertyMetadata(null));
+
+        // A button without content of its own shows its header.
+        private static void OnHeaderChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+        {
+            if (d is ContentControl control && (control.Content == null || ReferenceEquals(control.Content, e.OldValue)))
+            {
+                control.Content = e.NewValue;
+            }
+        }
+    }
+
+    public class Button : System.Windows.Controls.Button
+    {
+        public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(Button));
+        public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(Button));
+        public static readonly DependencyProperty LargeIconProperty = RibbonControl.LargeIconProperty.AddOwner(typeof(Button));
+
+        public object Header { get => GetValue(HeaderProperty); set => SetValue(HeaderProperty, value); }
+        public object Icon { get => GetValue(IconProperty); set => SetValue(IconProperty, value); }
+        public object LargeIcon { get => GetValue(LargeIconProperty); set => SetValue(LargeIconProperty, value); }
+    }
+
+    public class ToggleButton : System.Windows.Controls.Primitives.ToggleButton
+    {
+        public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(ToggleButton));
+        public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(ToggleButton));
+        public static readonly DependencyProperty LargeIconProperty = RibbonControl.LargeIconProperty.AddOwner(typeof(ToggleButton));
+
+        public object Header { get => GetValue(HeaderProperty); set => SetValue(HeaderProperty, value); }
+        public object Icon { get => GetValue(IconProperty); set => SetValue(IconProperty, value); }
+        public object LargeIcon { get => GetValue(LargeIconProperty); set => SetValue(LargeIconProperty, value); }
+    }
+
+    public class RadioButton : System.Windows.Controls.RadioButton
+    {
+        public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(RadioButton));
+        public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(RadioButton));
+
+        public object Header { get => GetValue(HeaderProperty); set => SetValue(HeaderProperty, value); }
+        public object Icon { get => GetValue(IconProperty); set => SetValue(IconProperty, value); }
+    }
+
+    public class MenuItem : System.Windows.Controls.MenuItem
+    {
+    }
+
+    /// <summary>A ribbon button that drops down a list of MenuItems.</summary>
+    public class DropDownButton : System.Windows.Controls.MenuItem
+    {
+        public static readonly DependencyProperty LargeIconProperty = RibbonControl.LargeIconProperty.AddOwner(typeof(DropDownButton));
+
+        public object LargeIcon { get => GetValue(LargeIconProperty); set => SetValue(LargeIconProperty, value); }
+    }
+
+    public enum DismissPopupMode
+    {
+        Always,
+        MouseNotOver
+    }
+
+    public enum DismissPopupReason
+    {
+        Undefined,
+        ShowingKeyTips
+    }
+
+    public delegate void DismissPopupEventHandler(object sender, DismissPopupEventArgs e);
+
+    public class DismissPopupEventArgs : RoutedEventArgs
+    {
+        public DismissPopupMode DismissMode { get; }
+        public DismissPopupReason DismissReason { get; }
+
+        public DismissPopupEventArgs(DismissPopupMode dismissMode, DismissPopupReason dismissReason)
+            : base(PopupService.DismissPopupEvent)
+        {
+            DismissMode = dismissMode;
+            DismissReason = dismissReason;
+        }
+    }
+
+    /// <summary>Asks the popups (drop-down buttons, backstage) around an element to close.</summary>
+    public static class PopupService
+    {
+        public static readonly RoutedEvent DismissPopupEvent =
+            EventManager.RegisterRoutedEvent("DismissPopup", RoutingStrategy.Bubble, typeof(DismissPopupEventHandler), typeof(PopupService));
+
+        static PopupService()
+        {
+            EventManager.RegisterClassHandler(typeof(System.Windows.Controls.MenuItem), DismissPopupEvent, new DismissPopupEventHandler((s, e) => ((System.Windows.Controls.MenuItem)s).IsSubmenuOpen = false));
+            EventManager.RegisterClassHandler(typeof(Backstage), DismissPopupEvent, new DismissPopupEventHandler((s, e) => ((Backstage)s).IsOpen = false));
+        }
+
+        public static void RaiseDismissPopupEvent(object sender, DismissPopupMode mode, DismissPopupReason reason = DismissPopupReason.Undefined)
+        {
+            if (sender is UIElement element)
+            {
+                element.RaiseEvent(new DismissPopupEventArgs(mode, reason));
+            }
+        }
+    }
+}
