@@ -76,7 +76,8 @@ namespace Impression.DB
         }
 
         /// <summary>
-        /// Saves what the course editor changed: the map, the descriptions of the mapped items and
+        /// Saves what the course editor changed: the course title, identifier and classification,
+        /// the map, the descriptions of the mapped items and
         /// the lessons added (with their data). Items no longer in the map are deleted with their
         /// data. The version given must still be the stored one (null skips the check); the new
         /// version is returned.
@@ -105,6 +106,9 @@ namespace Impression.DB
                     if (addedLessons != null && addedLessons.TryGetValue(id, out lesson) && lesson != null)
                         DBLessons.WriteData(c, t, lesson.LessonID, lesson.ToXmlString(false, true), lesson.Properties.ToXmlString(false));
                 }
+                SetInfo(c, t, "title", course.Title);
+                SetInfo(c, t, "identifier", course.Identifier);
+                SetInfo(c, t, "classification", course.Classification);
                 var doc = new XmlDocument();
                 SetInfo(c, t, "map", course.Map.ToXml(doc).OuterXml);
                 string next = Guid.NewGuid().ToString();

@@ -1,7 +1,7 @@
 namespace Impression.DB
 {
-    /// <summary>Kinds of project database. Callers name the two stores differently (Mdb/MDB,
-    /// SqlServer/SQL): the names are aliases of one value.</summary>
+    /// <summary>Kinds of project database. Callers name the two stores differently (Mdb, MDB and
+    /// Impression2 for the file project; SqlServer and SQL): the names are aliases of one value.</summary>
     public enum DatabaseTypes
     {
         Unknown = 0,
@@ -9,8 +9,8 @@ namespace Impression.DB
         MDB = Mdb,
         SqlServer = 2,
         SQL = SqlServer,
-        Impression2 = 3,
-        Invalid = 4
+        Impression2 = Mdb,
+        Invalid = 3
     }
 
     /// <summary>What a user may do in a project database, in rising order.</summary>

@@ -62,9 +62,10 @@ namespace Impression.Persistence
             return n == null || n.Parent == null || n.Parent == Root ? "" : n.Parent.ID;
         }
 
+        /// <summary>The first child's id ("" when none); with no id, the first top-level id.</summary>
         public string FirstChildOf(string id)
         {
-            var n = Find(id);
+            var n = string.IsNullOrEmpty(id) ? Root : Find(id);
             return n != null && n.Children.Count > 0 ? n.Children[0].ID : "";
         }
 
@@ -168,9 +169,10 @@ namespace Impression.Persistence
             foreach (var id in ids ?? new string[0]) Append(id);
         }
 
+        /// <summary>Appends id under a parent (at the top level when parentID is empty).</summary>
         public void AppendChild(string parentID, string id)
         {
-            var p = Find(parentID);
+            var p = string.IsNullOrEmpty(parentID) ? Root : Find(parentID);
             if (p == null) throw new ArgumentException("The map has no item " + parentID, nameof(parentID));
             AppendUnder(p, id);
         }
