@@ -47,7 +47,7 @@ namespace Impression.Persistence
             if (createDefaultMap) _maps.Add(new LessonMap(""));
         }
 
-        public object Clone()
+        public Lesson Clone()
         {
             var copy = new Lesson(Title, Identifier, LessonID, DocumentID, false)
             {
@@ -63,7 +63,7 @@ namespace Impression.Persistence
         /// properties too, so that it can be added beside the original.</summary>
         public Lesson Duplicate()
         {
-            var copy = (Lesson)Clone();
+            var copy = Clone();
             var ids = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
             foreach (var sb in _storyboards) ids[sb.SBID] = Guid.NewGuid().ToString();
 
