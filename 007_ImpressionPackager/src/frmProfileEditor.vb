@@ -165,10 +165,10 @@ Public Class frmProfileEditor
                                 "Cannot import profile", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
-            ' An empty name or "(Default)" is replaced, so an import cannot take the default
+            ' An empty name or "(default)" is replaced, so an import cannot take the default
             ' profile's name.
             If newProfile.Name = "" Then newProfile.Name = "Imported profile"
-            If newProfile.Name = "(Default)" Then newProfile.Name = "Imported profile"
+            If newProfile.Name = PackagingProfile.DEFAULT_NAME Then newProfile.Name = "Imported profile"
             If PackagingProfiles.Contains(newProfile.Name) Then
                 Dim response As DialogResult = _
                     MessageBox.Show("The profile name '" & newProfile.Name & "' already exists in this database." & _
