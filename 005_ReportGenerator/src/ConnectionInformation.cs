@@ -15,13 +15,11 @@ namespace ReportGenerator
     {
         public static ClientConnector Connector { get; set; }
 
-        /// <summary>The last state fetched from the server, holding the active lesson.</summary>
+        /// <summary>The last state fetched from the server: the active lesson's and storyboard's ids, the lesson's tokens and media folder.</summary>
         public static CoreInformation CoreInfo { get; set; }
 
-        public static Lesson Lesson
-        {
-            get { return CoreInfo?.ActiveLesson; }
-        }
+        /// <summary>The active lesson with its storyboards and maps, as Scribe holds it.</summary>
+        public static Lesson Lesson { get; set; }
 
         /// <summary>The active (or last updated) storyboard of the active lesson.</summary>
         public static Storyboard Storyboard { get; set; }
@@ -67,10 +65,10 @@ namespace ReportGenerator
             }
 
             CoreInfo = connector.GetCoreInformation();
-            Lesson lesson = CoreInfo?.ActiveLesson;
+            Lesson = string.IsNullOrEmpty(CoreInfo?.ActiveLessonID) ? null : connector.GetLesson(CoreInfo.ActiveLessonID);
             string sbid = CoreInfo?.ActiveSBID;
-            Storyboard = lesson != null && !string.IsNullOrEmpty(sbid) && lesson.Storyboards.Contains(sbid)
-                ? lesson.Storyboards[sbid]
+            Storyboard = Lesson != null && !string.IsNullOrEmpty(sbid) && Lesson.Storyboards.Contains(sbid)
+                ? Lesson.Storyboards[sbid]
                 : null;
         }
 
@@ -90,7 +88,7 @@ namespace ReportGenerator
                 RefreshActiveLesson(connector);
             }
 
-            Storyboard storyboard = Lesson == null ? null : connector.GetStoryboard(Lesson.LessonID, sbid);
+            Storyboard storyboard = Lesson == null ? null : connector.GetStoryboard(sbid);
             if (storyboard != null)
             {
                 Storyboard = storyboard;

@@ -1,4 +1,3 @@
-using Impression.Connect.Client;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;

@@ -11,7 +11,6 @@ using System.Windows.Media.Imaging;
 using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Wordprocessing;
-using Impression.Connect.Client;
 using Impression.Database;
 using Impression.Persistence;
 using Newtonsoft.Json;

@@ -3,7 +3,6 @@ using DocumentFormat.OpenXml;
 using DocumentFormat.OpenXml.Validation;
 using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Wordprocessing;
-using Impression.Connect.Client.DataMode0;
 using Impression.DB.Helpers;
 using Impression.Persistence;
 using Paragraph = DocumentFormat.OpenXml.Wordprocessing.Paragraph;

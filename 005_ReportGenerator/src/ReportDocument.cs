@@ -10,7 +10,6 @@ using Impression.Persistence;
 using Microsoft.Win32;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using Impression.Connect.Client;
 using System.Collections.Generic;
 
 namespace ReportGenerator
