@@ -514,7 +514,8 @@ namespace Impression.Persistence
                     errors?.Add(path + jp.Name + ": a property must be an object with type and value");
                     continue;
                 }
-                string type = ((string)po["type"] ?? "string").Trim().ToLowerInvariant();
+                string typeName = ((string)po["type"] ?? "string").Trim();
+                string type = typeName.ToLowerInvariant();
                 JToken v = po["value"];
                 object value;
                 switch (type)
@@ -568,7 +569,7 @@ namespace Impression.Persistence
                         value = (string)v?["targetId"] ?? (v as JValue)?.ToString() ?? "";
                         break;
                     default:
-                        errors?.Add(path + jp.Name + ": unknown property type '" + type + "'");
+                        errors?.Add(path + jp.Name + ": unknown property type '" + typeName + "'");
                         continue;
                 }
                 Put(jp.Name, value, EncodingTypes.None);
