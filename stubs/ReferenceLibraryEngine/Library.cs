@@ -103,7 +103,7 @@ namespace Impression.ReferenceLibrary
             List<Document> failed;
             lock (_gate) failed = _documents.Values.Where(d => d.Stage == "failed").ToList();
             Task.Run(() => { foreach (var document in failed) ReadAndTell(document); });
-            return new WorkResponse { Accepted = true, Message = failed.Count == 0 ? "Nothing to retry." : "Reading " + failed.Count + " documents again." };
+            return new WorkResponse { Accepted = true, Message = failed.Count == 0 ? "Nothing to retry." : "Reading " + failed.Count + (failed.Count == 1 ? " document again." : " documents again.") };
         }
 
         /// <summary>Plain text holds no figures, so there is never one to describe.</summary>
