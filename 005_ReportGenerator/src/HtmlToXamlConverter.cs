@@ -128,7 +128,7 @@ namespace HTMLConverter
         private static void AddTable(XElement blockContainer, HtmlNode node)
         {
             List<HtmlNode> rows = node.Descendants("tr").Where(r => r.Ancestors("table").FirstOrDefault() == node).ToList();
-            int columns = rows.Count == 0 ? 0 : rows.Max(r => r.ChildNodes.Count(c => c.Name == "td" || c.Name == "th"));
+            int columns = rows.Count == 0 ? 0 : rows.Max(r => r.ChildNodes.Where(c => c.Name == "td" || c.Name == "th").Sum(c => Math.Max(1, c.GetAttributeValue("colspan", 1))));
 
             XElement table = new XElement(Xaml + "Table", new XAttribute("CellSpacing", "0"));
             XElement tableColumns = new XElement(Xaml + "Table.Columns");
