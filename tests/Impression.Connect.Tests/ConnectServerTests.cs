@@ -7,6 +7,7 @@ using System.Net.Http;
 using System.Threading;
 using Impression.DB;
 using Impression.Persistence;
+using Npgsql;
 using Xunit;
 
 namespace Impression.Connect.Tests
@@ -187,6 +188,45 @@ namespace Impression.Connect.Tests
             ConnectInterface.Load(new[] { "packager" });
             Assert.False(ConnectInterface.UseConnectSettings);
             Assert.Equal(-1, ConnectInterface.DatabaseType);
+        }
+
+        [Fact]
+        public void AnSqlProjectIsHandedOnWithItsConnector()
+        {
+            var server = new NpgsqlConnectionStringBuilder(Environment.GetEnvironmentVariable("IMPRESSION_PG")
+                ?? "Host=127.0.0.1;Port=5432;Username=impression;Password=impression") { Database = "postgres", Pooling = false };
+            var connectorCatalog = "impr_connect_" + Guid.NewGuid().ToString("N").Substring(0, 10);
+            var contentCatalog = connectorCatalog + "_c";
+            void Execute(string sql)
+            {
+                using var c = new NpgsqlConnection(server.ToString());
+                c.Open();
+                using var cmd = new NpgsqlCommand(sql, c);
+                cmd.ExecuteNonQuery();
+            }
+            Execute("CREATE DATABASE " + connectorCatalog);
+            var connectServer = new ConnectServer();
+            try
+            {
+                var connector = new SQLConnectorDatabase(server.Host + ":" + server.Port, connectorCatalog, server.Username, server.Password, "tester", "bench");
+                Assert.True(connector.Validate(true));
+                connector.MakeContentDatabase(server.Username, server.Password, contentCatalog, server.Username, server.Password, "Electrics", "");
+                connectServer.StartServer(0);
+                connectServer.OpenDatabase(connector.GetContentDatabase(contentCatalog));
+
+                ConnectInterface.Load(new[] { "packager", connectServer.Port.ToString(), "$PACKAGER", "0" });
+
+                Assert.Equal(1, ConnectInterface.DatabaseType);
+                Assert.Equal((server.Host + ":" + server.Port, connectorCatalog, server.Username, server.Password, contentCatalog),
+                    (ConnectInterface.ConnectorDataSource, ConnectInterface.ConnectorCatalog, ConnectInterface.ConnectorUsername, ConnectInterface.ConnectorPassword, ConnectInterface.ContentCatalog));
+            }
+            finally
+            {
+                connectServer.StopServer();
+                NpgsqlConnection.ClearAllPools();
+                Execute("DROP DATABASE IF EXISTS " + contentCatalog + " WITH (FORCE)");
+                Execute("DROP DATABASE IF EXISTS " + connectorCatalog + " WITH (FORCE)");
+            }
         }
 
         [Fact]
