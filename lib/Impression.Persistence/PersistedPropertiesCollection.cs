@@ -487,7 +487,7 @@ namespace Impression.Persistence
             JToken value;
             if (v is string s) { type = "string"; value = s; }
             else if (v is int i) { type = "int"; value = i; }
-            else if (v is double d) { type = "number"; value = d; }
+            else if (v is double d) { type = "int"; value = d; }
             else if (v is bool b) { type = "bool"; value = b; }
             else if (v is PersistedPropertiesCollection ppc) { type = "ppc"; value = ppc.ToJson(); }
             else if (v is ChildElementCollection cec) { type = "cec"; value = cec.ToJson(); }

@@ -91,11 +91,16 @@ namespace Impression.Persistence
             return new AssetData((string)jo["filename"] ?? "", (string)jo["description"] ?? "", (string)jo["source"] ?? "", MediaOptions.FromJson(jo["media"] as JObject));
         }
 
+        /// <summary>&lt;assetProp filename&gt;&lt;description/&gt;&lt;source/&gt;&lt;media .../&gt;&lt;/assetProp&gt;</summary>
         internal void WriteXml(XmlElement e)
         {
             e.SetAttribute("filename", Filename ?? "");
-            e.SetAttribute("description", Description ?? "");
-            e.SetAttribute("source", Source ?? "");
+            foreach (var part in new[] { new[] { "description", Description }, new[] { "source", Source } })
+            {
+                var child = e.OwnerDocument.CreateElement(part[0]);
+                child.InnerText = part[1] ?? "";
+                e.AppendChild(child);
+            }
             var media = e.OwnerDocument.CreateElement("media");
             _media.WriteXml(media);
             e.AppendChild(media);
@@ -103,11 +108,14 @@ namespace Impression.Persistence
 
         internal static AssetData FromXml(XmlElement e)
         {
-            return new AssetData(e.GetAttribute("filename"), e.GetAttribute("description"), e.GetAttribute("source"), MediaOptions.FromXml(e["media"]));
+            // Description and source are child elements; an attribute of that name is read too.
+            return new AssetData(e.GetAttribute("filename"), e["description"]?.InnerText ?? e.GetAttribute("description"),
+                e["source"]?.InnerText ?? e.GetAttribute("source"), MediaOptions.FromXml(e["media"]));
         }
     }
 
-    /// <summary>A folder of files shipped with a lesson, with its main asset.</summary>
+    /// <summary>A folder of files shipped with a lesson, with its main asset.
+    /// XML: &lt;packageProp folderName&gt;&lt;assetProp name="packageFile" .../&gt;&lt;/packageProp&gt;.</summary>
     public class PackageData
     {
         private AssetData _asset;
@@ -136,14 +144,15 @@ namespace Impression.Persistence
         internal void WriteXml(XmlElement e)
         {
             e.SetAttribute("folderName", FolderName ?? "");
-            var asset = e.OwnerDocument.CreateElement("asset");
+            var asset = e.OwnerDocument.CreateElement("assetProp");
+            asset.SetAttribute("name", "packageFile");
             _asset.WriteXml(asset);
             e.AppendChild(asset);
         }
 
         internal static PackageData FromXml(XmlElement e)
         {
-            var a = e["asset"];
+            var a = e["assetProp"];
             return new PackageData(e.GetAttribute("folderName"), a != null ? AssetData.FromXml(a) : null);
         }
     }

@@ -27,6 +27,7 @@ namespace Impression.DB.Tests
             cards.Add(card);
             menu.Properties.SetCEC("cards", cards);
             menu.Children.Add(new ChildElement("box", "canvasElement") { ID = "ce-2" });
+            menu.Properties.SetPackage("HtmlFile", new PackageData("html", new AssetData("index.html", "Start page")));
             lesson.Storyboards.Add(menu);
             lesson.Storyboards.Add(topic);
             lesson.Maps.DefaultMap.Append(menu);
@@ -86,6 +87,8 @@ namespace Impression.DB.Tests
             Assert.Equal("<Action><a/></Action>", jump.Elements("stringProp").Single().Value);
             Assert.Equal("Smoke rises", sb.Element("ppc").Element("cecProp").Element("cec").Element("ce").Element("stringProp").Value);
             Assert.Equal("box", (string)sb.Element("cec").Element("ce").Attribute("name"));
+            XElement package = sb.Element("ppc").Elements("packageProp").Single();
+            Assert.Equal(("html", "index.html", "Start page"), ((string)package.Attribute("folderName"), (string)package.Element("assetProp").Attribute("filename"), package.Element("assetProp").Element("description").Value));
 
             Lesson back = Lesson.FromXml(root.ToString());
             Assert.Equal(menu.Properties.ToXmlString(), back.Storyboards[menu.SBID].Properties.ToXmlString());
