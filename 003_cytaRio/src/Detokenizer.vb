@@ -59,7 +59,9 @@ Public Class Detokenizer
     InitializeMediaTokens(projectProperties.GetPPC("media", New PersistedPropertiesCollection("properties")))
     InitializeExportTokens(projectProperties.GetPPC("export", New PersistedPropertiesCollection("properties")))
     InitializeCourseClassificationToken(course, projectProperties)
-    InitializeMetadataTokens(_contentDB.Lessons.GetLesson(lessonID))
+    ' Without a database (the five-argument constructor) or a lesson (a blank id names the content
+    ' database itself) the metadata tokens are empty.
+    InitializeMetadataTokens(If(_contentDB Is Nothing OrElse lessonID = "", Nothing, _contentDB.Lessons.GetLesson(lessonID)))
   End Sub
 #End Region
 #Region "Properties 0f the Detokenizer"
@@ -400,11 +402,12 @@ Public Class Detokenizer
     Tokens.SetString("%COURSE_CLASSIFICATION%", ClassificationCalculator.CalculateClassification(course.Map.ToCollection(course.LessonDescriptions), projectProperties), EncodingTypes.None)
   End Sub
   Protected Sub InitializeMetadataTokens(lesson As Lesson)
-    Dim metaDescription As String = lesson.Properties.GetString("Meta_Description", String.Empty)
-    Dim metaKeywords As String = lesson.Properties.GetString("Meta_Keywords", String.Empty)
-    Dim metaCourseNumber As String = lesson.Properties.GetString("Meta_CourseNumber", String.Empty)
-    Dim metaEntry As String = lesson.Properties.GetString("Meta_Entry", String.Empty)
-    Dim metaPrefix As String = lesson.Properties.GetString("Meta_Prefix", String.Empty)
+    Dim props As PersistedPropertiesCollection = If(lesson Is Nothing, New PersistedPropertiesCollection("properties"), lesson.Properties)
+    Dim metaDescription As String = props.GetString("Meta_Description", String.Empty)
+    Dim metaKeywords As String = props.GetString("Meta_Keywords", String.Empty)
+    Dim metaCourseNumber As String = props.GetString("Meta_CourseNumber", String.Empty)
+    Dim metaEntry As String = props.GetString("Meta_Entry", String.Empty)
+    Dim metaPrefix As String = props.GetString("Meta_Prefix", String.Empty)
     '# First, create tokens from the metadata_X properties
     Tokens.SetString("%METADATA_DESCRIPTION%", metaDescription, EncodingTypes.None)
     ' Stored as read. DetokenizeMetadata splits it on ';', and the other Detokenize functions
@@ -486,7 +489,7 @@ Public Class Detokenizer
   ''' "internal" and "Public" give "Internal"; "Draft" and "draft" give "Draft"; "Draft" and
   ''' "Review" give "".
   ''' </summary>
-  Protected Function GetCalculatedClassification(descriptions As LessonDescriptionCollection, projectProps As PersistedPropertiesCollection) As String
+  Friend Shared Function GetCalculatedClassification(descriptions As LessonDescriptionCollection, projectProps As PersistedPropertiesCollection) As String
     Dim index As Integer = -1
     Dim index2 As Integer = -1
     Dim classification As String = ""
@@ -521,7 +524,7 @@ Public Class Detokenizer
   ''' Matches level names ignoring case. Returns -1 for empty input or no match. Missing
   ''' Classification or Levels settings fall back to the defaults given here.
   ''' </summary>
-  Protected Function IndexOfClassification(classification As String, projectProps As PersistedPropertiesCollection) As Integer
+  Protected Shared Function IndexOfClassification(classification As String, projectProps As PersistedPropertiesCollection) As Integer
     If String.IsNullOrEmpty(classification) Then
       Return -1
     End If
@@ -538,7 +541,7 @@ Public Class Detokenizer
   ''' Returns "" for a negative index, Nothing properties or an index past the last level. Otherwise
   ''' it returns the level name as stored, not lowercased.
   ''' </summary>
-  Protected Function ClassificationAtIndex(index As Integer, projectProps As PersistedPropertiesCollection) As String
+  Protected Shared Function ClassificationAtIndex(index As Integer, projectProps As PersistedPropertiesCollection) As String
     If index < 0 OrElse IsNothing(projectProps) Then
       Return ""
     End If

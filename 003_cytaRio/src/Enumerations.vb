@@ -5,6 +5,9 @@ Public Enum LessonOptimizeFlags
     removeEmptyMaps = 2
     removeLastModified = 4
     removeOrphanedStoryboards = 8
+    ' The packaging program's names for the two optimizations that run by default.
+    TrimMetaData = removeEmptyMaps
+    StripRepeatedPictureMetadata = removeOrphanedStoryboards
 End Enum
 
 ''' <summary>
@@ -20,6 +23,7 @@ Public Enum PackageProgressEventTypes
     Warning
     [Error]
     FatalError
+    Fatal = FatalError
 End Enum
 
 Public Enum PackageZipProgressEventTypes
@@ -31,6 +35,16 @@ Public Enum PackageZipProgressEventTypes
     [Error]
 End Enum
 
+''' <summary>
+''' The packaging program's names for the zip events it shows, compared with
+''' PackageZipProgressEventTypes.
+''' </summary>
+Public Enum EventTypes
+    ZipCancel = PackageZipProgressEventTypes.Cancelled
+    ZipBegin = PackageZipProgressEventTypes.Begin
+    ZipEnd = PackageZipProgressEventTypes.End
+End Enum
+
 <Flags()> _
 Public Enum PackageOptions
     [Default] = 0
@@ -40,6 +54,12 @@ Public Enum PackageOptions
     DeleteZipSourceFiles = 8
     DontUpdateDatabase = 16
     PermanentlyDeleteFiles = 32   '0x00000020
+    None = [Default]
+    ' A ZIP is made whenever the course names a ZIP file (DontZipResult turns that off), and the
+    ' package root is used as given, with no folder of its own, so these two ask for the default.
+    CreateZipFile = [Default]
+    OmitCreatingFolder = [Default]
+    DeleteExportFilesAfterZip = DeleteZipSourceFiles
 End Enum
 
 Public Enum PackagerWarningTypes
@@ -50,13 +70,25 @@ Public Enum PackagerWarningTypes
     PackageRootIsRootPath
     PackageRootMismatched
     LessonNotMapped
+    MissingMediaWarning = MediaFilesMissing
+    NonfatalPackagingWarning
+    CleanerWarning
+    AssetManagerWarning
 End Enum
 
 <Flags()> _
 Public Enum XMLOutputFlags As Integer
-    none = 0
+    None = 0
     prettyPrint = &H40
     includeProcessingInstructions = &H80
     dontEncodeProperties = &H100
     includeLessonTokens = &H200
+    ' A lesson exported to a file is laid out and starts with the XML declaration.
+    Export = prettyPrint Or includeProcessingInstructions
+    ' No declaration at all, so none carries a standalone attribute.
+    NoXMLStandalone = None
+End Enum
+
+Public Enum ImageTypes
+    Unknown = 0
 End Enum

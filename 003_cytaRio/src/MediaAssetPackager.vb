@@ -74,7 +74,7 @@ Friend Class MediaAssetPackager
             ' own separator. The trailing backslash is needed for the concatenation below. A
             ' Nothing sourcePath throws here.
             sourcePath = modGeneric.NormalizePath(sourcePath)
-            For Each asset As String In newMediaAssetList
+            For Each asset As String In newMediaAssetList.Select(AddressOf modGeneric.NativePath)
                 ' Assets are relative names: "C:\proj\" & "media\a.png" gives
                 ' "C:\proj\media\a.png". The copy and XML lists grow together, so
                 ' copyAssetList(i) and xmlAssetList(i) always name the same file.
@@ -264,7 +264,7 @@ Friend Class MediaAssetPackager
     ''' <param name="comparer"></param>
     Private Sub ExpandPackageFolders(assetList As List(Of String), packageFolders As HashSet(Of String), sourceRoot As String, comparer As StringComparer)
         For Each folder As String In packageFolders
-            Dim cleaned As String = folder.Trim()
+            Dim cleaned As String = modGeneric.NativePath(folder.Trim())
 
             If String.IsNullOrWhiteSpace(cleaned) Then Continue For
             ' Rooted folders and any ".." segment are skipped, so only folders below

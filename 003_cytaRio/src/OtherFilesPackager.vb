@@ -63,8 +63,8 @@ Friend Class OtherFilesPackager
     End Sub
 
     Public Sub CopyOtherFiles(packageRoot As String, otherFilesPath As String)
-        packageRoot = packageRoot.Replace("/", "\")
-        otherFilesPath = otherFilesPath.Replace("/", "\")
+        packageRoot = NativePath(packageRoot)
+        otherFilesPath = NativePath(otherFilesPath)
 
         ' Path.Combine returns the second argument alone when it is rooted. So "/shell" would
         ' drop packageRoot, while "shell" gives packageRoot\shell.

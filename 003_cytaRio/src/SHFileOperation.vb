@@ -109,6 +109,14 @@ Class SHFileOperation
         flags = flags Or SHCopyFlags.MultipleDestinationFiles
         sourcePath = NormalizePath(sourcePath)
         destinationPath = NormalizePath(destinationPath)
+        If IO.Path.DirectorySeparatorChar <> "\"c Then
+            ' No Windows shell here: each file is copied under the same relative name, overwriting.
+            For Each file As String In files
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(destinationPath & NativePath(file)))
+                IO.File.Copy(sourcePath & NativePath(file), destinationPath & NativePath(file), True)
+            Next
+            Return
+        End If
         Dim sourceBuffer As New StringBuilder
         Dim destinationBuffer As New StringBuilder
         For Each file As String In files

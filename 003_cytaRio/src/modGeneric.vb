@@ -75,6 +75,10 @@ Friend Module modGeneric
         ElseIf pathname.IndexOf(":\") = 1 Then
             head = pathname.Substring(0, 3)
             pathname = pathname.Substring(3)
+        ElseIf pathname.IndexOf("/") = 0 AndAlso IO.Path.DirectorySeparatorChar = "/"c Then
+            ' Where "/" is the separator, a leading "/" is the root.
+            head = "/"
+            pathname = pathname.Substring(1)
         ElseIf pathname.IndexOf("\") = 0 Then
             ' A leading single backslash becomes ".", so Path.Combine gives ".\rest".
             head = "."
@@ -98,7 +102,7 @@ Friend Module modGeneric
 
 
         'remove the evil white spaces, toh.
-        Return RTrim(pathname)
+        Return NativePath(RTrim(pathname))
 
     End Function
 
@@ -174,7 +178,7 @@ Friend Module modGeneric
         '  Flags must be set to 0 to make the method convert all special 
         '  characters to their equivalent hexadecimal escape sequence.
         flags = 0
-        returnValue = UrlEscape(relativePath, sb, size, flags)
+        If IO.Path.DirectorySeparatorChar = "\"c Then returnValue = UrlEscape(relativePath, sb, size, flags) Else sb.Append(EscapeUrlPath(relativePath))
 
         ' ' and + are escaped explicitly. A form-style decoder would read '+' back as a space.
         Return sb.ToString().Replace("'", "%27").Replace("+", "%2B")
@@ -218,7 +222,7 @@ Friend Module modGeneric
             result = path & "\"
         End If
 
-        Return result
+        Return NativePath(result)
     End Function
 
     ''' <summary>
@@ -238,7 +242,7 @@ Friend Module modGeneric
         Else
             result = path
         End If
-        Return result
+        Return NativePath(result)
     End Function
 
     ''' <summary>
@@ -267,7 +271,8 @@ Friend Module modGeneric
         ElseIf relativePath = "." OrElse relativePath = "\" OrElse relativePath = "" OrElse relativePath = ".\" Then
             'simple case, return the root
             result = rootPath
-        ElseIf relativePath.IndexOf(":") = 1 OrElse relativePath.IndexOf("\\") = 0 Then
+        ElseIf relativePath.IndexOf(":") = 1 OrElse relativePath.IndexOf("\\") = 0 _
+         OrElse (relativePath.IndexOf("\") = 0 AndAlso IO.Path.DirectorySeparatorChar = "/"c) Then
             'short circuit any relative path that contains the volume designation (C:)
             'or a double backslash at the start (\\pooter\folder\file.txt)
             'just return the relative if a full path anywhere is given to us.
@@ -285,7 +290,7 @@ Friend Module modGeneric
 
 
             'the actual call, temporarily use the system function
-            result = IO.Path.Combine(rootPath, relativePath)
+            result = IO.Path.Combine(NativePath(rootPath), NativePath(relativePath))
         End If
 
         'add final backslash for directories, infer that if final segment is not a filename,
@@ -299,7 +304,36 @@ Friend Module modGeneric
         End If
 
 
-        Return result
+        Return NativePath(result)
+    End Function
+
+    ''' <summary>
+    ''' The path functions above work with "\"; this gives their result with this system's
+    ''' separator. On Windows it only turns "/" into "\"; where "/" is the separator, every "\"
+    ''' becomes "/", so "\data\x\" is "/data/x/".
+    ''' </summary>
+    Public Function NativePath(ByVal path As String) As String
+        Return path.Replace("/", "\").Replace("\"c, IO.Path.DirectorySeparatorChar)
+    End Function
+
+    ''' <summary>
+    ''' Where shlwapi's UrlEscape is not to be had: escapes as it does with no flags, that is every
+    ''' character outside the printable ASCII range and " &lt; &gt; { } | \ ^ `, as UTF-8 bytes,
+    ''' up to the first "#" or "?", after which the text is left as it is. "%" is not escaped.
+    ''' </summary>
+    Private Function EscapeUrlPath(ByVal url As String) As String
+        Dim sb As New StringBuilder
+        For Each c As Char In url
+            If sb.ToString().IndexOfAny("#?".ToCharArray()) >= 0 _
+             OrElse (c > " "c AndAlso c < ChrW(127) AndAlso """<>{}|\^`".IndexOf(c) < 0) Then
+                sb.Append(c)
+            Else
+                For Each b As Byte In Encoding.UTF8.GetBytes(c.ToString())
+                    sb.Append("%" & b.ToString("X2"))
+                Next
+            End If
+        Next
+        Return sb.ToString()
     End Function
 
 
