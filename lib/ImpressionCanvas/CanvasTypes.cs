@@ -1,0 +1,75 @@
+using System;
+using System.Drawing;
+using Impression.Persistence;
+
+namespace ImpressionCanvas
+{
+    /// <summary>Kinds of canvas element, as bits so a set of kinds (what an action may go on) fits in one int.</summary>
+    [Flags]
+    public enum CanvasElementTypes
+    {
+        None = 0,
+        Rectangle = 1 << 0,
+        Ellipse = 1 << 1,
+        Polygon = 1 << 2,
+        Line = 1 << 3,
+        Text = 1 << 4,
+        Graphic = 1 << 5,
+        Video = 1 << 6,
+        Html = 1 << 7
+    }
+
+    /// <summary>An element drawn on the canvas; Refresh draws it again from its data.</summary>
+    public interface ICanvasElement
+    {
+        void Refresh();
+    }
+
+    /// <summary>Something that holds canvas elements.</summary>
+    public interface ICanvasContainer
+    {
+    }
+
+    /// <summary>One element's dimensions before and after a change (for undoing moves of several elements).</summary>
+    public class CanvasElementChange
+    {
+        public CanvasElementChange(string elementId, Rectangle originalDimensions, Rectangle changedDimensions)
+        {
+            ElementId = elementId;
+            OriginalDimensions = originalDimensions;
+            ChangedDimensions = changedDimensions;
+        }
+
+        public string ElementId { get; }
+        public Rectangle OriginalDimensions { get; }
+        public Rectangle ChangedDimensions { get; }
+    }
+
+    /// <summary>What a canvas uses where the project sets nothing.</summary>
+    public static class CanvasDefaults
+    {
+        public const int BackgroundWidth = 1024;
+        public const int BackgroundHeight = 768;
+        public const int ShapeStroke = 2;
+        public const int LineStroke = 2;
+        public static readonly Color BackgroundColor = Color.White;
+        public static readonly Color ShapeStrokeColor = Color.Black;
+        public static readonly Color ShapeFillColor = Color.Transparent;
+        public static readonly Color LineColor = Color.Black;
+        public static readonly Color ActiveColor = Color.FromArgb(255, 0x3C, 0xA6, 0xC4);
+
+        /// <summary>A new font each time, so a caller's change does not alter the default.</summary>
+        public static FontData FontStyle => new FontData("Arial", 16);
+    }
+
+    public static class ColorExtensions
+    {
+        /// <summary>"#RRGGBB" for an opaque colour, "#AARRGGBB" otherwise.</summary>
+        public static string ToHexaString(this Color color)
+        {
+            return color.A == 255
+                ? string.Format("#{0:X2}{1:X2}{2:X2}", color.R, color.G, color.B)
+                : string.Format("#{0:X2}{1:X2}{2:X2}{3:X2}", color.A, color.R, color.G, color.B);
+        }
+    }
+}
