@@ -24,6 +24,8 @@ Public Class frmMain
     End Property
 
     Private Sub frmMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        ' Started by the connect app, the database is the one it names and cannot be changed here.
+        If Impression.DB.ConnectInterface.UseConnectSettings Then dbm.SetConnectAppMode()
         ' Loaded once the database manager has laid itself out (its Load comes after the form's).
         dbm.LoadDatabase()
     End Sub
