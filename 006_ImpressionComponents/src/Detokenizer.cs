@@ -4,7 +4,6 @@ using Microsoft.VisualBasic.ApplicationServices;
 using System;
 using System.Data;
 using System.IO;
-using System.Runtime.Remoting.Channels;
 using System.Text;
 
 using System.Windows.Forms;
@@ -461,7 +460,7 @@ namespace Impression.Components
         protected void InitializeCoreTokens(string projectRoot, DB.ContentDatabase contentDB, CourseDescription course)
         {
             // This is the directory of the running application.
-            Tokens.SetString("%APP_PATH%", new ApplicationBase().Info.DirectoryPath, EncodingTypes.Expanded);
+            Tokens.SetString("%APP_PATH%", Path.GetDirectoryName(AppContext.BaseDirectory), EncodingTypes.Expanded);
             // Database types other than these two leave %MDB_PATH% and %DATABASE_CATALOG% unset.
             if (contentDB is DB.MDBContentDatabase)
             {

@@ -70,11 +70,7 @@ namespace Impression.Components
 
             // The notice is shown, but the search then goes on over the raw data just the same.
             if (optimize)
-                System.Windows.Forms.MessageBox.Show(
-                    "Optimization (use raw data = false) is not supported at this time.",
-                    "Find",
-                    System.Windows.Forms.MessageBoxButtons.OK,
-                    System.Windows.Forms.MessageBoxIcon.Exclamation);
+                ShowOptimizationNotice();
 
             // Only storyboards that the merged map resolves from lesson.Storyboards are searched.
             Storyboard[] sbErries = searchMap.ToArray(lesson.Storyboards);
@@ -89,6 +85,19 @@ namespace Impression.Components
             }          
 
             return new FindResults(sbMatchList);
+        }
+
+        /// <summary>
+        /// Kept out of FindTextMatches so that the search itself loads no Windows Forms and also
+        /// runs where Windows Forms is not to be had.
+        /// </summary>
+        protected void ShowOptimizationNotice()
+        {
+            System.Windows.Forms.MessageBox.Show(
+                "Optimization (use raw data = false) is not supported at this time.",
+                "Find",
+                System.Windows.Forms.MessageBoxButtons.OK,
+                System.Windows.Forms.MessageBoxIcon.Exclamation);
         }
 
         /// <summary>
