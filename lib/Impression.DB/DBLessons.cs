@@ -86,15 +86,23 @@ namespace Impression.DB
         }
 
         /// <summary>The lesson, or null when the database has none of that id. A lesson that was
-        /// added to the course but never saved comes back empty, with its default map.</summary>
+        /// added to the course but never saved comes back empty, with its default map. Its
+        /// properties are those last saved (SaveProperties may have changed them after the data).</summary>
         public Lesson GetLesson(string lessonID)
         {
-            var rows = _db.Read(c => Sql.Rows(c, null, "SELECT lesson_id, title, identifier, lesson_type, classification, data FROM lessons WHERE lesson_id = @id", "@id", lessonID ?? ""));
+            var rows = _db.Read(c => Sql.Rows(c, null, "SELECT lesson_id, title, identifier, lesson_type, classification, properties, data FROM lessons WHERE lesson_id = @id", "@id", lessonID ?? ""));
             if (rows.Count == 0) return null;
             string data = Sql.Text(rows[0], "data");
-            if (!string.IsNullOrWhiteSpace(data)) return Lesson.FromXml(data);
-            var ld = Description(rows[0]);
-            return new Lesson(ld.Title, ld.Identifier, ld.LessonID, Guid.NewGuid().ToString(), true) { Classification = ld.Classification };
+            Lesson lesson;
+            if (!string.IsNullOrWhiteSpace(data)) lesson = Lesson.FromXml(data);
+            else
+            {
+                var ld = Description(rows[0]);
+                lesson = new Lesson(ld.Title, ld.Identifier, ld.LessonID, Guid.NewGuid().ToString(), true) { Classification = ld.Classification };
+            }
+            string properties = Sql.Text(rows[0], "properties");
+            if (!string.IsNullOrWhiteSpace(properties)) lesson.Properties = PersistedPropertiesCollection.FromXml(properties);
+            return lesson;
         }
 
         /// <summary>The lesson's properties as last saved (an empty collection when none were).</summary>

@@ -127,6 +127,22 @@ namespace Impression.DB.Tests
         }
 
         [Fact]
+        public void PropertiesSavedAfterTheDataShowInTheLesson()
+        {
+            var db = new MDBContentDatabase(Projects.NewMdbFile());
+            db.Validate(true);
+            Lesson lesson = Projects.AddCourse(db, out _);
+            PersistedPropertiesCollection props = db.Lessons.GetProperties(lesson.LessonID);
+            props.SetString("PackagedBy", "packager");
+
+            db.Lessons.SaveProperties(lesson.LessonID, props);
+
+            Assert.Equal("packager", db.Lessons.GetLesson(lesson.LessonID).Properties.GetString("PackagedBy", ""));
+            Assert.Equal("Hello", db.Lessons.GetLesson(lesson.LessonID).Storyboards.First().Properties.GetString("Text", ""));
+            Assert.Throws<KeyNotFoundException>(() => db.Lessons.SaveProperties("unknown", props));
+        }
+
+        [Fact]
         public void CourseSaveFromAStaleSnapshotIsRefusedAndDroppedItemsAreDeleted()
         {
             var db = new MDBContentDatabase(Projects.NewMdbFile());
