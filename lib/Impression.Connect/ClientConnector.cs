@@ -184,7 +184,7 @@ namespace Impression.Connect
         {
             using (var web = new WebClient { Encoding = Encoding.UTF8, Proxy = null })
             {
-                var url = "http://127.0.0.1:" + Port + "/connect/" + call;
+                var url = "http://localhost:" + Port + "/connect/" + call;
                 try { return body == null ? web.DownloadString(url) : web.UploadString(url, body); }
                 catch (WebException ex) when ((ex.Response as HttpWebResponse)?.StatusCode == HttpStatusCode.NotFound) { return null; }
             }

@@ -58,7 +58,7 @@ namespace Impression.DB
                 if (args == null || args.Length < 3 || !int.TryParse(args[1], out var port)) return;
                 using (var web = new WebClient { Encoding = Encoding.UTF8, Proxy = null })
                 {
-                    try { _settings = PersistedPropertiesCollection.FromXml(web.DownloadString("http://127.0.0.1:" + port + "/connect/settings?app=" + Uri.EscapeDataString(args[2]))); }
+                    try { _settings = PersistedPropertiesCollection.FromXml(web.DownloadString("http://localhost:" + port + "/connect/settings?app=" + Uri.EscapeDataString(args[2]))); }
                     catch (WebException) { }
                 }
             }

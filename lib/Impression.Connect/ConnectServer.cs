@@ -76,7 +76,14 @@ namespace Impression.Connect
                 var listener = new HttpListener();
                 listener.Prefixes.Add("http://localhost:" + port + "/");
                 listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
-                listener.Start();
+                try { listener.Start(); }
+                catch (HttpListenerException)
+                {
+                    // Windows lets a user without a URL reservation listen on localhost only.
+                    listener = new HttpListener();
+                    listener.Prefixes.Add("http://localhost:" + port + "/");
+                    listener.Start();
+                }
                 Port = port;
                 _listener = listener;
                 new Thread(() => Listen(listener)) { IsBackground = true, Name = "Connect server" }.Start();
