@@ -155,7 +155,8 @@ namespace Impression.Persistence
         public static Lesson FromXml(string xml)
         {
             if (string.IsNullOrWhiteSpace(xml)) return null;
-            var doc = new XmlDocument();
+            // Whitespace is kept so that text values come back exactly.
+            var doc = new XmlDocument { PreserveWhitespace = true };
             doc.LoadXml(xml);
             XmlElement e = doc.DocumentElement;
             if (e.LocalName != "lesson") e = e.SelectSingleNode(".//lesson") as XmlElement;

@@ -450,7 +450,8 @@ namespace Impression.Persistence
         public static PersistedPropertiesCollection FromXml(string xml)
         {
             if (string.IsNullOrWhiteSpace(xml)) return null;
-            var doc = new XmlDocument();
+            // Whitespace is kept so that text values come back exactly.
+            var doc = new XmlDocument { PreserveWhitespace = true };
             doc.LoadXml(xml);
             return FromXml(doc.DocumentElement);
         }
@@ -589,7 +590,8 @@ namespace Impression.Persistence
     {
         internal static string Write(XmlNode node, bool formatted)
         {
-            var settings = new XmlWriterSettings { OmitXmlDeclaration = true, Indent = formatted, ConformanceLevel = ConformanceLevel.Fragment };
+            // Entitized new lines keep a value's \r when it is read back.
+            var settings = new XmlWriterSettings { OmitXmlDeclaration = true, Indent = formatted, ConformanceLevel = ConformanceLevel.Fragment, NewLineHandling = NewLineHandling.Entitize };
             var sb = new StringBuilder();
             using (var w = XmlWriter.Create(new StringWriter(sb, CultureInfo.InvariantCulture), settings))
             {

@@ -114,7 +114,8 @@ namespace Impression.Persistence
         public static Storyboard FromXml(string xml)
         {
             if (string.IsNullOrWhiteSpace(xml)) return null;
-            var doc = new XmlDocument();
+            // Whitespace is kept so that text values come back exactly.
+            var doc = new XmlDocument { PreserveWhitespace = true };
             doc.LoadXml(xml);
             XmlElement e = doc.DocumentElement;
             if (e.LocalName != "storyboard") e = e.SelectSingleNode(".//storyboard") as XmlElement;

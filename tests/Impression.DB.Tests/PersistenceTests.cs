@@ -92,7 +92,8 @@ namespace Impression.DB.Tests
 
             Lesson back = Lesson.FromXml(root.ToString());
             Assert.Equal(menu.Properties.ToXmlString(), back.Storyboards[menu.SBID].Properties.ToXmlString());
-            Assert.Equal("Menu", Storyboard.FromXml(menu.ToXmlString(formatted: true)).Title);
+            menu.Properties.SetString("Gap", "  \r\n  ");
+            Assert.Equal("  \r\n  ", Storyboard.FromXml(menu.ToXmlString(formatted: true)).Properties.GetString("Gap", ""));
         }
 
         [Fact]
