@@ -1,4 +1,4 @@
-Imports System.Xml
+Imports Impression.DB
 Imports Impression.Persistence
 Imports ImpressionPackager
 
@@ -105,6 +105,25 @@ Public Class PackagingProfileTests
 
         Assert.Equal("/out/imported", scorm.PackageRootPath)
         Assert.Equal("", scorm.ZipFilename)
+    End Sub
+
+    <Fact>
+    Public Sub SavingToTheProjectDatabaseKeepsTheProfilesAndStampsTheChange()
+        Dim file = Path.GetTempFileName()
+        Try
+            Dim db As New MDBContentDatabase(file, "tester", "machine")
+            Assert.True(db.Validate(True))
+            Dim profiles As New PackagingProfilesCollection(db)
+            profiles.Add(profiles.Item("").Clone("SCORM"))
+
+            profiles.Save(db)
+
+            Dim reopened As New MDBContentDatabase(file)
+            Assert.Equal({"(default)", "SCORM"}, New PackagingProfilesCollection(reopened).ToArray().Select(Function(p) p.Name).ToArray())
+            Assert.StartsWith("by tester on ", reopened.Course.GetProjectProperties().GetPPC("General", Nothing).GetString("LastModified", ""))
+        Finally
+            IO.File.Delete(file)
+        End Try
     End Sub
 
     <Fact>
