@@ -109,14 +109,15 @@ namespace Impression.DB
 
         public bool HasSessionLock(string lessonID, LessonLockTypes lockType) { return GetSessionLock(lessonID, lockType) != null; }
 
-        /// <summary>Locks a lesson for this session; with replaceExisting the session's other
-        /// locks on it go first, else a lock of the same kind already held is kept as it is.</summary>
+        /// <summary>Locks a lesson for this session. A lock of the same kind the session already
+        /// holds is replaced (taken anew) with replaceExisting, else kept as it is.</summary>
         public void AddSessionLock(string lessonID, LessonLockTypes lockType, bool replaceExisting)
         {
             _db.InTransaction((c, t) =>
             {
                 if (replaceExisting)
-                    Sql.Execute(c, t, "DELETE FROM locks WHERE lesson_id = @id AND session_id = @session", "@id", lessonID, "@session", _db.SessionID);
+                    Sql.Execute(c, t, "DELETE FROM locks WHERE lesson_id = @id AND session_id = @session AND lock_type = @type",
+                        "@id", lessonID, "@session", _db.SessionID, "@type", (int)lockType);
                 else if (Convert.ToInt32(Sql.Scalar(c, t, "SELECT COUNT(*) FROM locks WHERE lesson_id = @id AND session_id = @session AND lock_type = @type",
                         "@id", lessonID, "@session", _db.SessionID, "@type", (int)lockType)) > 0)
                     return;
