@@ -25,8 +25,22 @@ namespace Impression.Editors.DataEditors
     {
         string Caption { get; }
 
+        /// <summary>The name of the sequence the items belong to.</summary>
+        string PropertyName { get; }
+
         /// <summary>Shows one item again after its data changed elsewhere.</summary>
         void UpdateItem(ChildElement item);
+    }
+
+    /// <summary>A property value that points at another child element of the storyboard, by its id.</summary>
+    public class ChildElementData
+    {
+        public ChildElementData(string targetID)
+        {
+            TargetID = targetID;
+        }
+
+        public string TargetID { get; set; }
     }
 
     /// <summary>A sequencer that plays its items against a media file.</summary>

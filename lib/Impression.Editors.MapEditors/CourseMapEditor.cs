@@ -82,8 +82,11 @@ namespace Impression.Editors.MapEditors
         public void LoadMap(CourseMap map, LessonDescriptionCollection descriptions)
         {
             string selected = SelectedItem;
+            var ticked = new HashSet<string>(_map.Items.Where(n => n.Checked).Select(n => n.ID), StringComparer.OrdinalIgnoreCase);
             Descriptions = descriptions ?? new LessonDescriptionCollection();
             _map = MapTree.FromMap(map);
+            // Items still in the map keep their ticks.
+            foreach (var n in _map.Items) n.Checked = ticked.Contains(n.ID);
             Rebuild();
             SelectedItem = selected;
         }
@@ -105,6 +108,7 @@ namespace Impression.Editors.MapEditors
             _map.Move(SelectedMapNode, moveType);
             Rebuild();
             MapChanged?.Invoke(this, new MapChangedEventArgs(ChangeTypes.Move, "Move " + moveType));
+            SelectionChanged?.Invoke(this, EventArgs.Empty);
             return true;
         }
 
@@ -157,8 +161,11 @@ namespace Impression.Editors.MapEditors
         {
             if (_rebuilding || !(e.Node.Tag is MapTreeNode node)) return;
             node.Checked = e.Node.Checked;
-            if (e.Action != TreeViewAction.Unknown)
-                CheckedMapCountChanged?.Invoke(this, new CheckedCourseMapCountChangedEventArgs(_map.CheckedCount));
+            if (e.Action == TreeViewAction.Unknown) return;
+            // A tick by the user goes to the item's descendants too.
+            _map.Check(node, e.Node.Checked, true);
+            Rebuild();
+            CheckedMapCountChanged?.Invoke(this, new CheckedCourseMapCountChangedEventArgs(_map.CheckedCount));
         }
 
         private void OnTreeNodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
@@ -170,7 +177,7 @@ namespace Impression.Editors.MapEditors
         private string Label(MapTreeNode node)
         {
             var description = Describe(node.ID);
-            return MapLabels.Text(node.ID, description?.Title, description?.Identifier, _labelStyle);
+            return description == null ? node.ID : MapLabels.Text(description.Title, description.Identifier, _labelStyle);
         }
 
         private LessonDescription Describe(string lessonID)

@@ -85,7 +85,7 @@ namespace Impression.Editors.MapEditors
             if (e.Node.Tag is MapTree map)
                 map.Check(map.Root, e.Node.Checked, true);
             else if (e.Node.Tag is MapTreeNode node)
-                node.Checked = e.Node.Checked;
+                _maps.First(m => m.Items.Contains(node)).Check(node, e.Node.Checked, true);
             Rebuild();
             RaiseCount();
         }
@@ -117,7 +117,7 @@ namespace Impression.Editors.MapEditors
             foreach (var child in mapNode.Children)
             {
                 var sb = _storyboards.Contains(child.ID) ? _storyboards[child.ID] : null;
-                var node = new TreeNode(MapLabels.Text(child.ID, sb?.Title, sb?.Identifier, LabelStyle)) { Name = child.ID, Tag = child, Checked = child.Checked };
+                var node = new TreeNode(sb == null ? child.ID : MapLabels.Text(sb.Title, sb.Identifier, LabelStyle)) { Name = child.ID, Tag = child, Checked = child.Checked };
                 AddNodes(node, child);
                 parent.Nodes.Add(node);
             }

@@ -2,11 +2,11 @@ namespace Impression.Editors.MapEditors
 {
     internal static class MapLabels
     {
-        /// <summary>The node text for a title and identifier in a label style; the id stands in for a missing text.</summary>
-        internal static string Text(string id, string title, string identifier, LabelStyles style)
+        /// <summary>The node text for a title and identifier in a label style; "[untitled]" stands in for a missing text.</summary>
+        internal static string Text(string title, string identifier, LabelStyles style)
         {
-            title = string.IsNullOrEmpty(title) ? id : title;
-            identifier = string.IsNullOrEmpty(identifier) ? id : identifier;
+            title = string.IsNullOrEmpty(title) ? "[untitled]" : title;
+            identifier = string.IsNullOrEmpty(identifier) ? "[untitled]" : identifier;
             switch (style)
             {
                 case LabelStyles.Identifier: return identifier;

@@ -4,21 +4,6 @@ using Impression.Persistence;
 
 namespace ImpressionCanvas
 {
-    /// <summary>Kinds of canvas element, as bits so a set of kinds (what an action may go on) fits in one int.</summary>
-    [Flags]
-    public enum CanvasElementTypes
-    {
-        None = 0,
-        Rectangle = 1 << 0,
-        Ellipse = 1 << 1,
-        Polygon = 1 << 2,
-        Line = 1 << 3,
-        Text = 1 << 4,
-        Graphic = 1 << 5,
-        Video = 1 << 6,
-        Html = 1 << 7
-    }
-
     /// <summary>An element drawn on the canvas; Refresh draws it again from its data.</summary>
     public interface ICanvasElement
     {
