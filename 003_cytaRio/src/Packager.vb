@@ -1278,7 +1278,7 @@ Public Class Packager
 
             ' Add reference to other files list
             Dim fullPath As String = modGeneric.WebifyPath(
-                modGeneric.CombinePaths(helper.OtherFilesRelativePath, "glossary/glossary.json"))
+                modGeneric.DenormalizePath(modGeneric.CombinePaths(helper.OtherFilesRelativePath, "glossary/glossary.json")))
             ' The href value is XML-escaped (&, <, >, quotes, apostrophes) because it is placed
             ' inside a manifest attribute.
             Dim hrefText As String = "href=""" & System.Security.SecurityElement.Escape(fullPath) & """"

@@ -54,9 +54,21 @@ Public Class PackagerTests
 
     <Fact>
     Public Sub PackageCourse_PackagesEachLessonIntoItsOwnRootAndZip()
-        Assert.True(packager.PackageCourse(project.Course(), project.Db, PackageOptions.Default), log.GetLog())
+        Dim course As CourseDescription = project.Course(
+            Sub(export)
+                export.SetBoolean("CreateLessonJs", True)
+                export.SetString("GlossarySource", "%PROJECT_ROOT%\terms.json")
+                export.SetString("MetadataTemplate", "<metadata><title>%LESSON_TITLE%</title>%METADATA_KEYWORDS%</metadata>")
+            End Sub)
+
+        Assert.True(packager.PackageCourse(course, project.Db, PackageOptions.Default), log.GetLog())
 
         Assert.True(File.Exists(project.OutPath("L1", "data", "L1", "lesson.xml")))
+        Assert.StartsWith("var lessonData = {", File.ReadAllText(project.OutPath("L1", "lesson.js")))
+        Assert.True(File.Exists(project.OutPath("L1", "shell", "glossary", "glossary.json")))
+        Assert.Contains("href=""shell/glossary/glossary.json""", File.ReadAllText(project.OutPath("L1", "imsmanifest.xml")))
+        Assert.Contains("<title>Lesson Two</title><keyword><string>L2</string></keyword><keyword><string>packaged</string></keyword>",
+                        File.ReadAllText(project.OutPath("L2", "course_metadata.xml")).Replace(vbTab, "").Replace(vbCrLf, "").Replace(vbLf, ""))
         Assert.Equal(New Byte() {4, 5}, File.ReadAllBytes(project.OutPath("L2", "media", "images", "pic2.png")))
         Assert.Contains("<item title=""Lesson Two"" />", File.ReadAllText(project.OutPath("L2", "imsmanifest.xml")))
         Assert.Contains("data/L2/lesson.xml", TestProject.ZipEntries(project.OutPath("L2.zip")))

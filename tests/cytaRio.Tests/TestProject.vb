@@ -31,6 +31,7 @@ Public Class TestProject
         File.WriteAllText(Path.Combine(Folder, "shell", "css", "site.css"), "body{}")
         Directory.CreateDirectory(Path.Combine(Folder, "extra"))
         File.WriteAllText(Path.Combine(Folder, "extra", "readme.txt"), "read me")
+        File.WriteAllText(Path.Combine(Folder, "terms.json"), "{}")
 
         Dim filename As String = Path.Combine(Folder, "project.mdb")
         File.WriteAllBytes(filename, New Byte() {})
@@ -77,6 +78,7 @@ Public Class TestProject
         course.LessonDescriptions.Add(ld)
         course.Map.Append(ld.LessonID)
         Dim lesson As New Lesson(title, identifier, ld.LessonID, Guid.NewGuid().ToString(), True)
+        lesson.Properties.SetString("Meta_Keywords", identifier & ";packaged")
         For i As Integer = 0 To media.Length - 1
             Dim sb As New Storyboard With {.Title = "Page " & i, .SBType = "Text", .Identifier = identifier & "-" & i}
             sb.Properties.SetAsset("Graphic", New AssetData(media(i), "picture", "", Nothing))
