@@ -174,11 +174,6 @@ namespace Impression.Editors.MapEditors
                 e.Node.Checked = !e.Node.Checked;
         }
 
-        private string Label(MapTreeNode node)
-        {
-            var description = Describe(node.ID);
-            return description == null ? node.ID : MapLabels.Text(description.Title, description.Identifier, _labelStyle);
-        }
 
         private LessonDescription Describe(string lessonID)
         {
@@ -226,7 +221,8 @@ namespace Impression.Editors.MapEditors
             {
                 var description = Describe(child.ID);
                 string kind = description != null && description.LessonType == LessonTypes.Group ? "group" : "lesson";
-                var node = new TreeNode(Label(child)) { Name = child.ID, Tag = child, ImageKey = kind, SelectedImageKey = kind, Checked = child.Checked };
+                string label = description == null ? child.ID : MapLabels.Text(description.Title, description.Identifier, _labelStyle);
+                var node = new TreeNode(label) { Name = child.ID, Tag = child, ImageKey = kind, SelectedImageKey = kind, Checked = child.Checked };
                 AddNodes(node, child);
                 parent.Nodes.Add(node);
             }
