@@ -73,9 +73,9 @@ namespace Impression.Editors.DataEditors.UserControls
             _list.SelectedItem = _list.Items.Cast<ListBoxItem>().FirstOrDefault(i => ((ChildElement)i.Tag).ID == item?.ID);
         }
 
-        protected void RaiseFocus(string contentType)
+        protected void RaiseFocus(string propertyName, string contentType)
         {
-            PropertyFocusChanged?.Invoke(this, new PropertyFocusChangedEventArgs(PropertyName, Storyboard?.Properties, null, contentType));
+            PropertyFocusChanged?.Invoke(this, new PropertyFocusChangedEventArgs(propertyName, Storyboard?.Properties, null, contentType));
         }
 
         protected void RaiseDataChanged(string propertyName, object newData, object oldData, DataChangeTypes changeType, PersistedPropertiesCollection modified)
@@ -165,7 +165,7 @@ namespace Impression.Editors.DataEditors.UserControls
             if (string.IsNullOrEmpty(_fileProperty)) _fileProperty = defaultFileProperty;
             Header.Children.Add(_file);
             _file.LostFocus += (s, e) => StoreFile();
-            _file.GotKeyboardFocus += (s, e) => RaiseFocus(contentType);
+            _file.GotKeyboardFocus += (s, e) => RaiseFocus(_fileProperty, contentType);
             _file.Text = Source.Filename ?? "";
         }
 
