@@ -193,7 +193,7 @@ namespace Impression.Editors.MapEditors
         private void Rebuild()
         {
             var expanded = new HashSet<string>(AllNodes(_tree.Nodes).Where(n => n.IsExpanded).Select(n => n.Name), StringComparer.OrdinalIgnoreCase);
-            bool first = _tree.Nodes.Count == 0;
+            var known = new HashSet<string>(AllNodes(_tree.Nodes).Select(n => n.Name), StringComparer.OrdinalIgnoreCase);
             string selected = SelectedItem;
             _rebuilding = true;
             _tree.BeginUpdate();
@@ -205,7 +205,8 @@ namespace Impression.Editors.MapEditors
                 _tree.Nodes.Add(root);
                 root.Expand();
                 foreach (var n in AllNodes(root.Nodes))
-                    if (first || expanded.Contains(n.Name)) n.Expand();
+                    // Items new to the tree open; the others keep how the user left them.
+                    if (!known.Contains(n.Name) || expanded.Contains(n.Name)) n.Expand();
                 _tree.SelectedNode = FindNode(_tree.Nodes, selected);
             }
             finally
