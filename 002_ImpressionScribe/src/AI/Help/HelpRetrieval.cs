@@ -14,7 +14,7 @@ using System.Windows.Controls;
 
 namespace ImpressionScribe.AI.Help {
     sealed class HelpReference { public string Id, Title, Text; public double Score; public bool Complete; }
-    static class HelpRetrieval {
+    static partial class HelpRetrieval {
         /// <summary>
         /// Words are lowercased, split on runs of ASCII letters and digits, stripped of stop words,
         /// and then given a crude singular form. For example, "lessons" becomes "lesson", while

@@ -5,7 +5,6 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using System.Windows;
 using Newtonsoft.Json.Linq;
-using ImpressionScribe.Pages;
 
 namespace ImpressionScribe.AI.Help
 {

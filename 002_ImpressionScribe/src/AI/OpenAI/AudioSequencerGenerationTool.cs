@@ -6,11 +6,8 @@ using System.Text.Json;
 using System.Threading;
 using System.Threading.Tasks;
 using Impression.Components;
-using Impression.Controls.Base;
-using Impression.Controls.Script;
 using Impression.Database;
 using Impression.Database.SQLite;
-using Impression.Helpers;
 using Impression.Persistence;
 
 namespace ImpressionScribe.AI.OpenAI

@@ -2,6 +2,7 @@ using OpenAI.Chat;
 using System;
 using System.Collections.Generic;
 using System.ClientModel;
+using System.Threading.Tasks;
 using System.Text;
 using System.Threading;
 

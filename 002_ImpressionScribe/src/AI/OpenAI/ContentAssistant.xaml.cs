@@ -1686,7 +1686,7 @@ namespace ImpressionScribe.AI.OpenAI
                         op.Token);
 
                     ProcessingStatus = "Generating image(s)…";
-                    var imageTask = ImageReferenceGrounding.GenerateAsync(_imageService, prompt, grounding, imageCount, options, outputOptions: outputOptions, cancellationToken: op.Token);
+                    var imageTask = ImageReferenceGrounding.GenerateAsync(_imageService, prompt, grounding, imageCount, options, null, outputOptions, op.Token);
 
                     // Both tasks are awaited together, so .Result below cannot block; cancellation
                     // still ends the wait at once.

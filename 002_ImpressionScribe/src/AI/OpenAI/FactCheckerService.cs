@@ -387,7 +387,7 @@ namespace ImpressionScribe.AI.OpenAI
             foreach (ReferenceImage image in images)
             {
                 parts.Add(ResponseContentPart.CreateInputTextPart("Reference image " + image.Id + ": " + image.FileName));
-                parts.Add(ResponseContentPart.CreateInputImagePart(BinaryData.FromBytes(image.Bytes), image.MediaType, ResponseImageDetailLevel.High));
+                parts.Add(ResponseContentPart.CreateInputImagePart(BinaryData.FromBytes(image.Bytes, image.MediaType), ResponseImageDetailLevel.High));
             }
             var input = new List<ResponseItem> { ResponseItem.CreateUserMessageItem(parts) };
 

@@ -3,17 +3,14 @@ using ImpressionCanvas;
 using Impression.Components;
 using Impression.Connect;
 using Impression.DB;
-using Impression.Editors.CalulatorEditors;
 using Impression.Editors.DataEditors;
 using Impression.Editors.MapEditors;
-using Impression.Editors.MapEditors.ForceMapEditor;
 using Impression.Persistence;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json.Schema;
 using OpenAI.Chat;
 using Microsoft.Web.WebView2.Core;
-using ControlzEx.Standard;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -35,6 +32,7 @@ using System.Windows.Media.Imaging;
 using System.Xml;
 using System.Xml.Linq;
 using Xceed.Wpf.Toolkit;
+using Grid = System.Windows.Controls.Grid;
 
 namespace ImpressionScribe.AI.OpenAI
 {
@@ -619,9 +617,9 @@ namespace ImpressionScribe.AI.OpenAI
                             "Generate a base lesson only. Keep storyboard objects empty/minimal." +
                             "Every map item must have a matching storyboard." +
                             "Keep property objects in the form { \"type\": \"...\", \"value\": ... }.",
-                            maxAttempts: 3,
-                            progressLog: progressLog,
-                            ct: op.Token);
+                            maxRepairAttempts: 3,
+                            progress: progressLog,
+                            token: op.Token);
 
                     // Drop the result if the lesson editor changed or the lane was superseded while the request was out
                     string currentStamp = StateData.Lesson?.GetHashCode().ToString() ?? "no-lesson";
@@ -726,15 +724,15 @@ namespace ImpressionScribe.AI.OpenAI
 							SelectedReasoningOption,
 							GenerationMode,
 							addToLessonRequest,
-							promptModifier:
+							invalidResponseHintFromAssistant:
 								"Return ONLY the corrected lesson JSON (no markdown, no commentary)."
 								+ "Output MUST be valid JSON with double quotes and no trailing commas."
 								+ "Preserve existing IDs (lessonid, documentid, sbid) and map structure unless the schema requires changes."
 								+ "Do not create duplicate empty storyboards."
 								+ "Keep property objects in the form { \"type\": \"...\", \"value\": ... }.",
-							progressLog: progressLog,
-							progressStatus: progressStatus,
-							ct: op.Token);
+							logProgress: progressLog,
+							busyProgress: progressStatus,
+							token: op.Token);
 
                     // Drop the result if the lesson editor changed or the lane was superseded while the request was out
                     string currentStamp = StateData.Lesson?.GetHashCode().ToString() ?? "no-lesson";
@@ -803,7 +801,7 @@ namespace ImpressionScribe.AI.OpenAI
 				// storyboards go after the selection.
 				bool canNest = selected.Category == StoryboardCategories.Section
 					|| selected.Category == StoryboardCategories.List
-					|| ChildStoryboardRules.GetRequirement(selected.SBType, layoutSummary, selected.Category.ToString()) != RequirementLevels.None;
+					|| ChildStoryboardRules.GetRequirement(selected.SBType, layoutSummary, selected.Category.ToString()) != ChildRequirement.None;
 				return new AddToLessonRequest
 				{
 					Placement = canNest ? AddToLessonPlacement.AsChildrenOfSelected : AddToLessonPlacement.AfterSelected,
@@ -1090,7 +1088,7 @@ namespace ImpressionScribe.AI.OpenAI
 			var editor = new JsonValidationEditorWindow(
 				title: "Fix Lesson Json",
 				initialJson: json,
-				validateFunc: ValidateLessonForEditor);
+				validator: ValidateLessonForEditor);
 
 			editor.Owner = Window.GetWindow(this);
 

@@ -72,12 +72,12 @@ namespace ImpressionScribe.AI.OpenAI
             get
             {
                 if(GraphicsMode == LessonGraphicsMode.Scratch)
-                    return GeneratedImageQuality.Low;
+                    return GeneratedImageQuality.LowQuality;
                 return GraphicsQualityLabel.ToLowerInvariant() switch
                 {
                     "high" => GeneratedImageQuality.High,
-                    "medium" => GeneratedImageQuality.Medium,
-                    _ => GeneratedImageQuality.Low
+                    "medium" => GeneratedImageQuality.MediumQuality,
+                    _ => GeneratedImageQuality.LowQuality
                 };
             }
         }

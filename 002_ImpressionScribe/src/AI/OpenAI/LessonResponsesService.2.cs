@@ -108,7 +108,7 @@ namespace ImpressionScribe.AI.OpenAI
                 _references =
                     await StartReferencesAsync(
                         userInput,
-                        addToLessonRequest: false,
+                        consultOnly: false,
                         token: token);
 
                 result.References = _references?.Report;
@@ -620,7 +620,7 @@ namespace ImpressionScribe.AI.OpenAI
             _modelCallsThisRun++;
             requestObj = await RunToolLoopAsync(
                 client, requestObj, chosenModelOrDeployment, reasoningOption,
-                requestTools, instructions, token, maxModelCalls: 100);
+                requestTools, instructions, token, maxToolRounds: 100);
 
             if (!_toolUpdatedAnyStoryboard &&
                 _trace != null &&
@@ -899,7 +899,7 @@ namespace ImpressionScribe.AI.OpenAI
                 requestTools,
                 instructions,
                 token,
-                maxModelCalls: 100);
+                maxToolRounds: 100);
 
             _previousResponseId = requestObj?.Id;
 

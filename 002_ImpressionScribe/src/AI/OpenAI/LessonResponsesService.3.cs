@@ -904,7 +904,7 @@ private async Task<OpenAIResponse> RunToolLoopAsync(
                 content.Add(ResponseContentPart.CreateInputTextPart(
                     $"Canvas stage with background: {image.FileName}"));
                 content.Add(ResponseContentPart.CreateInputImagePart(
-                    BinaryData.FromBytes(image.StagePng), "image/png", ResponseImageDetailLevel.High));
+                    BinaryData.FromBytes(image.StagePng, "image/png"), ResponseImageDetailLevel.High));
             }
 
             AiDiagnosticsLog.Current?.Event("images_attached", new Dictionary<string, object>

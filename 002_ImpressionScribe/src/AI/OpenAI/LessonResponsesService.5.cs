@@ -14,13 +14,9 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json.Schema;
 using Impression.Persistence;
-using ImpressionScribe.Controls;
-using sbEdits = ImpressionScribe.Editors.StoryboardEditors;
 using ImpressionCanvas;
-using ImpressionCanvas.Controls;
-using Icons = ImpressionCanvas.Controls.FontAwesome5.FontAwesomeSolid;
 
-using OAIResponses = global::OpenAI.Responses.OpenAIResponse;
+using OAIResponses = global::OpenAI.Responses.ResponseResult;
 using OAIResponsesClient = global::OpenAI.Responses.ResponsesClient;
 
 using global::OpenAI.Responses;

@@ -1,5 +1,3 @@
-using ImpressionAppAuthoring.AI.OpenAI;
-using ImpressionScribe.AI.OpenAI.Tools;
 using Impression.Components;
 using Impression.Persistence;
 using Newtonsoft.Json;

@@ -8,13 +8,10 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
-using cc.Trinity;
 using global::OpenAI.Chat;
 using global::OpenAI.Responses;
-using ImpressionScribe.AI.Tools;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using static Impression.ConnectServer.ConnectService;
 using System.ClientModel;
 
 namespace ImpressionScribe.AI.OpenAI
@@ -54,6 +51,8 @@ namespace ImpressionScribe.AI.OpenAI
             LogOnly = 0,
             BusyOnly = 1,
             LogAndBusy = 2,
+            Log = LogOnly,
+            Busy = BusyOnly,
         }
 
         #region Diagnostics Helpers

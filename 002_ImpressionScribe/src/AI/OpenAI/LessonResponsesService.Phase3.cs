@@ -376,7 +376,7 @@ namespace ImpressionScribe.AI.OpenAI
     // can carry the previous state.
     var oldClone = lesson.Storyboards[sbid] != null ? (Storyboard)lesson.Storyboards[sbid].Clone() : null;
 
-    if (!Impression.Persistence.StateData.CanEditLesson)
+    if (!ImpressionScribe.StateData.CanEditLesson)
      throw new OperationCanceledException("The lesson is read-only.");
     // Adding a storyboard whose SBID is already present is relied on here to replace the existing
     // entry.

@@ -149,7 +149,7 @@ namespace ImpressionScribe.AI.OpenAI
 				this._audioSequencerTool = new AudioSequencerGenerationTool(_session);
 				this._canvasBackgroundTool = new CanvasBackgroundTool(_session);
 
-				(var tools, var audioTool) = this.BuildTools();
+				(var tools, var audioTool) = BuildTools();
 				this._baseTools = tools;
 				this._audioSequencerResponseTool = audioTool;
 
@@ -352,7 +352,7 @@ END Storyboard Generation Guidelines
 				EnsureRunId();
 
 				// Start reference sessions (keyword first, semantic when available).
-				_references = await StartReferencesAsync(userInput, force: true, token);
+				_references = await StartReferencesAsync(userInput, true, token);
 				result.References = _references?.Report;
 
 				report("Generating base lesson structure...", ReportTarget.LogAndBusy);
@@ -551,7 +551,7 @@ END Storyboard Generation Guidelines
 				sb.AppendLine("## User instructions:");
 				sb.AppendLine(userInput ?? string.Empty);
 
-				var input = BuildUserInput(sb.ToString());
+				var input = BuildUserInput(sb.ToString(), null);
 
 				string instructions = BuildInstructionsForBaseLesson();
 

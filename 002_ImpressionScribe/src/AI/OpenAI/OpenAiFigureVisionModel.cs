@@ -40,7 +40,7 @@ public sealed class OpenAiFigureVisionModel : IFigureVisionModel
         var content = new System.Collections.Generic.List<ResponseContentPart>
         {
             ResponseContentPart.CreateInputTextPart(text),
-            ResponseContentPart.CreateInputImagePart(System.BinaryData.FromBytes(png), "image/png", ResponseImageDetailLevel.High)
+            ResponseContentPart.CreateInputImagePart(System.BinaryData.FromBytes(png, "image/png"), ResponseImageDetailLevel.High)
         };
 
         var input = new System.Collections.Generic.List<ResponseItem>

@@ -46,7 +46,7 @@ namespace ImpressionScribe.AI.OpenAI
             var name = string.IsNullOrWhiteSpace(modelOrDeployment)
                 ? DefaultModelOrDeployment : modelOrDeployment.Trim();
 
-            return _client.GetOpenAIResponseClient(name);
+            return new OpenAIResponseClient(_client.GetResponsesClient(), name);
         }
 
         /// <summary>A client for services still on the Chat Completions API.</summary>

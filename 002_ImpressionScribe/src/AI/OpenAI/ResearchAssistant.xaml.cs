@@ -1,4 +1,3 @@
-using Impression.ConnectServer;
 using OpenAI;
 using OpenAI.Responses;
 using System;
@@ -579,7 +578,7 @@ namespace ImpressionScribe.AI.OpenAI
                     // covers entries created elsewhere, and unknown extensions become
                     // application/octet-stream.
                     string mime = string.IsNullOrWhiteSpace(file.MimeType) ? ImageMimeType(Path.GetExtension(file.LocalPath)) : file.MimeType;
-                    parts.Add(ResponseContentPart.CreateInputImagePart(BinaryData.FromBytes(File.ReadAllBytes(file.LocalPath)), mime, ResponseImageDetailLevel.High));
+                    parts.Add(ResponseContentPart.CreateInputImagePart(BinaryData.FromBytes(File.ReadAllBytes(file.LocalPath), mime), ResponseImageDetailLevel.High));
                 }
                 catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException)
                 {

@@ -8,7 +8,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
-using ImpressionScribe.AI.OpenAI.Services;
 using ImpressionScribe.Properties;
 using Impression.Components;
 using Impression.DB;

@@ -28,6 +28,7 @@ using System.Xml.Linq;
 using Impression.Components;
 using Impression.Editors.DataEditors;
 using Impression.Persistence;
+using Grid = System.Windows.Controls.Grid;
 
 namespace ImpressionScribe.AI.OpenAI
 {
@@ -1053,8 +1054,8 @@ namespace ImpressionScribe.AI.OpenAI
 
             var qualityOptions = new List<EnumOption<GeneratedImageQuality>>
             {
-                new() { Label = "Low", Value = GeneratedImageQuality.Low },
-                new() { Label = "Medium", Value = GeneratedImageQuality.Medium },
+                new() { Label = "Low", Value = GeneratedImageQuality.LowQuality },
+                new() { Label = "Medium", Value = GeneratedImageQuality.MediumQuality },
                 new() { Label = "High", Value = GeneratedImageQuality.High },
             };
 

@@ -844,7 +844,7 @@ Validation:
                     foreach (var image in _pendingCanvasImages)
                     {
                         imageParts.Add(ResponseContentPart.CreateInputTextPart("Canvas stage with background: " + image.FileName));
-                        imageParts.Add(ResponseContentPart.CreateInputImagePart(BinaryData.FromBytes(image.StagePng), "image/png", ResponseImageDetailLevel.High));
+                        imageParts.Add(ResponseContentPart.CreateInputImagePart(BinaryData.FromBytes(image.StagePng, "image/png"), ResponseImageDetailLevel.High));
                     }
                     AiDiagnosticsLog.Current?.Event("images_attached", new Dictionary<string, object> { ["images"] = _pendingCanvasImages.Select(image => image.FileName).ToList() });
                     _pendingCanvasImages.Clear();

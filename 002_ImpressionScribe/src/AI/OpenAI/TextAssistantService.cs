@@ -1,5 +1,4 @@
 using ICSharpCode.AvalonEdit.Utils;
-using Impression.Components.Editors;
 using Impression.Persistence;
 using OpenAI;
 using OpenAI.Responses;
