@@ -69,12 +69,11 @@ namespace Impression.Persistence
         Custom = 38
     }
 
-    /// <summary>Names the report generator aliases from this namespace.</summary>
-    public sealed class Grid { }
-
-    /// <summary>Names the report generator aliases from this namespace.</summary>
-    public sealed class List { }
-
-    /// <summary>Names the report generator aliases from this namespace.</summary>
-    public sealed class Size { }
 }
+
+// The report generator aliases Impression.Persistence.Grid, .List and .Size and uses none of them, while
+// Scribe takes Grid and Size from WPF beside "using Impression.Persistence;". As namespaces the names
+// serve the aliases without coming into scope with Impression.Persistence.
+namespace Impression.Persistence.Grid { internal static class NamespaceMarker { } }
+namespace Impression.Persistence.List { internal static class NamespaceMarker { } }
+namespace Impression.Persistence.Size { internal static class NamespaceMarker { } }
