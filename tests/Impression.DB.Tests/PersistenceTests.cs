@@ -137,5 +137,31 @@ namespace Impression.DB.Tests
             map.AppendChild("g", "l");
             Assert.Equal(("", "g", "l", ""), (map.ParentOf("g"), map.RelativeOf("l", "_topAncestor"), map.NextLinearOf("g"), map.NextLinearOf("l")));
         }
+
+        [Fact]
+        public void LessonMapEditsKeepTheTreeInOrder()
+        {
+            var map = new LessonMap("main");
+            map.Append(new[] { "a", "b", "c" });
+            map.AppendChild("b", new[] { "b1", "b2" });
+            map.InsertAfter("b1", "x");
+            map.InsertBefore("a", new[] { "y" });
+
+            Assert.Equal(new[] { "y", "a", "b", "b1", "x", "b2", "c" }, map.ToArray());
+            Assert.Equal(new[] { "b" }, map.GetMapFromLocation(new LocationData("b", "_current", ""), null).ToArray());
+            Assert.Equal(new[] { "b", "b1", "x", "b2" }, map.GetMapFromLocation(new LocationData("b", "_lastDescendant", ""), null).ToArray());
+            Assert.Equal(new[] { "a", "b", "b1", "x", "b2" }, map.GetMapFromLocation(new LocationData("a", "b", ""), null).ToArray());
+            Assert.Equal(new[] { "b1", "x", "b2" }, map.GetMapOfDescendants("b").ToArray());
+
+            map.Remove("b", false);
+            Assert.Equal(("", "x"), (map.ParentOf("b1"), map.NextSiblingOf("b1")));
+            map.Remove("a", true);
+            Assert.Equal("y", map.PreviousSiblingOf("b1"));
+
+            var storyboards = new StoryboardCollection();
+            foreach (var id in new[] { "zz", "c", "y" }) storyboards.Add(new Storyboard { SBID = id });
+            Assert.Equal(new[] { "y", "c", "zz" }, storyboards.ToSBIDArray(map, true));
+            Assert.Equal(new[] { "y", "c" }, map.ToCollection(storyboards).Select(sb => sb.SBID));
+        }
     }
 }
