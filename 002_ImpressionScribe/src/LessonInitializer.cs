@@ -5,7 +5,6 @@ using Impression.Components;
 using System.Collections.Generic;
 using Impression;
 using Impression.Persistence;
-using Impression.Interfaces;
 using System.Collections.ObjectModel;
 using ImpressionScribe.Properties;
 using System.Threading;

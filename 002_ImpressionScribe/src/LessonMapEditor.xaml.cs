@@ -744,7 +744,7 @@ namespace ImpressionScribe {
         }
 
 
-        public bool DeleteItem(bool deleteChildren) {
+        public bool DeleteItem(bool deleteChildren = false) {
             if (SelectedStoryboard == null) return false;
             return DeleteItem(SelectedStoryboard.SBID, deleteChildren);
         }

@@ -1,5 +1,4 @@
 using ICSharpCode.AvalonEdit.Highlighting;
-using Impression.Components.Wpf;
 using Fluent;
 using FontAwesome.WPF;
 using Impression.Components;
@@ -9,9 +8,7 @@ using Impression.Editors.MapEditors;
 using Impression.Persistence;
 using ImpressionCanvas;
 using ImpressionScribe.AI;
-using ImpressionScribe.DB;
 using ImpressionScribe.Dialogs;
-using ImpressionScribe.Dialogs.ImportWindows;
 using ImpressionScribe.UndoRedo;
 using ImpressionScribe.UserControls;
 using Microsoft.Win32;

@@ -1,21 +1,16 @@
 using FontAwesome.WPF;
 using Fluent;
 using Impression.Components;
-using Impression.Components.Drawing;
 using ImpressionScribe.AI.OpenAI;
-using Impression.Core;
-using Impression.ConnectServer;
-using Impression.Db;
 using Impression.Editors.DataEditors;
 using Impression.Editors.MapEditors;
-using Impression.Help.Mapping;
+using Impression.Connect;
 using Impression.Persistence;
 using Impression.References;
 using ImpressionScribe.Dialogs;
 using ImpressionScribe.UserControls;
 using MiniExcelLibs;
 using Newtonsoft.Json;
-using OpenAI.RealtimeConversation;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -29,7 +24,6 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Text.Json;
 using System.Text.Json.Nodes;
-using System.Web.UI;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Forms;
@@ -413,7 +407,7 @@ namespace ImpressionScribe
 					// Each preview launch registers under a new GUID, so repeated clicks add
 					// separate application entries.
 					properties.SetString("ApplicationID", Guid.NewGuid().ToString());
-					properties.SetInt("ApplicationType", (int)ApplicationType.Browser);
+					properties.SetInt("ApplicationType", (int)ApplicationTypes.Browser);
 					properties.SetString("ApplicationFilename", filename);
 
 					Components.ConnectServerManager.AddApplication(properties);

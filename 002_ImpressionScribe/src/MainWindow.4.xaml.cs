@@ -1,7 +1,7 @@
 #pragma warning disable CS8595
 using ImpressionScribe.Licensing;
 using cytaRio;
-using ImpressionScribe.Connect;
+using Impression.Connect;
 using Impression.Editors.DataEditors;
 using Impression.Persistence;
 using System;
@@ -16,7 +16,6 @@ using System.Threading.Tasks;
 using System.Windows.Media;
 using System.Windows.Navigation;
 using System.Windows.Shapes;
-using Impression.Components.Reporting;
 using ImageTypes = cytaRio.ImageTypes;
 using ImpressionScribe.Dialogs;
 using Microsoft.Web.WebView2.Core;
@@ -25,9 +24,6 @@ using XmlIntelliSense.App;
 using Button = System.Windows.Controls.Button;
 using CheckBox = System.Windows.Controls.CheckBox;
 using Size = System.Drawing.Size;
-using static Impression.Damson.Docking;
-using static Impression.Shell.DockingServices;
-using static Impression.Shell.LayoutServices;
 
 namespace ImpressionScribe
 {
@@ -780,7 +776,7 @@ namespace ImpressionScribe
             {
                 // Autosave errors are reported without interaction, so a background save does not
                 // pop up a dialog.
-                DatabaseFailure.Report("automatically save the lesson", ex, interactive: false);
+                DatabaseFailure.Report("automatically save the lesson", ex, notifyUser: false);
             }
             finally
             {
@@ -825,9 +821,9 @@ namespace ImpressionScribe
         {
             // The API client is disposed when the activation dialog closes, so the manager must
             // not be kept beyond this block.
-            using (var api = new PaymentApiClient("https://licensing.example/api"))
+            using (var api = new PaymentApiClient(Properties.Settings.Default.LicenseServerUrl))
             {
-                var manager = new LicenseManager(api, 24);
+                var manager = new Licensing.LicenseManager(api, 24);
                 var window = new ActivateLicenseWindow(manager) { Owner = this };
                 if (window.ShowDialog() == true && window.ActivationSucceeded == true)
                 {

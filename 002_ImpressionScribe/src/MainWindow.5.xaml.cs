@@ -11,11 +11,9 @@ using System.Windows.Controls;
 using System.Windows.Input;
 
 using Impression;
-using Impression.DataPackager;
 using Impression.Editors;
 using Impression.Editors.DataEditors;
 using Impression.Editors.MapEditors;
-using Impression.Editors.PropertyEditors;
 using ImpressionScribe.UndoRedo;
 
 using Xceed.Wpf.AvalonDock;

@@ -8,8 +8,6 @@ using Impression.Persistence;
 using ImpressionScribe;
 using ImpressionScribe.Behaviors;
 using ImpressionScribe.Dialogs;
-using ImpressionScribe.Output;
-using ImpressionScribe.Serialization;
 using ImpressionScribe.UserControls;
 using Microsoft.Win32;
 using Newtonsoft.Json;
@@ -532,7 +530,7 @@ namespace ImpressionScribe
                 }
                 catch (Exception ex)
                 {
-                    DatabaseFailure.Report("check superuser access", ex, showMessage: false);
+                    DatabaseFailure.Report("check superuser access", ex, notifyUser: false);
                     return false;
                 }
 
@@ -755,7 +753,7 @@ namespace ImpressionScribe
             catch (Exception ex)
             {
                 CompleteStartupProjectLoad();
-                DatabaseFailure.Report("open the last project", ex, showMessage: true);
+                DatabaseFailure.Report("open the last project", ex, notifyUser: true);
             }
             finally
             {

@@ -33,7 +33,6 @@ using FontAwesome.WPF;
 using ImpressionScribe.AI.Help;
 using ImpressionScribe.AI.OpenAI;
 using ImpressionScribe.Dialogs;
-using ImpressionScribe.EditorBase;
 using ImpressionScribe.UserControls;
 
 using Impression;

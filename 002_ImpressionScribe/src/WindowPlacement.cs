@@ -52,6 +52,18 @@ namespace ImpressionScribe
         }
     }
 
+    // WINDOWPLACEMENT structure of Get/SetWindowPlacement, kept as XML in the settings
+    [Serializable]
+    [StructLayout(LayoutKind.Sequential)]
+    public struct WINDOWPLACEMENT
+    {
+        public int length;
+        public int flags;
+        public int showCmd;
+        public POINT minPosition;
+        public POINT maxPosition;
+        public RECT normalPosition;
+    }
 
     public static class WindowPlacement
     {

@@ -54,8 +54,18 @@ namespace Fluent
     {
     }
 
+    /// <summary>A ribbon tab: its groups side by side.</summary>
+    [ContentProperty(nameof(Groups))]
     public class RibbonTabItem : TabItem
     {
+        public RibbonTabItem()
+        {
+            var panel = new FrameworkElementFactory(typeof(StackPanel));
+            panel.SetValue(StackPanel.OrientationProperty, Orientation.Horizontal);
+            Content = new ItemsControl { ItemsSource = Groups, ItemsPanel = new ItemsPanelTemplate(panel) };
+        }
+
+        public ObservableCollection<RibbonGroupBox> Groups { get; } = new ObservableCollection<RibbonGroupBox>();
     }
 
     /// <summary>A titled group of controls on a ribbon tab.</summary>
@@ -146,30 +156,26 @@ namespace Fluent
     {
     }
 
-    /// <summary>Shared look of the ribbon buttons: a header and small/large icons.</summary>
+    /// <summary>Shared members of the ribbon buttons: a header and small/large icons (shown by the templates in Themes/Generic.xaml).</summary>
     internal static class RibbonControl
     {
         internal static readonly DependencyProperty HeaderProperty =
-            DependencyProperty.RegisterAttached("Header", typeof(object), typeof(RibbonControl), new PropertyMetadata(null, OnHeaderChanged));
+            DependencyProperty.RegisterAttached("Header", typeof(object), typeof(RibbonControl), new PropertyMetadata(null));
 
         internal static readonly DependencyProperty IconProperty =
             DependencyProperty.RegisterAttached("Icon", typeof(object), typeof(RibbonControl), new PropertyMetadata(null));
 
         internal static readonly DependencyProperty LargeIconProperty =
             DependencyProperty.RegisterAttached("LargeIcon", typeof(object), typeof(RibbonControl), new PropertyMetadata(null));
-
-        // A button without content of its own shows its header.
-        private static void OnHeaderChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
-        {
-            if (d is ContentControl control && (control.Content == null || ReferenceEquals(control.Content, e.OldValue)))
-            {
-                control.Content = e.NewValue;
-            }
-        }
     }
 
     public class Button : System.Windows.Controls.Button
     {
+        static Button()
+        {
+            DefaultStyleKeyProperty.OverrideMetadata(typeof(Button), new FrameworkPropertyMetadata(typeof(Button)));
+        }
+
         public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(Button));
         public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(Button));
         public static readonly DependencyProperty LargeIconProperty = RibbonControl.LargeIconProperty.AddOwner(typeof(Button));
@@ -181,6 +187,11 @@ namespace Fluent
 
     public class ToggleButton : System.Windows.Controls.Primitives.ToggleButton
     {
+        static ToggleButton()
+        {
+            DefaultStyleKeyProperty.OverrideMetadata(typeof(ToggleButton), new FrameworkPropertyMetadata(typeof(ToggleButton)));
+        }
+
         public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(ToggleButton));
         public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(ToggleButton));
         public static readonly DependencyProperty LargeIconProperty = RibbonControl.LargeIconProperty.AddOwner(typeof(ToggleButton));
@@ -192,6 +203,11 @@ namespace Fluent
 
     public class RadioButton : System.Windows.Controls.RadioButton
     {
+        static RadioButton()
+        {
+            DefaultStyleKeyProperty.OverrideMetadata(typeof(RadioButton), new FrameworkPropertyMetadata(typeof(RadioButton)));
+        }
+
         public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(RadioButton));
         public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(RadioButton));
 

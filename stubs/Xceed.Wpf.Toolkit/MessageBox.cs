@@ -18,6 +18,9 @@ namespace Xceed.Wpf.Toolkit
         public static MessageBoxResult Show(string messageText, string caption, MessageBoxButton button, MessageBoxImage icon) =>
             System.Windows.MessageBox.Show(messageText, caption, button, icon);
 
+        public static MessageBoxResult Show(string messageText, string caption, MessageBoxButton button, MessageBoxImage icon, MessageBoxResult defaultResult) =>
+            System.Windows.MessageBox.Show(messageText, caption, button, icon, defaultResult);
+
         public static MessageBoxResult Show(Window owner, string messageText) =>
             owner == null ? Show(messageText) : System.Windows.MessageBox.Show(owner, messageText);
 

@@ -9,7 +9,7 @@ namespace ImpressionScribe.Dialogs
     using System.Windows.Media;
     using Impression.Persistence;
     using ImpressionScribe.Properties;
-    using ImpressionScribe.UserControls.LivePreviewViewer;
+    using static ImpressionScribe.UserControls.LivePreviewViewer;
 
     /// <summary>
     /// Interaction logic for BrowserSizeEditor.xaml

@@ -12,8 +12,6 @@ using System.Windows.Controls;
 using System.Data;
 using System.Data.SqlTypes;
 
-using ImpressionScribe.Resources;
-using ImpressionScribe.ControlStyles;
 
 using Impression.Persistence;
 

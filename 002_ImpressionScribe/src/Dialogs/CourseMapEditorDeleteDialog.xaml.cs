@@ -115,6 +115,7 @@ namespace ImpressionScribe.Dialogs
         public enum DeleteActionTypes
         {
             StoryboardOnly,
+            ParentOnly = StoryboardOnly,
             ParentAndChildren
         }
         #endregion

@@ -1,5 +1,4 @@
 using ImpressionScribe.UserControls;
-using ImpressionCanvas.Types;
 using Impression.Components;
 using Impression.Database;
 using Impression.Persistence;

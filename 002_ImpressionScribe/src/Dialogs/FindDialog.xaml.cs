@@ -124,19 +124,19 @@ namespace ImpressionScribe.Dialogs
             TextFinderLocations filterFields = TextFinderLocations.None;
 
             if (SearchInTextProperties)
-                filterFields |= TextFinderLocations.StoryboardProperties;
+                filterFields |= TextFinderLocations.TextProperties;
 
             if (SearchInAssets)
                 filterFields |= TextFinderLocations.Assets;
 
             if (SearchInStoryboardTitle)
-                filterFields |= TextFinderLocations.Title;
+                filterFields |= TextFinderLocations.TitleIdentifier;
 
             if (SearchInStoryboardType)
-                filterFields |= TextFinderLocations.Type;
+                filterFields |= TextFinderLocations.SBType;
 
             if (SearchInChildElementNames)
-                filterFields |= TextFinderLocations.ChildElements;
+                filterFields |= TextFinderLocations.ChildElementNames;
 
             if (SearchInClassification)
                 filterFields |= TextFinderLocations.Classification;
@@ -146,7 +146,7 @@ namespace ImpressionScribe.Dialogs
             // null FilterWhere would throw here.
             switch (FilterWhere.ToLower())
             {
-                case "begins with": matchType = TextFinderMatchTypes.StartsWith; break;
+                case "begins with": matchType = TextFinderMatchTypes.BeginsWith; break;
                 case "ends with": matchType = TextFinderMatchTypes.EndsWith; break;
             }
 
@@ -295,7 +295,7 @@ namespace ImpressionScribe.Dialogs
             // Get caption
             if (container.ElementType == "canvasElement")
                 container.Caption = container.ContainerName;
-            else if (container.ContainerType == TextFinderContainerTypes.Element)
+            else if (container.ContainerType == TextFinderContainerTypes.ChildElement)
                 container.Caption = "Element " + container.PropertyName;
             else if (!string.IsNullOrEmpty(container.PropertyName))
                 container.Caption = container.PropertyName;

@@ -1,4 +1,4 @@
-using ImpressionScribe.UserControls.LivePreviewViewer;
+using static ImpressionScribe.UserControls.LivePreviewViewer;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Windows;

@@ -3,7 +3,6 @@ using Impression.Editors.DataEditors;
 using Impression.Editors.DataEditors.UserControls;
 using Impression.Persistence;
 using ImpressionCanvas;
-using ImpressionScribe.Exceptions;
 using ImpressionScribe.UndoRedo;
 using System.Collections.Generic;
 using System.ComponentModel;

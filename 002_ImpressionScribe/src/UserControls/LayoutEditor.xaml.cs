@@ -1166,7 +1166,7 @@ namespace ImpressionScribe.UserControls
 						}
 						break;
 					case "<":
-						var parentElementPath = XmlParser.GetParentElementPath(editor.Text);
+						var parentElementPath = XmlParser.GetParentElementPath(editor.Text.Substring(0, editor.CaretOffset));
 						var elementAutocomplete = ProvidePossibleElementsAutocomplete(parentElementPath);
 						InvokeCompletionWindow(elementAutocomplete);
 						break;

@@ -4,7 +4,6 @@ using System.Globalization;
 using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
-using ImpressionScribe.Persistence;
 using Impression.Persistence;
 using Impression.Components;
 using DB = Impression.DB;

@@ -1,4 +1,3 @@
-using ImpressionScribe.Persistence;
 using Impression.Persistence;
 using System;
 using System.Collections.Concurrent;

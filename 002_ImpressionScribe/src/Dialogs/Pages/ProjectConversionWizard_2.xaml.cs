@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Controls;
 using DB = Impression.DB;
+using Persistence = ImpressionScribe;
 using System.ComponentModel;
 
 
