@@ -250,7 +250,7 @@ namespace ImpressionScribe
         // Raise MDBLoaded with failure message.
         var x = new DatabaseLoadStatusEventArgs(DatabaseLoadResults.Failed, exception.GetBaseException().Message, null);
         MDBLoaded?.Invoke(this, x);
-        DatabaseFailure.Report("load the project", exception, captureData: false);
+        DatabaseFailure.Report("load the project", exception, notifyUser: false);
       }
     }
   }

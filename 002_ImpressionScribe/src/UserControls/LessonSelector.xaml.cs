@@ -369,7 +369,7 @@ namespace ImpressionScribe.UserControls
             {
                 // No message box here because this runs from the SelectedLesson setter on every
                 // selection change; the caller gets a placeholder description instead.
-                DatabaseFailure.Report("read the lesson lock status", ex, showMessageBox: false);
+                DatabaseFailure.Report("read the lesson lock status", ex, notifyUser: false);
                 return new LockDescription("Lesson lock status is unavailable.");
             }
         }

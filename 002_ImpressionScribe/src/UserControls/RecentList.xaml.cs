@@ -659,7 +659,7 @@ namespace ImpressionScribe.UserControls
             {
                 // Only a fault of the abandoned resolve is reported, with no notification to the
                 // user. Without this continuation, its exception would go unobserved.
-                resolution.ContinueWith(t => DatabaseFailure.Report("resolve a recent project", t.Exception, notify: false), TaskContinuationOptions.OnlyOnFaulted);
+                resolution.ContinueWith(t => DatabaseFailure.Report("resolve a recent project", t.Exception, notifyUser: false), TaskContinuationOptions.OnlyOnFaulted);
                 // The throw happens on the BackgroundWorker thread, so it reaches the completion
                 // handler as e.Error. No load has started at this point, so StateData is left as
                 // it was.
