@@ -167,7 +167,7 @@ namespace ImpressionScribe
 			UpdateNotesToggleButton();
 		}
 
-		private void DetachLayoutContent(LayoutContent layoutContent)
+		private void DetachLayoutContent(Xceed.Wpf.AvalonDock.Layout.LayoutContent layoutContent)
 		{
 			if (layoutContent == null)
 			{

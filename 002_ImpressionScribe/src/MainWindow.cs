@@ -339,7 +339,7 @@ namespace ImpressionScribe
                     RibbonBackstage.IsOpen = false;
                     ShowCourseEditor(() => opened.TrySetResult(ScribeActionResult.Success(newLesson
                         ? "Opened New Lesson in the Course Editor. Choose a location, then select Add Lesson."
-                        : "Opened the Course Editor.")), newLesson: !newLesson);
+                        : "Opened the Course Editor.")), refreshRecent: !newLesson);
                     // As above, this failure only takes effect if the open callback did not
                     // already set a result.
                     opened.TrySetResult(ScribeActionResult.Failure("The Course Editor did not open."));

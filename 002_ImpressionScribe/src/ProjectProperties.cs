@@ -26,7 +26,6 @@ namespace ImpressionScribe
 		protected static string _lastExportFilename = string.Empty;
 		protected static PersistedPropertiesCollection _projectProperties = null;
 
-		public delegate void LessonChangedEventHandler(Lesson lesson);
 
 		public static event EventHandler ProjectPropertiesReady;
 		public static event EventHandler StoryboardTypesChanged;

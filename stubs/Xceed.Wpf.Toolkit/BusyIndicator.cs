@@ -1,5 +1,5 @@
 // Stands in for Xceed.Wpf.Toolkit.BusyIndicator (Extended.Wpf.Toolkit, not served here); written for 002 (scribe):
-// shows its content, and while IsBusy lays a veil with BusyContent over it and blocks input to it.
+// shows its content, and while IsBusy lays a veil with BusyContent (in BusyContentTemplate) over it and blocks input to it.
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Data;
@@ -14,6 +14,15 @@ namespace Xceed.Wpf.Toolkit
 
         public static readonly DependencyProperty BusyContentProperty =
             DependencyProperty.Register(nameof(BusyContent), typeof(object), typeof(BusyIndicator), new PropertyMetadata("Please wait..."));
+
+        public static readonly DependencyProperty BusyContentTemplateProperty =
+            DependencyProperty.Register(nameof(BusyContentTemplate), typeof(DataTemplate), typeof(BusyIndicator), new PropertyMetadata(null));
+
+        public DataTemplate BusyContentTemplate
+        {
+            get => (DataTemplate)GetValue(BusyContentTemplateProperty);
+            set => SetValue(BusyContentTemplateProperty, value);
+        }
 
         public bool IsBusy
         {
@@ -39,6 +48,7 @@ namespace Xceed.Wpf.Toolkit
             veil.SetBinding(VisibilityProperty, new Binding(nameof(IsBusy)) { RelativeSource = RelativeSource.TemplatedParent, Converter = new BooleanToVisibilityConverter() });
             var message = new FrameworkElementFactory(typeof(ContentPresenter));
             message.SetValue(ContentPresenter.ContentProperty, new TemplateBindingExtension(BusyContentProperty));
+            message.SetValue(ContentPresenter.ContentTemplateProperty, new TemplateBindingExtension(BusyContentTemplateProperty));
             message.SetValue(HorizontalAlignmentProperty, HorizontalAlignment.Center);
             message.SetValue(VerticalAlignmentProperty, VerticalAlignment.Center);
             veil.AppendChild(message);
