@@ -32,6 +32,7 @@ namespace AiStandIns
                 case "/v1/responses": Responses(context, ParseJson(body)); break;
                 case "/v1/chat/completions": Chat(context, ParseJson(body)); break;
                 case "/v1/images/generations": Images(context, ParseJson(body)); break;
+                case "/v1/images/edits": Images(context, new JObject(Multipart(context.Request.ContentType, body).Where(f => f.Key != "image" && f.Key != "image[]" && f.Key != "mask").Select(f => new JProperty(f.Key, Encoding.UTF8.GetString(f.Value))))); break;
                 case "/v1/audio/speech": Speech(context, ParseJson(body)); break;
                 case "/v1/audio/transcriptions": Transcription(context, context.Request.ContentType, body); break;
                 case "/v1/embeddings": Embeddings(context, ParseJson(body)); break;
@@ -237,9 +238,9 @@ namespace AiStandIns
             string prompt = (string)request["prompt"] ?? "";
             var size = Regex.Match((string)request["size"] ?? "", @"^(\d+)x(\d+)$");
             int width = size.Success ? int.Parse(size.Groups[1].Value) : 1024, height = size.Success ? int.Parse(size.Groups[2].Value) : 1024;
-            int count = Math.Max(1, (int?)request["n"] ?? 1);
+            int count = Math.Max(1, int.TryParse((string)request["n"], out int n) ? n : 1);
             var data = new JArray();
-            for (int n = 0; n < count; n++) data.Add(new JObject { ["b64_json"] = Convert.ToBase64String(Png(width, height, prompt + "#" + n)), ["revised_prompt"] = prompt });
+            for (int i = 0; i < count; i++) data.Add(new JObject { ["b64_json"] = Convert.ToBase64String(Png(width, height, prompt + "#" + i)), ["revised_prompt"] = prompt });
             Json(context, 200, new JObject { ["created"] = DateTimeOffset.UtcNow.ToUnixTimeSeconds(), ["data"] = data });
         }
 

@@ -21,8 +21,9 @@ namespace ImpressionScribe.AI.OpenAI;
 /// </summary>
 public class OpenAiImageService : IAiImageService
 {
-    private static readonly Uri ImageGenerationEndpoint = new Uri("https://api.openai.com/v1/images/generations");
-    private static readonly Uri ImageEditEndpoint = new Uri("https://api.openai.com/v1/images/edits");
+    // Under the client's endpoint (https://api.openai.com/v1 unless its options name another).
+    private readonly Uri ImageGenerationEndpoint;
+    private readonly Uri ImageEditEndpoint;
     /// <summary>
     /// Fallback order, tried after any remembered and default model. Duplicates of those are
     /// skipped case-insensitively.
@@ -69,9 +70,11 @@ public class OpenAiImageService : IAiImageService
         {
             Timeout = TimeSpan.FromMinutes(3)
         };
-        // The key is sent on every request from this client. The OpenAIClient argument is only
-        // null-checked.
+        // The key is sent on every request from this client. Of the OpenAIClient only the endpoint
+        // is used.
         _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", _apiKey);
+        ImageGenerationEndpoint = new Uri(client.Endpoint.AbsoluteUri.TrimEnd('/') + "/images/generations");
+        ImageEditEndpoint = new Uri(client.Endpoint.AbsoluteUri.TrimEnd('/') + "/images/edits");
     }
     public async Task<List<BitmapImage>> GenerateImagesAsync(
         string userPrompt,
