@@ -465,7 +465,7 @@ namespace ImpressionScribe
             }
             if (String.IsNullOrEmpty(convertedLayout))
             {
-                ssStatus = (ssStatus == StoryboardConversionStatus.Unknown) ? StoryboardConversionStatus.Unknown : StoryboardConversionStatus.Failed;
+                ssStatus = (ssStatus == StoryboardConversionStatus.Unsupported) ? StoryboardConversionStatus.Unsupported : StoryboardConversionStatus.Failed;
             }
             else
             {

@@ -1,0 +1,116 @@
+using System;
+using System.Collections.Concurrent;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using System.Xml.Linq;
+using HtmlAgilityPack;
+using Impression.DB;
+using Impression.Persistence;
+using Xunit;
+
+namespace ImpressionScribe.Tests
+{
+    /// <summary>
+    /// Storyboard templates and layouts of a project made with the data layer: the legacy settings
+    /// converted to layouts, the layout read for the assistants, the template title of an import.
+    /// TemplateParser's instances report load errors in a WPF message box, so only its title
+    /// functions (what the template import calls) run here.
+    /// </summary>
+    public sealed class TemplateLayoutTests : IDisposable
+    {
+        private readonly string _path = Path.Combine(Path.GetTempPath(), "scribe-templates-" + Guid.NewGuid().ToString("N") + ".mdb");
+
+        public void Dispose() { File.Delete(_path); }
+
+        private MDBContentDatabase NewProject(PersistedPropertiesCollection props)
+        {
+            File.WriteAllBytes(_path, new byte[0]);
+            var db = new MDBContentDatabase(_path);
+            Assert.True(db.Validate(true));
+            db.Course.SaveProjectProperties(props);
+            return db;
+        }
+
+        private static PersistedPropertiesCollection Section(PersistedPropertiesCollection props, string name)
+        {
+            var section = new PersistedPropertiesCollection(name);
+            props.SetPPC(name, section);
+            return section;
+        }
+
+        [Fact]
+        public async Task LegacyProject_ConvertsTypesToLayouts_AndDropsFlashVideo()
+        {
+            var legacy = new PersistedPropertiesCollection("properties");
+            Section(legacy, "General").SetString("StoryboardTypes", "Multiple-Choice Text;FlashVideo;Menu;");
+            Section(legacy, "sbGeneral").SetBoolean("SupportsObjectiveID", true);
+            var specific = Section(legacy, "sbTypeSpecific");
+            Section(specific, "mcText");
+            Section(specific, "FlashVideo");
+            var db = NewProject(legacy);
+
+            var props = db.Course.GetProjectProperties();
+            var converter = new TemplateLayoutConverter(props);
+            var layouts = new ConcurrentDictionary<string, StoryboardLayoutConversionCompleteEventArgs>();
+            var done = new TaskCompletionSource<bool>();
+            converter.StoryboardLayoutConversionComplete = (s, e) => layouts[e.StoryboardTitle] = e;
+            converter.DatabaseConversionComplete = (s, e) => done.TrySetResult(e.Success);
+            converter.BeginConversion();
+
+            Assert.True(await done.Task.WaitAsync(TimeSpan.FromSeconds(30)));
+            Assert.Equal(TemplateLayoutConverter.StoryboardConversionStatus.Success, layouts["Multiple-Choice Text"].Status);
+            Assert.Contains("propertyName=\"Distractor1\"", layouts["Multiple-Choice Text"].Layout);
+            Assert.Equal(TemplateLayoutConverter.StoryboardConversionStatus.Unsupported, layouts["Flash Video"].Status);
+            Assert.Equal(TemplateLayoutConverter.StoryboardConversionStatus.Success, layouts["Menu"].Status);
+            Assert.Null(props.GetPPC("sbTypeSpecific"));
+            Assert.Equal("Multiple-Choice Text;Menu;", props.GetPPC("general").GetString("StoryboardTypes", ""));
+            var common = XElement.Parse(props.GetPPC("sbGeneral").GetString("CommonLayout", ""));
+            Assert.Equal("other", (string)common.Attribute("category"));
+            Assert.Contains(common.Elements(), e => (string)e.Attribute("propertyName") == "ObjectiveID");
+        }
+
+        [Fact]
+        public void TemplateLayout_ParsedForTheAssistant_KeepsDescribedFieldsOnly()
+        {
+            var props = new PersistedPropertiesCollection("properties");
+            var quiz = Section(Section(props, "Templates"), "Quiz");
+            quiz.SetString("Layout",
+                "<Layout category=\"question\">" +
+                "<Group><description>Question block</description><TextField propertyName=\"question\"><description>The question text</description></TextField></Group>" +
+                "<Spacer><description>gap</description></Spacer>" +
+                "<Checkbox propertyName=\"shuffle\"><meta name=\"required\"> TRUE </meta></Checkbox>" +
+                "<TextField propertyName=\"notes\" />" +
+                "</Layout>");
+            var db = NewProject(props);
+
+            string layout = db.Course.GetProjectProperties().GetPPC("Templates").GetPPC("Quiz").GetString("Layout", "");
+            LayoutPlanElement plan = LayoutParser.ParseLayout(layout);
+
+            Assert.Equal(new[] { "question", "shuffle" }, plan.Children.Select(c => c.PropertyName));
+            Assert.Equal("The question text", plan.Children[0].Description);
+            Assert.True(plan.Children[1].IsRequired);
+            Assert.Contains("\"PropertyName\": \"shuffle\"", LayoutParser.ParseLayoutToJson(layout));
+        }
+
+        [Fact]
+        public void LayoutWithAnotherRoot_IsRejected()
+        {
+            Assert.Throws<InvalidOperationException>(() => LayoutParser.ParseLayout("<Form><TextField propertyName=\"a\"/></Form>"));
+        }
+
+        [Fact]
+        public void TemplateTitle_MissingIsReported_AndSetBeforeTheViewer()
+        {
+            TemplateParser.ConfigureHtmlAgilityPackForTemplates();
+            var doc = new HtmlDocument();
+            doc.LoadHtml("<html><body><div id=\"viewer\"></div><storyboard-definition></storyboard-definition></body></html>");
+            Assert.Equal(TemplateParser.NO_TITLE, TemplateParser._getTitle(doc));
+
+            TemplateParser._setTitle(doc, "Quiz 2");
+
+            Assert.Equal("Quiz 2", TemplateParser._getTitle(doc));
+            Assert.Equal("meta", doc.DocumentNode.SelectSingleNode(TemplateParser.HTML_PATH).PreviousSibling.Name);
+        }
+    }
+}
