@@ -169,6 +169,29 @@ namespace Fluent
             DependencyProperty.RegisterAttached("LargeIcon", typeof(object), typeof(RibbonControl), new PropertyMetadata(null));
     }
 
+    /// <summary>Shows a ribbon icon given as an element, an image source or a path (relative paths are the program's resources).</summary>
+    public sealed class IconConverter : System.Windows.Data.IValueConverter
+    {
+        public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
+        {
+            double size = parameter is string text && double.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out double s) ? s : 32;
+            switch (value)
+            {
+                case null: return null;
+                case UIElement element: return element;
+                case System.Windows.Media.ImageSource source: return new Image { Source = source, Width = size, Height = size };
+                default:
+                    string path = value.ToString();
+                    if (!Uri.TryCreate(path, UriKind.Absolute, out Uri uri))
+                        uri = new Uri("pack://application:,,,/" + path.TrimStart('/'), UriKind.Absolute);
+                    try { return new Image { Source = new System.Windows.Media.Imaging.BitmapImage(uri), Width = size, Height = size }; }
+                    catch (Exception) { return null; }
+            }
+        }
+
+        public object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture) => throw new NotSupportedException();
+    }
+
     public class Button : System.Windows.Controls.Button
     {
         static Button()
