@@ -408,9 +408,8 @@ namespace ImpressionScribe.Dialogs
                     kid.SetInt("ApplicationType", app.Type);
                     kid.SetInt("ShowWhen", app.ShowWhen);
                     kid.SetBoolean("AdministratorOnly", app.AdminOnly);
-                    // The key is written only when true; the loader reads "KeepAppOpen", not
-                    // "KeepOpen".
-                    if (app.KeepOpen) kid.SetBoolean("KeepOpen", true);
+                    // The key is written only when true.
+                    if (app.KeepOpen) kid.SetBoolean("KeepAppOpen", true);
 
                     apps.Add(kid);
                 }
