@@ -7,10 +7,17 @@ using Xunit;
 
 namespace ImpressionScribe.Tests
 {
+    [CollectionDefinition(nameof(LicensingTests), DisableParallelization = true)]
+    public sealed class LicensingTestsCollection
+    {
+    }
+
     /// <summary>
     /// The licence gate's code against the stand-in server, which refuses every licence. Each test keeps
-    /// the licence cache in a folder of its own (XDG_DATA_HOME is where LocalApplicationData lies on Linux).
+    /// the licence cache in a folder of its own (XDG_DATA_HOME is where LocalApplicationData lies on Linux);
+    /// as that is process-wide, these tests run alone.
     /// </summary>
+    [Collection(nameof(LicensingTests))]
     public sealed class LicensingTests : IDisposable
     {
         private readonly string _dataHome = Path.Combine(Path.GetTempPath(), "scribe-licence-" + Guid.NewGuid().ToString("N"));
