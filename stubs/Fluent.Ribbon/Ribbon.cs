@@ -78,12 +78,17 @@ namespace Fluent
     }
 
     /// <summary>
-    /// The application menu button. While open, its content (a BackstageTabControl) is shown in a popup
-    /// over the owning window; IsOpenChanged tells of each change.
+    /// The application menu: a button (Header) that opens its content (a BackstageTabControl) in a popup
+    /// over the owning window (template in Themes/Generic.xaml); IsOpenChanged tells of each change.
     /// </summary>
     [ContentProperty(nameof(Content))]
-    public class Backstage : System.Windows.Controls.Primitives.ToggleButton
+    public class Backstage : Control
     {
+        static Backstage()
+        {
+            DefaultStyleKeyProperty.OverrideMetadata(typeof(Backstage), new FrameworkPropertyMetadata(typeof(Backstage)));
+        }
+
         public static readonly DependencyProperty IsOpenProperty =
             DependencyProperty.Register(nameof(IsOpen), typeof(bool), typeof(Backstage),
                 new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, OnIsOpenPropertyChanged));
@@ -91,8 +96,8 @@ namespace Fluent
         public static readonly DependencyProperty HeaderProperty =
             DependencyProperty.Register(nameof(Header), typeof(object), typeof(Backstage), new PropertyMetadata("File"));
 
-        private readonly System.Windows.Controls.Primitives.Popup _popup = new System.Windows.Controls.Primitives.Popup { StaysOpen = true };
-        private readonly ContentControl _host = new ContentControl();
+        public static readonly DependencyProperty ContentProperty =
+            DependencyProperty.Register(nameof(Content), typeof(object), typeof(Backstage), new PropertyMetadata(null));
 
         public event DependencyPropertyChangedEventHandler IsOpenChanged;
 
@@ -108,37 +113,16 @@ namespace Fluent
             set => SetValue(HeaderProperty, value);
         }
 
-        /// <summary>The backstage page, shown only while the backstage is open.</summary>
-        public new object Content
+        /// <summary>The backstage page, shown while the backstage is open.</summary>
+        public object Content
         {
-            get => _host.Content;
-            set => _host.Content = value;
-        }
-
-        public Backstage()
-        {
-            base.Content = Header;
-            _popup.Child = _host;
-            _popup.PlacementTarget = this;
-            AddLogicalChild(_popup);
-        }
-
-        protected override void OnClick()
-        {
-            IsOpen = !IsOpen;
+            get => GetValue(ContentProperty);
+            set => SetValue(ContentProperty, value);
         }
 
         private static void OnIsOpenPropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             var backstage = (Backstage)d;
-            backstage.IsChecked = (bool)e.NewValue;
-            Window owner = Window.GetWindow(backstage);
-            if (owner != null)
-            {
-                backstage._host.Width = owner.ActualWidth;
-                backstage._host.Height = owner.ActualHeight;
-            }
-            backstage._popup.IsOpen = (bool)e.NewValue;
             backstage.IsOpenChanged?.Invoke(backstage, e);
         }
     }
@@ -286,7 +270,7 @@ namespace Fluent
         static PopupService()
         {
             EventManager.RegisterClassHandler(typeof(System.Windows.Controls.MenuItem), DismissPopupEvent, new DismissPopupEventHandler((s, e) => ((System.Windows.Controls.MenuItem)s).IsSubmenuOpen = false));
-            EventManager.RegisterClassHandler(typeof(Backstage), DismissPopupEvent, new DismissPopupEventHandler((s, e) => ((Backstage)s).IsOpen = false));
+            EventManager.RegisterClassHandler(typeof(Backstage), DismissPopupEvent, new DismissPopupEventHandler((sender, e) => ((Backstage)sender).IsOpen = false));
         }
 
         public static void RaiseDismissPopupEvent(object sender, DismissPopupMode mode, DismissPopupReason reason = DismissPopupReason.Undefined)
