@@ -253,6 +253,7 @@ namespace ImpressionScribe.Dialogs
 
         private void OnImportTemplate(object sender, ExecutedRoutedEventArgs e)
         {
+            AssetImporter.ImportStoryboardTemplate();
         }
 
         private void OnCloseTemplate(object sender, ExecutedRoutedEventArgs e)
