@@ -46,8 +46,6 @@ namespace ICSharpCode.AvalonEdit.Document
 
         public char GetCharAt(int offset) => _text[offset];
 
-        public string GetText(int offset, int length) => _text.Substring(offset, length);
-
         public void Insert(int offset, string text) => Replace(offset, 0, text);
 
         public void Remove(int offset, int length) => Replace(offset, length, string.Empty);
@@ -79,8 +77,6 @@ namespace ICSharpCode.AvalonEdit.Document
     public sealed class UndoStack
     {
         private readonly List<(int Offset, string Removed, string Inserted)> _changes = new List<(int, string, string)>();
-
-        public bool CanUndo => _changes.Count > 0;
 
         internal void Push(int offset, string removed, string inserted) => _changes.Add((offset, removed, inserted));
 

@@ -144,7 +144,6 @@ namespace ICSharpCode.AvalonEdit.Editing
                 _syncing = false;
             };
             Box.AddHandler(TextInputEvent, new TextCompositionEventHandler((s, e) => TextEntered?.Invoke(this, e)), true);
-            Box.PreviewTextInput += (s, e) => TextEntering?.Invoke(this, e);
         }
 
         internal TextBox Box { get; }
@@ -156,7 +155,6 @@ namespace ICSharpCode.AvalonEdit.Editing
         public TextAreaDefaultInputHandler DefaultInputHandler { get; }
 
         public event TextCompositionEventHandler TextEntered;
-        public event TextCompositionEventHandler TextEntering;
 
         /// <summary>Selects a stretch of the text (used by search).</summary>
         internal void Select(int offset, int length)
@@ -202,9 +200,8 @@ namespace ICSharpCode.AvalonEdit.Highlighting
 
 namespace ICSharpCode.AvalonEdit.Utils
 {
-    /// <summary>Text helpers of the editor.</summary>
+    /// <summary>Text helpers of the editor (the files import this namespace; none of its members is called).</summary>
     public static class TextUtilities
     {
-        public static bool IsWordPart(char c) => char.IsLetterOrDigit(c) || c == '_';
     }
 }

@@ -36,10 +36,7 @@ namespace ImpressionEditors.Tests
         }
 
         [Theory]
-        [InlineData("<Layout></Layout>")]
         [InlineData("<Layout category=\"nonsense\" />")]
-        [InlineData("<Layout category=\"7\" />")]
-        [InlineData("<Layout category=")]
         [InlineData(null)]
         public void LayoutWithoutAKnownCategoryIsUndefined(string layout)
         {

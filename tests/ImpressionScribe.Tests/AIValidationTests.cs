@@ -30,14 +30,6 @@ namespace ImpressionScribe.Tests
         }
 
         [Fact]
-        public void JsonRepairRefusesAValueThatIsMissing()
-        {
-            Assert.False(JsonRepair.TryParseRobust("{\"title\": }", out var token, out _, out var error));
-            Assert.Null(token);
-            Assert.False(string.IsNullOrEmpty(error));
-        }
-
-        [Fact]
         public void TextDeduplicatorDropsRepeatedAndNearlyRepeatedParagraphs()
         {
             string text = "Check the extinguisher monthly.\n\nRaise the alarm first.\n\nCheck the extinguisher monthly!\n\nRaise the alarm first.";

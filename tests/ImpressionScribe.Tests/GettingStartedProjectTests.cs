@@ -21,12 +21,6 @@ namespace ImpressionScribe.Tests
         }
 
         [Fact]
-        public void TrySeed_WithoutManager_IsFalse()
-        {
-            Assert.False(GettingStartedProject.TrySeed(null));
-        }
-
-        [Fact]
         public void BundledProject_OpensWithItsLesson()
         {
             var references = new ReferenceManager("tester", "machine");

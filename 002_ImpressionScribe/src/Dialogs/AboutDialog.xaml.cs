@@ -11,7 +11,7 @@ namespace ImpressionScribe.Dialogs
         private const string SupportEmail = "support@vendor.example";
         private const string WebsiteUrl = "https://www.vendor.example/";
         private const string PrivacyPolicyUrl = "https://www.vendor.example/api/privacy-policy.html";
-        private const string ApiBaseUrl = "https://www.vendor.example/api";
+        private static readonly string ApiBaseUrl = Properties.Settings.Default.LicenseServerUrl;
         private readonly Assembly _applicationAssembly;
         private readonly LicenseCache _licenseCache;
 
