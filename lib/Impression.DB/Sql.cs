@@ -19,7 +19,7 @@ namespace Impression.DB.Helpers
             {
                 DbParameter p = cmd.CreateParameter();
                 p.ParameterName = (string)args[i];
-                p.Value = args[i + 1] ?? "";
+                p.Value = args[i + 1] ?? DBNull.Value;
                 cmd.Parameters.Add(p);
             }
             return cmd;

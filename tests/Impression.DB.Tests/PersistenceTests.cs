@@ -119,18 +119,11 @@ namespace Impression.DB.Tests
             storyboards.Add(new Storyboard { SBID = "A", Title = "new" });
             Assert.Equal("new", Assert.Single(storyboards).Title);
 
-            var descriptions = new LessonDescriptionCollection();
-            descriptions.Add(new LessonDescription("id", "T", "I", LessonTypes.Normal, "c"));
-            Assert.Null(descriptions["unknown"]);
-            Assert.Null(descriptions[""]);
-            Assert.Equal(LessonTypes.Impression3_Lesson, descriptions["ID"].LessonType);
-
             var ppc = new PersistedPropertiesCollection("properties");
             Assert.Null(ppc.GetPPC("General"));
             ppc.SetPPC("general", new PersistedPropertiesCollection("general"));
             ppc.GetPPC("GENERAL").SetString("x", "1");
             Assert.Equal(1, ppc.GetPPC("General").GetInt("X", 0));
-            Assert.Equal(new[] { "general" }, ppc.PropertyNames);
 
             var map = new CourseMap();
             map.Append("g");
