@@ -9,7 +9,8 @@ dotnet test ImpressionSuite.sln -c Release --no-build 2>&1 | tee "$log"
 # Tests of the Mono (net48) side run under Mono's xunit console, where a project builds them.
 for t in tests/*.Tests/bin/Release/net48/*.Tests.dll; do
   [ -e "$t" ] || continue
-  runner=$(ls ~/.nuget/packages/xunit.runner.console/*/tools/net48/xunit.console.exe | tail -1)
+  packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: *//')
+  runner=$(ls "$packages"/xunit.runner.console/*/tools/net48/xunit.console.exe | tail -1)
   xvfb-run -a mono "$runner" "$t" 2>&1 | tee -a "$log"
 done
 # One closing line over all runners.
