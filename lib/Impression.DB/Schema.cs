@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Data.Common;
 using System.Linq;
@@ -40,7 +41,7 @@ namespace Impression.Database
             foreach (var t in tables)
             {
                 if (Exists(connection, t.Key)) continue;
-                if (!createMissing) throw new DbSchemaException("The database has no table " + t.Key + ".");
+                if (!createMissing) throw new InvalidOperationException("The database has no table " + t.Key + ".");
                 Sql.Execute(connection, null, t.Value);
                 made.Add(t.Key);
             }
@@ -60,11 +61,5 @@ namespace Impression.Database
                 return false;
             }
         }
-    }
-
-    /// <summary>The database lacks part of its schema.</summary>
-    public class DbSchemaException : System.Exception
-    {
-        public DbSchemaException(string message) : base(message) { }
     }
 }

@@ -89,7 +89,7 @@ namespace Impression.Persistence
             return copy;
         }
 
-        public XmlElement ToXml(XmlDocument doc)
+        internal XmlElement ToXml(XmlDocument doc)
         {
             if (doc == null) doc = new XmlDocument();
             XmlElement e = doc.CreateElement("cec");
@@ -98,7 +98,7 @@ namespace Impression.Persistence
             return e;
         }
 
-        public static ChildElementCollection FromXml(XmlElement element)
+        internal static ChildElementCollection FromXml(XmlElement element)
         {
             var cec = new ChildElementCollection(element.GetAttribute("name"));
             foreach (XmlNode n in element.ChildNodes)
@@ -108,7 +108,7 @@ namespace Impression.Persistence
             return cec;
         }
 
-        public JObject ToJson()
+        internal JObject ToJson()
         {
             var children = new JArray();
             foreach (var ce in this) children.Add(ce.ToJson());

@@ -28,7 +28,7 @@ namespace Impression.Persistence
             Classification = classification ?? "";
         }
 
-        public LessonDescription Clone() { return (LessonDescription)MemberwiseClone(); }
+        internal LessonDescription Clone() { return (LessonDescription)MemberwiseClone(); }
     }
 
     /// <summary>Lesson descriptions by lesson id (ignoring case), in the order added.</summary>
@@ -52,11 +52,6 @@ namespace Impression.Persistence
             if (description == null) throw new ArgumentNullException(nameof(description));
             int i = _list.FindIndex(d => string.Equals(d.LessonID, description.LessonID, StringComparison.OrdinalIgnoreCase));
             if (i >= 0) _list[i] = description; else _list.Add(description);
-        }
-
-        public void Remove(string lessonID)
-        {
-            _list.RemoveAll(d => string.Equals(d.LessonID, lessonID, StringComparison.OrdinalIgnoreCase));
         }
 
         public void Clear() { _list.Clear(); }
@@ -114,7 +109,7 @@ namespace Impression.Persistence
             return result;
         }
 
-        public static CourseMap FromXml(XmlElement element)
+        internal static CourseMap FromXml(XmlElement element)
         {
             var map = new CourseMap();
             if (element != null) map.ReadXml(element);

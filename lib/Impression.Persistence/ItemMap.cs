@@ -252,7 +252,7 @@ namespace Impression.Persistence
 
         // ---- XML and JSON ----
 
-        public XmlElement ToXml(XmlDocument doc)
+        internal XmlElement ToXml(XmlDocument doc)
         {
             if (doc == null) doc = new XmlDocument();
             XmlElement e = doc.CreateElement("map");
@@ -293,7 +293,7 @@ namespace Impression.Persistence
 
         protected virtual string JsonIdKey { get { return "id"; } }
 
-        public JObject ToJson()
+        internal JObject ToJson()
         {
             return new JObject { ["name"] = Name ?? "", ["items"] = NodesToJson(Root) };
         }

@@ -163,7 +163,7 @@ namespace Impression.Persistence
             return e == null ? null : FromXml(e);
         }
 
-        public static Lesson FromXml(XmlElement e)
+        internal static Lesson FromXml(XmlElement e)
         {
             var lesson = new Lesson(e.GetAttribute("title"), e.GetAttribute("identifier"), e.GetAttribute("lessonid"), e.GetAttribute("documentid"), false)
             {
@@ -185,7 +185,7 @@ namespace Impression.Persistence
 
         // ---- JSON ----
 
-        public JObject ToJson()
+        internal JObject ToJson()
         {
             var sbs = new JArray();
             foreach (var sb in _storyboards) sbs.Add(sb.ToJson());

@@ -121,7 +121,7 @@ namespace Impression.Persistence
             return result;
         }
 
-        public static LessonMap FromXml(XmlElement element)
+        internal static LessonMap FromXml(XmlElement element)
         {
             var map = new LessonMap();
             map.ReadXml(element);
@@ -178,6 +178,7 @@ namespace Impression.Persistence
             RemoveAll(m => string.Equals(m.Name, name, StringComparison.OrdinalIgnoreCase));
         }
 
+        /// <summary>The map of that name (ignoring case), or null.</summary>
         public LessonMap this[string name]
         {
             get { return Find(m => string.Equals(m.Name, name, StringComparison.OrdinalIgnoreCase)); }

@@ -122,7 +122,7 @@ namespace Impression.Persistence
             return e == null ? null : FromXml(e);
         }
 
-        public static Storyboard FromXml(XmlElement e)
+        internal static Storyboard FromXml(XmlElement e)
         {
             var sb = new Storyboard
             {

@@ -168,7 +168,6 @@ namespace Impression.Persistence
         public string HTMLString
         {
             get { return Color.A == 255 ? string.Format("#{0:X2}{1:X2}{2:X2}", Color.R, Color.G, Color.B) : ToHexString(); }
-            set { Color = Parse(value); }
         }
 
         /// <summary>#AARRGGBB.</summary>

@@ -1,0 +1,4 @@
+using System.Runtime.CompilerServices;
+
+// The databases keep the course map as its XML.
+[assembly: InternalsVisibleTo("Impression.DB")]
