@@ -1,5 +1,5 @@
 // Stand-in for Xceed AvalonDock's DockingManager and pane controls: shows a LayoutRoot as nested grids
-// (panels, with splitters), tab controls (panes) and a strip of buttons per edge (auto-hidden anchorables).
+// (panels, with splitters), tab controls (panes) and a strip of buttons at the bottom (auto-hidden anchorables).
 using System;
 using System.Linq;
 using System.Windows;
@@ -25,9 +25,6 @@ namespace Xceed.Wpf.AvalonDock
         public static readonly DependencyProperty DocumentPaneControlStyleProperty =
             DependencyProperty.Register(nameof(DocumentPaneControlStyle), typeof(Style), typeof(DockingManager), new PropertyMetadata(null, (d, e) => ((DockingManager)d).Rebuild()));
 
-        public static readonly DependencyProperty AnchorablePaneControlStyleProperty =
-            DependencyProperty.Register(nameof(AnchorablePaneControlStyle), typeof(Style), typeof(DockingManager), new PropertyMetadata(null, (d, e) => ((DockingManager)d).Rebuild()));
-
         private readonly ContentPresenter _host = new ContentPresenter();
         private bool _rebuildQueued;
 
@@ -47,12 +44,6 @@ namespace Xceed.Wpf.AvalonDock
         {
             get => (Style)GetValue(DocumentPaneControlStyleProperty);
             set => SetValue(DocumentPaneControlStyleProperty, value);
-        }
-
-        public Style AnchorablePaneControlStyle
-        {
-            get => (Style)GetValue(AnchorablePaneControlStyleProperty);
-            set => SetValue(AnchorablePaneControlStyleProperty, value);
         }
 
         public override void OnApplyTemplate()
@@ -90,10 +81,7 @@ namespace Xceed.Wpf.AvalonDock
             }
 
             var dock = new DockPanel();
-            AddSide(dock, root.TopSide, Dock.Top);
-            AddSide(dock, root.BottomSide, Dock.Bottom);
-            AddSide(dock, root.LeftSide, Dock.Left);
-            AddSide(dock, root.RightSide, Dock.Right);
+            AddBottomSide(dock, root.BottomSide);
             if (root.RootPanel != null) dock.Children.Add(Build(root.RootPanel));
             _host.Content = dock;
         }
@@ -107,17 +95,17 @@ namespace Xceed.Wpf.AvalonDock
                 ReleaseContents((DependencyObject)child);
         }
 
-        private void AddSide(DockPanel dock, LayoutAnchorSide side, Dock edge)
+        private void AddBottomSide(DockPanel dock, LayoutAnchorSide side)
         {
             if (side == null) return;
-            var strip = new StackPanel { Orientation = edge == Dock.Top || edge == Dock.Bottom ? Orientation.Horizontal : Orientation.Vertical };
+            var strip = new StackPanel { Orientation = Orientation.Horizontal };
             foreach (LayoutAnchorable anchorable in side.Children.SelectMany(g => g.Children))
             {
                 var button = new Button { Content = anchorable.Title, Margin = new Thickness(2) };
                 button.Click += (s, e) => anchorable.ToggleAutoHide();
                 strip.Children.Add(button);
             }
-            DockPanel.SetDock(strip, edge);
+            DockPanel.SetDock(strip, Dock.Bottom);
             dock.Children.Add(strip);
         }
 
@@ -129,7 +117,7 @@ namespace Xceed.Wpf.AvalonDock
                 case LayoutDocumentPaneGroup group: return BuildGrid(group.Orientation, group.Children.Cast<ILayoutElement>().ToList());
                 case LayoutAnchorablePaneGroup group: return BuildGrid(group.Orientation, group.Children.Cast<ILayoutElement>().ToList());
                 case LayoutDocumentPane pane: return BuildPane(new LayoutDocumentPaneControl { Style = DocumentPaneControlStyle }, pane.Children.ToList());
-                case LayoutAnchorablePane pane: return BuildPane(new LayoutAnchorablePaneControl { Style = AnchorablePaneControlStyle }, pane.Children.Cast<LayoutContent>().ToList());
+                case LayoutAnchorablePane pane: return BuildPane(new LayoutAnchorablePaneControl(), pane.Children.Cast<LayoutContent>().ToList());
                 default: return new Grid();
             }
         }

@@ -184,7 +184,7 @@ namespace Xceed.Wpf.AvalonDock.Layout
     public class LayoutRoot : LayoutElement, ILayoutContainer
     {
         private LayoutPanel _rootPanel;
-        private LayoutAnchorSide _topSide, _bottomSide, _leftSide, _rightSide;
+        private LayoutAnchorSide _bottomSide;
 
         public LayoutRoot()
         {
@@ -199,24 +199,18 @@ namespace Xceed.Wpf.AvalonDock.Layout
         internal void RaiseUpdated() => Updated?.Invoke(this, EventArgs.Empty);
 
         public LayoutPanel RootPanel { get => _rootPanel; set => SetChild(ref _rootPanel, value); }
-        public LayoutAnchorSide TopSide { get => _topSide; set => SetChild(ref _topSide, value); }
         public LayoutAnchorSide BottomSide { get => _bottomSide; set => SetChild(ref _bottomSide, value); }
-        public LayoutAnchorSide LeftSide { get => _leftSide; set => SetChild(ref _leftSide, value); }
-        public LayoutAnchorSide RightSide { get => _rightSide; set => SetChild(ref _rightSide, value); }
         public LayoutHiddenList Hidden { get; }
 
         public IEnumerable<ILayoutElement> Children =>
-            new ILayoutElement[] { RootPanel, TopSide, BottomSide, LeftSide, RightSide, Hidden }.Where(c => c != null);
+            new ILayoutElement[] { RootPanel, BottomSide, Hidden }.Where(c => c != null);
 
         public int ChildrenCount => Children.Count();
 
         public void RemoveChild(ILayoutElement element)
         {
             if (element == RootPanel) RootPanel = null;
-            else if (element == TopSide) TopSide = null;
             else if (element == BottomSide) BottomSide = null;
-            else if (element == LeftSide) LeftSide = null;
-            else if (element == RightSide) RightSide = null;
         }
 
         private void SetChild<T>(ref T field, T value, [CallerMemberName] string name = null) where T : LayoutElement

@@ -30,26 +30,17 @@ namespace Xceed.Wpf.AvalonDock.Layout.Serialization
             _manager = manager ?? throw new ArgumentNullException(nameof(manager));
         }
 
-        public DockingManager Manager => _manager;
-
         public event EventHandler<LayoutSerializationCallbackEventArgs> LayoutSerializationCallback;
 
         public void Serialize(TextWriter writer) => ToXml(_manager.Layout).Save(writer);
-        public void Serialize(Stream stream) => ToXml(_manager.Layout).Save(stream);
-        public void Serialize(string filepath) => ToXml(_manager.Layout).Save(filepath);
 
         public void Deserialize(TextReader reader) => Apply(XDocument.Load(reader));
-        public void Deserialize(Stream stream) => Apply(XDocument.Load(stream));
-        public void Deserialize(string filepath) => Apply(XDocument.Load(filepath));
 
         private static XDocument ToXml(LayoutRoot root)
         {
             var element = new XElement(nameof(LayoutRoot));
             if (root.RootPanel != null) element.Add(new XElement("RootPanel", Write(root.RootPanel)));
-            AddSide(element, "TopSide", root.TopSide);
             AddSide(element, "BottomSide", root.BottomSide);
-            AddSide(element, "LeftSide", root.LeftSide);
-            AddSide(element, "RightSide", root.RightSide);
             element.Add(new XElement("Hidden", root.Hidden.Children.Select(Write)));
             return new XDocument(element);
         }
@@ -115,10 +106,7 @@ namespace Xceed.Wpf.AvalonDock.Layout.Serialization
             var root = new LayoutRoot();
             XElement panel = rootElement.Element("RootPanel")?.Elements().FirstOrDefault();
             if (panel != null) root.RootPanel = (LayoutPanel)Read(panel);
-            root.TopSide = ReadSide(rootElement, "TopSide");
             root.BottomSide = ReadSide(rootElement, "BottomSide");
-            root.LeftSide = ReadSide(rootElement, "LeftSide");
-            root.RightSide = ReadSide(rootElement, "RightSide");
             foreach (XElement hidden in rootElement.Element("Hidden")?.Elements() ?? Enumerable.Empty<XElement>())
                 root.Hidden.Children.Add((LayoutAnchorable)Read(hidden));
 
