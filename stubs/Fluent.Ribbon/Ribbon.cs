@@ -200,12 +200,8 @@ namespace Fluent
         }
 
         public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(ToggleButton));
-        public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(ToggleButton));
-        public static readonly DependencyProperty LargeIconProperty = RibbonControl.LargeIconProperty.AddOwner(typeof(ToggleButton));
 
         public object Header { get => GetValue(HeaderProperty); set => SetValue(HeaderProperty, value); }
-        public object Icon { get => GetValue(IconProperty); set => SetValue(IconProperty, value); }
-        public object LargeIcon { get => GetValue(LargeIconProperty); set => SetValue(LargeIconProperty, value); }
     }
 
     public class RadioButton : System.Windows.Controls.RadioButton
@@ -216,10 +212,8 @@ namespace Fluent
         }
 
         public static readonly DependencyProperty HeaderProperty = RibbonControl.HeaderProperty.AddOwner(typeof(RadioButton));
-        public static readonly DependencyProperty IconProperty = RibbonControl.IconProperty.AddOwner(typeof(RadioButton));
 
         public object Header { get => GetValue(HeaderProperty); set => SetValue(HeaderProperty, value); }
-        public object Icon { get => GetValue(IconProperty); set => SetValue(IconProperty, value); }
     }
 
     public class MenuItem : System.Windows.Controls.MenuItem
@@ -229,55 +223,35 @@ namespace Fluent
     /// <summary>A ribbon button that drops down a list of MenuItems.</summary>
     public class DropDownButton : System.Windows.Controls.MenuItem
     {
-        public static readonly DependencyProperty LargeIconProperty = RibbonControl.LargeIconProperty.AddOwner(typeof(DropDownButton));
-
-        public object LargeIcon { get => GetValue(LargeIconProperty); set => SetValue(LargeIconProperty, value); }
     }
 
     public enum DismissPopupMode
     {
-        Always,
-        MouseNotOver
+        Always
     }
 
     public enum DismissPopupReason
     {
-        Undefined,
-        ShowingKeyTips
-    }
-
-    public delegate void DismissPopupEventHandler(object sender, DismissPopupEventArgs e);
-
-    public class DismissPopupEventArgs : RoutedEventArgs
-    {
-        public DismissPopupMode DismissMode { get; }
-        public DismissPopupReason DismissReason { get; }
-
-        public DismissPopupEventArgs(DismissPopupMode dismissMode, DismissPopupReason dismissReason)
-            : base(PopupService.DismissPopupEvent)
-        {
-            DismissMode = dismissMode;
-            DismissReason = dismissReason;
-        }
+        Undefined
     }
 
     /// <summary>Asks the popups (drop-down buttons, backstage) around an element to close.</summary>
     public static class PopupService
     {
         public static readonly RoutedEvent DismissPopupEvent =
-            EventManager.RegisterRoutedEvent("DismissPopup", RoutingStrategy.Bubble, typeof(DismissPopupEventHandler), typeof(PopupService));
+            EventManager.RegisterRoutedEvent("DismissPopup", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(PopupService));
 
         static PopupService()
         {
-            EventManager.RegisterClassHandler(typeof(System.Windows.Controls.MenuItem), DismissPopupEvent, new DismissPopupEventHandler((s, e) => ((System.Windows.Controls.MenuItem)s).IsSubmenuOpen = false));
-            EventManager.RegisterClassHandler(typeof(Backstage), DismissPopupEvent, new DismissPopupEventHandler((sender, e) => ((Backstage)sender).IsOpen = false));
+            EventManager.RegisterClassHandler(typeof(System.Windows.Controls.MenuItem), DismissPopupEvent, new RoutedEventHandler((s, e) => ((System.Windows.Controls.MenuItem)s).IsSubmenuOpen = false));
+            EventManager.RegisterClassHandler(typeof(Backstage), DismissPopupEvent, new RoutedEventHandler((sender, e) => ((Backstage)sender).IsOpen = false));
         }
 
         public static void RaiseDismissPopupEvent(object sender, DismissPopupMode mode, DismissPopupReason reason = DismissPopupReason.Undefined)
         {
             if (sender is UIElement element)
             {
-                element.RaiseEvent(new DismissPopupEventArgs(mode, reason));
+                element.RaiseEvent(new RoutedEventArgs(DismissPopupEvent));
             }
         }
     }

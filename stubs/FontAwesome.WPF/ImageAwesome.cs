@@ -1,5 +1,5 @@
 // Stand-in for FontAwesome.WPF (FontAwesomeIcon, ImageAwesome): the icon font is not to be had, so an icon
-// is drawn as a plain symbol (or the first letter of its name) in the given brush.
+// is drawn as a plain symbol (or the first letter of its name) in the given brush (black on an ImageAwesome).
 using System.Globalization;
 using System.Windows;
 using System.Windows.Controls;
@@ -27,25 +27,16 @@ namespace FontAwesome.WPF
         public static readonly DependencyProperty IconProperty =
             DependencyProperty.Register(nameof(Icon), typeof(FontAwesomeIcon), typeof(ImageAwesome), new PropertyMetadata(FontAwesomeIcon.None, OnAppearanceChanged));
 
-        public static readonly DependencyProperty ForegroundProperty =
-            DependencyProperty.Register(nameof(Foreground), typeof(Brush), typeof(ImageAwesome), new PropertyMetadata(Brushes.Black, OnAppearanceChanged));
-
         public FontAwesomeIcon Icon
         {
             get => (FontAwesomeIcon)GetValue(IconProperty);
             set => SetValue(IconProperty, value);
         }
 
-        public Brush Foreground
-        {
-            get => (Brush)GetValue(ForegroundProperty);
-            set => SetValue(ForegroundProperty, value);
-        }
-
         private static void OnAppearanceChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             var image = (ImageAwesome)d;
-            image.Source = CreateImageSource(image.Icon, image.Foreground, 100.0);
+            image.Source = CreateImageSource(image.Icon, Brushes.Black, 100.0);
         }
 
         private static string Symbol(FontAwesomeIcon icon)

@@ -1,6 +1,6 @@
 // Stand-in for the licence/payment server (the *.php endpoints Scribe's PaymentApiClient posts to), on
 // 127.0.0.1. It issues no licence keys, so every licence check, activation and transfer is refused. Orders
-// can be started and stay pending; only a test's own call of MarkPaid sets one paid.
+// can be started and stay pending.
 using System;
 using System.Collections.Concurrent;
 using System.IO;
@@ -20,31 +20,22 @@ namespace LicenseServer
         private readonly HttpListener _listener = new HttpListener();
         private readonly ConcurrentDictionary<string, JObject> _orders = new ConcurrentDictionary<string, JObject>(StringComparer.Ordinal);
         private readonly JArray _plans;
-        private readonly Task _loop;
 
         /// <summary>Starts listening on 127.0.0.1 at the port given, or at a free one for 0.</summary>
-        public LicenseStandIn(int port = 0, string plansFile = null)
+        public LicenseStandIn(int port = 0)
         {
             Port = port > 0 ? port : FreePort();
-            string plansPath = plansFile ?? Path.Combine(AppContext.BaseDirectory, "plans.json");
+            string plansPath = Path.Combine(AppContext.BaseDirectory, "plans.json");
             _plans = File.Exists(plansPath) ? JArray.Parse(File.ReadAllText(plansPath)) : new JArray();
             _listener.Prefixes.Add($"http://127.0.0.1:{Port}/");
             _listener.Start();
-            _loop = Task.Run(ServeAsync);
+            _ = Task.Run(ServeAsync);
         }
 
         public int Port { get; }
 
         /// <summary>The base address to give PaymentApiClient.</summary>
         public string ApiBaseUrl => $"http://127.0.0.1:{Port}/api";
-
-        /// <summary>Sets a started order paid. Only tests call this; no request can.</summary>
-        public bool MarkPaid(string orderId)
-        {
-            if (orderId == null || !_orders.TryGetValue(orderId, out JObject order)) return false;
-            lock (order) order["status"] = "checkout_completed";
-            return true;
-        }
 
         private static int FreePort()
         {
@@ -129,8 +120,7 @@ namespace LicenseServer
                 Reply(context, 404, new JObject { ["message"] = "Order not found" });
                 return;
             }
-            lock (order)
-                Reply(context, 200, new JObject { ["orderId"] = orderId, ["status"] = order["status"] });
+            Reply(context, 200, new JObject { ["orderId"] = orderId, ["status"] = order["status"] });
         }
 
         // The page the payment window shows: it takes no payment.

@@ -34,8 +34,6 @@ namespace Newtonsoft.Json.Schema
                 throw new JSchemaException("Could not read the JSON schema: " + ex.Message, ex);
             }
         }
-
-        public override string ToString() => Inner.ToJson();
     }
 
     public class ValidationError
@@ -43,8 +41,6 @@ namespace Newtonsoft.Json.Schema
         public string Message { get; internal set; }
         public string Path { get; internal set; }
         public object Value { get; internal set; }
-        public int LineNumber { get; internal set; }
-        public int LinePosition { get; internal set; }
         public IList<ValidationError> ChildErrors { get; } = new List<ValidationError>();
 
         internal static ValidationError From(NJsonSchema.Validation.ValidationError error, JToken root)
@@ -54,9 +50,7 @@ namespace Newtonsoft.Json.Schema
             {
                 Message = error.Kind + (string.IsNullOrEmpty(error.Property) ? string.Empty : " (" + error.Property + ")"),
                 Path = path,
-                Value = Find(root, path),
-                LineNumber = error.LineNumber,
-                LinePosition = error.LinePosition
+                Value = Find(root, path)
             };
             if (error is NJsonSchema.Validation.ChildSchemaValidationError child)
                 foreach (var inner in child.Errors.SelectMany(e => e.Value))
@@ -82,8 +76,6 @@ namespace Newtonsoft.Json.Schema
 
     public static class SchemaExtensions
     {
-        public static bool IsValid(this JToken source, JSchema schema) => Validate(source, schema).Count == 0;
-
         public static bool IsValid(this JToken source, JSchema schema, out IList<ValidationError> errors)
         {
             errors = Validate(source, schema);
@@ -111,8 +103,6 @@ namespace Newtonsoft.Json.Schema
         }
 
         public ValidationError ValidationError { get; }
-        public string Message => ValidationError.Message;
-        public string Path => ValidationError.Path;
     }
 
     public delegate void SchemaValidationEventHandler(object sender, SchemaValidationEventArgs e);
