@@ -74,15 +74,12 @@ namespace AiStandIns
             context.Response.OutputStream.Close();
         }
 
-        /// <summary>Writes server-sent events ("event:" and "data:" lines), or bare data lines when the name is null.</summary>
+        /// <summary>Writes server-sent events ("event:" and "data:" lines).</summary>
         protected static void Events(HttpListenerContext context, params (string Name, JToken Data)[] events)
         {
             var text = new StringBuilder();
             foreach (var e in events)
-            {
-                if (e.Name != null) text.Append("event: ").Append(e.Name).Append('\n');
-                text.Append("data: ").Append(e.Data.ToString(Formatting.None)).Append("\n\n");
-            }
+                text.Append("event: ").Append(e.Name).Append('\n').Append("data: ").Append(e.Data.ToString(Formatting.None)).Append("\n\n");
             Bytes(context, 200, "text/event-stream", Encoding.UTF8.GetBytes(text.ToString()));
         }
 

@@ -30,7 +30,7 @@ namespace AiStandIns
             });
         }
 
-        public static string FromReferences(string prompt)
+        private static string FromReferences(string prompt)
         {
             string question = OpenAIStandIn.Instructions(prompt);
             var words = Regex.Matches(question.ToLowerInvariant(), "[a-z0-9]{3,}").Select(m => m.Value).ToHashSet();

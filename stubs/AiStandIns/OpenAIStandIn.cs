@@ -245,7 +245,7 @@ namespace AiStandIns
         }
 
         /// <summary>A PNG of one colour, worked out from the prompt's words.</summary>
-        public static byte[] Png(int width, int height, string prompt)
+        private static byte[] Png(int width, int height, string prompt)
         {
             uint hash = 2166136261;
             foreach (char c in prompt) hash = (hash ^ c) * 16777619;
@@ -401,7 +401,7 @@ namespace AiStandIns
         }
 
         /// <summary>Words hashed into the vector's dimensions and the vector made unit length, so texts sharing words lie close.</summary>
-        public static float[] Embed(string text, int dimensions)
+        private static float[] Embed(string text, int dimensions)
         {
             var vector = new float[dimensions];
             foreach (Match word in Regex.Matches((text ?? "").ToLowerInvariant(), "[a-z0-9]+"))
