@@ -52,9 +52,7 @@ namespace ImpressionCanvas
         /// <summary>"#RRGGBB" for an opaque colour, "#AARRGGBB" otherwise.</summary>
         public static string ToHexaString(this Color color)
         {
-            return color.A == 255
-                ? string.Format("#{0:X2}{1:X2}{2:X2}", color.R, color.G, color.B)
-                : string.Format("#{0:X2}{1:X2}{2:X2}{3:X2}", color.A, color.R, color.G, color.B);
+            return new ColorData(color).HTMLString;
         }
     }
 }

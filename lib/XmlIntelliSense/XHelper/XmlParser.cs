@@ -196,11 +196,11 @@ namespace XmlIntelliSense.App.XHelper
 
                 int close;
                 if (string.CompareOrdinal(xml, i, "<!--", 0, 4) == 0)
-                    close = Find(xml, "-->", i + 4, end, 3);
+                    close = Find(xml, "-->", i + 4, end);
                 else if (string.CompareOrdinal(xml, i, "<![CDATA[", 0, 9) == 0)
-                    close = Find(xml, "]]>", i + 9, end, 3);
+                    close = Find(xml, "]]>", i + 9, end);
                 else if (string.CompareOrdinal(xml, i, "<?", 0, 2) == 0)
-                    close = Find(xml, "?>", i + 2, end, 2);
+                    close = Find(xml, "?>", i + 2, end);
                 else
                     close = TagEnd(xml, i + 1, end);
 
@@ -250,10 +250,10 @@ namespace XmlIntelliSense.App.XHelper
             return -1;
         }
 
-        private static int Find(string xml, string token, int index, int end, int length)
+        private static int Find(string xml, string token, int index, int end)
         {
             int found = xml.IndexOf(token, index, System.StringComparison.Ordinal);
-            return found < 0 || found + length > end ? -1 : found + length;
+            return found < 0 || found + token.Length > end ? -1 : found + token.Length;
         }
 
         private static XmlElementInformation ToInformation(List<string> names)
