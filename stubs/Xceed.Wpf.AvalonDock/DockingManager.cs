@@ -117,7 +117,7 @@ namespace Xceed.Wpf.AvalonDock
                 case LayoutDocumentPaneGroup group: return BuildGrid(group.Orientation, group.Children.Cast<ILayoutElement>().ToList());
                 case LayoutAnchorablePaneGroup group: return BuildGrid(group.Orientation, group.Children.Cast<ILayoutElement>().ToList());
                 case LayoutDocumentPane pane: return BuildPane(new LayoutDocumentPaneControl { Style = DocumentPaneControlStyle }, pane.Children.ToList());
-                case LayoutAnchorablePane pane: return BuildPane(new LayoutAnchorablePaneControl(), pane.Children.Cast<LayoutContent>().ToList());
+                case LayoutAnchorablePane pane: return BuildPane(new TabControl { TabStripPlacement = Dock.Bottom }, pane.Children.Cast<LayoutContent>().ToList());
                 default: return new Grid();
             }
         }
@@ -191,14 +191,5 @@ namespace Xceed.Wpf.AvalonDock.Controls
     /// <summary>The tab control that shows a LayoutDocumentPane.</summary>
     public class LayoutDocumentPaneControl : TabControl
     {
-    }
-
-    /// <summary>The tab control that shows a LayoutAnchorablePane.</summary>
-    public class LayoutAnchorablePaneControl : TabControl
-    {
-        public LayoutAnchorablePaneControl()
-        {
-            TabStripPlacement = Dock.Bottom;
-        }
     }
 }
