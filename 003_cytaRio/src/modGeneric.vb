@@ -323,9 +323,10 @@ Friend Module modGeneric
     ''' </summary>
     Private Function EscapeUrlPath(ByVal url As String) As String
         Dim sb As New StringBuilder
-        For Each c As Char In url
-            If sb.ToString().IndexOfAny("#?".ToCharArray()) >= 0 _
-             OrElse (c > " "c AndAlso c < ChrW(127) AndAlso """<>{}|\^`".IndexOf(c) < 0) Then
+        Dim cut As Integer = url.IndexOfAny("#?".ToCharArray())
+        If cut < 0 Then cut = url.Length
+        For Each c As Char In url.Substring(0, cut)
+            If c > " "c AndAlso c < ChrW(127) AndAlso """<>{}|\^`".IndexOf(c) < 0 Then
                 sb.Append(c)
             Else
                 For Each b As Byte In Encoding.UTF8.GetBytes(c.ToString())
@@ -333,7 +334,7 @@ Friend Module modGeneric
                 Next
             End If
         Next
-        Return sb.ToString()
+        Return sb.Append(url.Substring(cut)).ToString()
     End Function
 
 
