@@ -62,7 +62,7 @@ namespace Impression.DB
                 doc.LoadXml(map);
                 course.Map = CourseMap.FromXml(doc.DocumentElement);
             }
-            foreach (var row in Sql.Rows(c, t, "SELECT lesson_id, title, identifier, lesson_type, classification FROM lessons ORDER BY lesson_id"))
+            foreach (var row in Sql.Rows(c, t, DBLessons.DescriptionColumns + " ORDER BY lesson_id"))
                 course.LessonDescriptions.Add(DBLessons.Description(row));
             if (includeProjectProperties) course.ProjectProperties = ReadProjectProperties(c, t);
             return course;

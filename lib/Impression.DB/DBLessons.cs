@@ -15,6 +15,8 @@ namespace Impression.DB
 
         internal DBLessons(ContentDatabase db) { _db = db; }
 
+        internal const string DescriptionColumns = "SELECT lesson_id, title, identifier, lesson_type, classification FROM lessons";
+
         internal static LessonDescription Description(Dictionary<string, object> row)
         {
             return new LessonDescription(Sql.Text(row, "lesson_id"), Sql.Text(row, "title"), Sql.Text(row, "identifier"),
@@ -60,14 +62,14 @@ namespace Impression.DB
         /// (The flag is kept for callers; every call reads the database.)</summary>
         public LessonDescription GetDescription(string lessonID, bool refresh = false)
         {
-            var rows = _db.Read(c => Sql.Rows(c, null, "SELECT lesson_id, title, identifier, lesson_type, classification FROM lessons WHERE lesson_id = @id", "@id", lessonID ?? ""));
+            var rows = _db.Read(c => Sql.Rows(c, null, DescriptionColumns + " WHERE lesson_id = @id", "@id", lessonID ?? ""));
             return rows.Count > 0 ? Description(rows[0]) : null;
         }
 
         /// <summary>Every lesson and group description.</summary>
         public List<LessonDescription> GetDescriptions(bool refresh)
         {
-            return _db.Read(c => Sql.Rows(c, null, "SELECT lesson_id, title, identifier, lesson_type, classification FROM lessons ORDER BY title, lesson_id"))
+            return _db.Read(c => Sql.Rows(c, null, DescriptionColumns + " ORDER BY title, lesson_id"))
                 .Select(Description).ToList();
         }
 

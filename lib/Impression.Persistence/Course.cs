@@ -83,11 +83,7 @@ namespace Impression.Persistence
         }
 
         /// <summary>The first lesson id in linear order, or "".</summary>
-        public string FirstLessonID()
-        {
-            var all = ToArray();
-            return all.Length > 0 ? all[0] : "";
-        }
+        public string FirstLessonID() { return FirstID(); }
 
         /// <summary>The same ids with every item at the top level, in linear order.</summary>
         public CourseMap GetLinearMap()

@@ -272,8 +272,6 @@ namespace Impression.Persistence
 
         protected virtual void WriteXmlAttributes(XmlElement e) { e.SetAttribute("name", Name ?? ""); }
 
-        protected virtual void ReadXmlAttributes(XmlElement e) { Name = e.GetAttribute("name"); }
-
         public XmlElement ToXml(XmlDocument doc, bool saveNamespace = false)
         {
             if (doc == null) doc = new XmlDocument();
