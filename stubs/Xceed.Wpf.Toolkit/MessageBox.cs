@@ -9,9 +9,6 @@ namespace Xceed.Wpf.Toolkit
         public static MessageBoxResult Show(string messageText) =>
             System.Windows.MessageBox.Show(messageText);
 
-        public static MessageBoxResult Show(string messageText, string caption) =>
-            System.Windows.MessageBox.Show(messageText, caption);
-
         public static MessageBoxResult Show(string messageText, string caption, MessageBoxButton button) =>
             System.Windows.MessageBox.Show(messageText, caption, button);
 
@@ -23,9 +20,6 @@ namespace Xceed.Wpf.Toolkit
 
         public static MessageBoxResult Show(Window owner, string messageText) =>
             owner == null ? Show(messageText) : System.Windows.MessageBox.Show(owner, messageText);
-
-        public static MessageBoxResult Show(Window owner, string messageText, string caption) =>
-            owner == null ? Show(messageText, caption) : System.Windows.MessageBox.Show(owner, messageText, caption);
 
         public static MessageBoxResult Show(Window owner, string messageText, string caption, MessageBoxButton button) =>
             owner == null ? Show(messageText, caption, button) : System.Windows.MessageBox.Show(owner, messageText, caption, button);
