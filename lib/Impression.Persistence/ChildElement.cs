@@ -77,11 +77,6 @@ namespace Impression.Persistence
 
         public int Length { get { return Count; } }
 
-        public void InsertRange(int index, ChildElementCollection items)
-        {
-            base.InsertRange(index, (IEnumerable<ChildElement>)items);
-        }
-
         public object Clone()
         {
             var copy = new ChildElementCollection(Name);

@@ -24,8 +24,6 @@ namespace Impression.Persistence
 
         public string Name { get; set; }
 
-        public ItemMap() : this("") { }
-
         public ItemMap(string name) { Name = name ?? ""; }
 
         // ---- navigation over the tree ----

@@ -171,7 +171,7 @@ namespace Impression.Persistence
             }
         }
 
-        internal string DefaultName { get { return _defaultName ?? (Count > 0 ? this[0].Name : ""); } set { _defaultName = value; } }
+        internal string DefaultName { get { return _defaultName ?? (Count > 0 ? this[0].Name : ""); } }
 
         public void Remove(string name)
         {
