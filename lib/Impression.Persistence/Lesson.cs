@@ -155,10 +155,7 @@ namespace Impression.Persistence
         public static Lesson FromXml(string xml)
         {
             if (string.IsNullOrWhiteSpace(xml)) return null;
-            // Whitespace is kept so that text values come back exactly.
-            var doc = new XmlDocument { PreserveWhitespace = true };
-            doc.LoadXml(xml);
-            XmlElement e = doc.DocumentElement;
+            XmlElement e = XmlText.Read(xml);
             if (e.LocalName != "lesson") e = e.SelectSingleNode(".//lesson") as XmlElement;
             return e == null ? null : FromXml(e);
         }

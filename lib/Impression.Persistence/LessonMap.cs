@@ -28,8 +28,6 @@ namespace Impression.Persistence
 
         public void AppendChild(Storyboard parent, LessonMap map) { AppendChild(parent.SBID, map); }
 
-        public void AppendChild(string parentSBID, LessonMap map) { AppendChild(parentSBID, (ItemMap)map); }
-
         public bool Contains(Storyboard storyboard) { return storyboard != null && Contains(storyboard.SBID); }
 
         public string FirstSBID() { return FirstID(); }

@@ -448,10 +448,7 @@ namespace Impression.Persistence
         public static PersistedPropertiesCollection FromXml(string xml)
         {
             if (string.IsNullOrWhiteSpace(xml)) return null;
-            // Whitespace is kept so that text values come back exactly.
-            var doc = new XmlDocument { PreserveWhitespace = true };
-            doc.LoadXml(xml);
-            return FromXml(doc.DocumentElement);
+            return FromXml(XmlText.Read(xml));
         }
 
         public static PersistedPropertiesCollection FromXml(XmlElement element)
@@ -586,6 +583,14 @@ namespace Impression.Persistence
 
     internal static class XmlText
     {
+        /// <summary>The document element of the text; whitespace is kept so that text values come back exactly.</summary>
+        internal static XmlElement Read(string xml)
+        {
+            var doc = new XmlDocument { PreserveWhitespace = true };
+            doc.LoadXml(xml);
+            return doc.DocumentElement;
+        }
+
         internal static string Write(XmlNode node, bool formatted)
         {
             // Entitized new lines keep a value's \r when it is read back.

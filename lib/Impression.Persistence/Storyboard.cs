@@ -114,10 +114,7 @@ namespace Impression.Persistence
         public static Storyboard FromXml(string xml)
         {
             if (string.IsNullOrWhiteSpace(xml)) return null;
-            // Whitespace is kept so that text values come back exactly.
-            var doc = new XmlDocument { PreserveWhitespace = true };
-            doc.LoadXml(xml);
-            XmlElement e = doc.DocumentElement;
+            XmlElement e = XmlText.Read(xml);
             if (e.LocalName != "storyboard") e = e.SelectSingleNode(".//storyboard") as XmlElement;
             return e == null ? null : FromXml(e);
         }
