@@ -28,7 +28,12 @@ namespace Impression.Editors.DataEditors
         /// <summary>The property and sequencer controls of the last layout set.</summary>
         public List<IEditorControl> EditorControls { get; } = new List<IEditorControl>();
 
-        public IEnumerable<ILayoutControl> Controls => EditorControls.OfType<ILayoutControl>();
+        /// <summary>Shows a property again after it was changed elsewhere (undo, an assistant).</summary>
+        public void UpdateProperty(string propertyName)
+        {
+            foreach (var control in EditorControls.OfType<ILayoutControl>().Where(c => string.Equals(c.PropertyName, propertyName, System.StringComparison.OrdinalIgnoreCase)))
+                control.UpdateView();
+        }
 
         /// <summary>Set when the data is an item of a sequencer; its controls name both.</summary>
         public ISequencerControl ParentSequencer { get; set; }

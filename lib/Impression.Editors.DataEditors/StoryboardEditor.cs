@@ -1,5 +1,4 @@
 using System;
-using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 using System.Xml;
@@ -124,8 +123,7 @@ namespace Impression.Editors.DataEditors
                     _identifier.Text = sb.Identifier ?? "";
                     break;
                 default:
-                    foreach (var control in _generator.Controls.Where(c => string.Equals(c.PropertyName, propertyName, StringComparison.OrdinalIgnoreCase)))
-                        control.UpdateView();
+                    _generator.UpdateProperty(propertyName);
                     _commonPanel?.UpdateProperty(propertyName);
                     _remediationPanel?.UpdateProperty(propertyName);
                     break;

@@ -1,4 +1,3 @@
-using System.Linq;
 using System.Windows.Controls;
 using System.Xml.Linq;
 using Impression.Components;
@@ -32,8 +31,7 @@ namespace Impression.Editors.DataEditors.UserControls
         /// <summary>Shows a property again after it was changed elsewhere (undo, an assistant).</summary>
         public void UpdateProperty(string propertyName)
         {
-            foreach (var control in _generator.Controls.Where(c => string.Equals(c.PropertyName, propertyName, System.StringComparison.OrdinalIgnoreCase)))
-                control.UpdateView();
+            _generator.UpdateProperty(propertyName);
         }
     }
 
