@@ -140,7 +140,9 @@ namespace Impression.Connect
                 PersistedPropertiesCollection answer;
                 try
                 {
-                    answer = PersistedPropertiesCollection.FromXml(Call("events?app=" + Uri.EscapeDataString(ApplicationID) + "&after=" + _lastNotice));
+                    // No answer under that name: whatever listens on the port now is not Scribe's server.
+                    answer = PersistedPropertiesCollection.FromXml(Call("events?app=" + Uri.EscapeDataString(ApplicationID) + "&after=" + _lastNotice))
+                        ?? throw new WebException("No connect server answers on port " + Port);
                     failures = 0;
                 }
                 catch (WebException)
