@@ -406,7 +406,7 @@ namespace Impression.Connect
         {
             ConnectApp app;
             lock (_gate) app = _apps.FirstOrDefault(a => a.ApplicationID == applicationID && a.ApplicationType != ApplicationTypes.ConnectServer);
-            var folder = app == null ? null : Path.GetFullPath(app.Folder);
+            var folder = app == null ? null : Path.GetFullPath(app.Folder).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
             var full = folder == null ? null : Path.GetFullPath(Path.Combine(folder, file == "" ? Path.GetFileName(app.ApplicationFilename) : file));
             if (full == null || !full.StartsWith(folder, StringComparison.OrdinalIgnoreCase) || !File.Exists(full))
             {

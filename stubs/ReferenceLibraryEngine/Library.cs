@@ -280,7 +280,7 @@ namespace Impression.ReferenceLibrary
                     document.Error = null;
                 }
             }
-            catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException)
+            catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException || ex is InvalidDataException)
             {
                 lock (_gate) { document.Stage = "failed"; document.Error = ex.Message; }
             }
