@@ -76,10 +76,17 @@ namespace ImpressionScribe.AI.OpenAI
             OnLessonEditabilityChanged(this, EventArgs.Empty);
 
             if (_lessonAssistant != null)
+            {
                 _lessonAssistant.CancelRequested += LessonAssistant_CancelRequested;
+                _lessonAssistant.DataChanged += OnLessonDataChanged;
+                _lessonAssistant.StoryboardUpdated += LessonAssistant_StoryboardUpdated;
+            }
 
             if (_storyboardAssistant != null)
+            {
                 _storyboardAssistant.CancelRequested += StoryboardAssistant_CancelRequested;
+                _storyboardAssistant.DataChanged += OnStoryboardDataChanged;
+            }
         }
         #endregion
 
@@ -562,10 +569,17 @@ namespace ImpressionScribe.AI.OpenAI
             _referenceLibrary.Dispose();
 
             if (_lessonAssistant != null)
+            {
                 _lessonAssistant.CancelRequested -= LessonAssistant_CancelRequested;
+                _lessonAssistant.DataChanged -= OnLessonDataChanged;
+                _lessonAssistant.StoryboardUpdated -= LessonAssistant_StoryboardUpdated;
+            }
 
             if (_storyboardAssistant != null)
+            {
                 _storyboardAssistant.CancelRequested -= StoryboardAssistant_CancelRequested;
+                _storyboardAssistant.DataChanged -= OnStoryboardDataChanged;
+            }
 
             // Cancel any AI call.
             try { _cts?.Cancel(); } catch { }
