@@ -262,6 +262,9 @@ namespace ImpressionScribe
             DataContext = this;
             UseRoundedDocumentTabs();
             HelpProvider.SetHelpOpener(OpenHelpWindow);
+            // F1 anywhere in the window opens this topic. Set here, not in MainWindow.xaml: XAML
+            // can't name HelpProvider, which is in no namespace.
+            HelpProvider.SetHelpTopic(this, "ui-overview");
             Initialize();
         }
 
