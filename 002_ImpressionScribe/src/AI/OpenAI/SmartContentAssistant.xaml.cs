@@ -87,6 +87,8 @@ namespace ImpressionScribe.AI.OpenAI
                 _storyboardAssistant.CancelRequested += StoryboardAssistant_CancelRequested;
                 _storyboardAssistant.DataChanged += OnStoryboardDataChanged;
             }
+
+            _contentAssistant.DataChanged += OnStoryboardDataChanged;
         }
         #endregion
 
@@ -580,6 +582,8 @@ namespace ImpressionScribe.AI.OpenAI
                 _storyboardAssistant.CancelRequested -= StoryboardAssistant_CancelRequested;
                 _storyboardAssistant.DataChanged -= OnStoryboardDataChanged;
             }
+
+            _contentAssistant.DataChanged -= OnStoryboardDataChanged;
 
             // Cancel any AI call.
             try { _cts?.Cancel(); } catch { }
