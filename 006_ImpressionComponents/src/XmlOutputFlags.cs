@@ -202,13 +202,6 @@ namespace Impression.Components
         Update = 174,
         UpdateStoryboardData = 175,
         Updated = 176,
-        // Callers combine these with | (Dialogs: Remove | UserLessonMapAttended | ...), so each
-        // holds a bit of its own above the numbered members.
-        Add = 0x10000,
-        Remove = 0x20000,
-        StoryboardRename = 0x40000,
-        UserLessonMapAttended = 0x80000,
-        UserLessonNonMappedAttended = 0x100000,
     }
 
     /// <summary>

@@ -543,7 +543,7 @@ namespace ImpressionScribe.Dialogs
                 }
             }
             // Raised before saving, so listeners hear of the removal even if the save then fails.
-            StoryboardsChanged?.Invoke(this, new StoryboardCollectionChangedEventArgs(null, sbc, DataChangeTypes.Remove | DataChangeTypes.UserLessonMapAttended | DataChangeTypes.UserLessonNonMappedAttended));
+            StoryboardsChanged?.Invoke(this, new StoryboardCollectionChangedEventArgs(null, sbc, DataChangeTypes.StoryboardDeleted));
 
             try
             {
@@ -606,7 +606,7 @@ namespace ImpressionScribe.Dialogs
             StateData.Lesson.Maps.DefaultMap.AppendChild(newSBMap, newMap);
 
             // The new container is listed first, followed by each recovered storyboard.
-            StoryboardsChanged?.Invoke(this, new StoryboardCollectionChangedEventArgs(sbc, null, DataChangeTypes.Add | DataChangeTypes.StoryboardRename));
+            StoryboardsChanged?.Invoke(this, new StoryboardCollectionChangedEventArgs(sbc, null, DataChangeTypes.StoryboardAdded));
             LessonChanged?.Invoke(this, new LessonChangedEventArgs(true, true, "storyboard recovery"));
 
             try
