@@ -54,6 +54,18 @@ namespace ImpressionScribe.Tests
         }
 
         [Fact]
+        public async Task KeyCheckReachesTheServiceNamedByTheOpenAIEndpointSetting()
+        {
+            using var server = new OpenAIStandIn();
+            Properties.Settings.Default.OpenAIEndpoint = server.Endpoint.ToString();
+
+            var result = await AiAuth.CheckKeyAsync("test-key", CancellationToken.None);
+
+            Assert.True(result.Succeeded, result.Message);
+            Assert.Equal("Connected. This key can use 8 models.", result.Message);
+        }
+
+        [Fact]
         public async Task ScribeHelpServiceAnswersFromTheHelpIndexThroughOllama()
         {
             string help = Path.Combine(Path.GetTempPath(), "scribe-help-" + Guid.NewGuid().ToString("N"));

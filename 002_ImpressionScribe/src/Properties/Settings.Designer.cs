@@ -367,5 +367,19 @@ namespace ImpressionScribe.Properties
                 this["LicenseServerUrl"] = value;
             }
         }
+
+        [global::System.Configuration.UserScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        public string OpenAIEndpoint
+        {
+            get
+            {
+                return ((string)(this["OpenAIEndpoint"]));
+            }
+            set
+            {
+                this["OpenAIEndpoint"] = value;
+            }
+        }
     }
 }

@@ -66,9 +66,13 @@ namespace ImpressionScribe.AI.OpenAI
             // instead.
             return new OpenAIClientOptions
             {
-                NetworkTimeout = TimeSpan.FromSeconds(600)
+                NetworkTimeout = TimeSpan.FromSeconds(600),
+                Endpoint = SettingEndpoint
             };
         }
+
+        /// <summary>The OpenAIEndpoint setting; null, the library's own address, while it is empty.</summary>
+        private static Uri SettingEndpoint => string.IsNullOrWhiteSpace(Properties.Settings.Default.OpenAIEndpoint) ? null : new Uri(Properties.Settings.Default.OpenAIEndpoint);
 
         /// <summary>
         /// The writer's configured key: the one saved in Scribe first, else the user-scope environment
@@ -178,7 +182,8 @@ namespace ImpressionScribe.AI.OpenAI
                 var options = new OpenAIClientOptions
                 {
                     // Fail (and say so) rather than leave the window wondering.
-                    NetworkTimeout = TimeSpan.FromSeconds(30)
+                    NetworkTimeout = TimeSpan.FromSeconds(30),
+                    Endpoint = SettingEndpoint
                 };
 
                 var client = new OpenAIClient(new ApiKeyCredential(key), options);
