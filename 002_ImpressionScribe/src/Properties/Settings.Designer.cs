@@ -1,6 +1,7 @@
 //------------------------------------------------------------------------------
-// The user settings of Scribe (Settings.settings): each is read and written through Settings.Default and
-// kept by Save() in the user's configuration.
+// The settings of Scribe (Settings.settings), read through Settings.Default: the user ones are written there
+// and kept by Save() in the user's configuration; the application one (LicenseServerUrl) only in the program's
+// own configuration file.
 //------------------------------------------------------------------------------
 
 namespace ImpressionScribe.Properties
@@ -354,17 +355,13 @@ namespace ImpressionScribe.Properties
             }
         }
 
-        [global::System.Configuration.UserScopedSettingAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:5087/api")]
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://store.example/api")]
         public string LicenseServerUrl
         {
             get
             {
                 return ((string)(this["LicenseServerUrl"]));
-            }
-            set
-            {
-                this["LicenseServerUrl"] = value;
             }
         }
 
