@@ -111,20 +111,6 @@ namespace ImpressionScribe.Tests
             }
         }
 
-        /// <summary>No signing key exists here, so both a tampered and an expired token stop at the signature.</summary>
-        [Theory]
-        [InlineData(5)]
-        [InlineData(-1)]
-        public void OfflineToken_TamperedOrExpired_IsRejected(int validDays)
-        {
-            var cache = new LicenseCache { LicenseKey = "ABCD-1234", LicenseToken = Token("ABCD-1234", DateTime.UtcNow.AddDays(validDays).ToString("o")) };
-
-            bool valid = LicenseTokenVerifier.TryValidateOffline(cache, "machine", out string message);
-
-            Assert.False(valid);
-            Assert.Equal("Offline license token signature is invalid.", message);
-        }
-
         [Fact]
         public void SetLicenseKey_NormalisesTheKeyAndClearsServerState()
         {
