@@ -528,8 +528,8 @@ namespace ReportGenerator
                 // CASE 1:  No line is selected in the treeview
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
-                // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
+                // CASE 2:  Row is selected
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Row) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;
@@ -546,8 +546,8 @@ namespace ReportGenerator
                 // CASE 1:  No line is selected in the treeview
                 if (_layoutMapEditor.SelectedElement == null) return false;
 
-                // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return true;
+                // CASE 2:  Row is selected
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Row) return true;
 
                 // CASE 3: COlumn is selected
                 if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Column) return true;
@@ -567,8 +567,8 @@ namespace ReportGenerator
                 // CASE 1:  No line is selected in the treeview
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
-                // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
+                // CASE 2:  Row is selected
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Row) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;
@@ -585,8 +585,8 @@ namespace ReportGenerator
                 // CASE 1:  No line is selected in the treeview
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
-                // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
+                // CASE 2:  Row is selected
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Row) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;
@@ -607,8 +607,8 @@ namespace ReportGenerator
                 // CASE 1:  No line is selected in the treeview
                 if (_layoutMapEditor.SelectedElement == null) return true;
 
-                // CASE 2:  Page is selected
-                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.PageBreak) return false;
+                // CASE 2:  Row is selected
+                if (_layoutMapEditor.SelectedElement.DocumentElement.Type == ElementTypes.Row) return false;
 
                 // CASE 3:  Anything Else is OK
                 return true;
