@@ -1042,6 +1042,7 @@ namespace ReportGenerator
                     {
                         //Make it the reports folder
                         ProjectVariables.ReportsFolder = parsedDir;
+                        _printReportUI.AddReports();
                     }
                 }
             }

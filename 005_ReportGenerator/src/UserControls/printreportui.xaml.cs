@@ -62,7 +62,7 @@ namespace ReportGenerator.UserControls
             AddReports();
         }
 
-        private void AddReports()
+        internal void AddReports()
         {
             if (string.IsNullOrEmpty(ProjectVariables.ReportsFolder)) return;
 
