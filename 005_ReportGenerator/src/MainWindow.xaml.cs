@@ -1886,10 +1886,7 @@ namespace ReportGenerator
                 }
 
                 //open document
-                using (Process exeProcess = Process.Start(storyboardPreviewPath))
-                {
-                    exeProcess.Close();
-                }
+                Process.Start(new ProcessStartInfo(storyboardPreviewPath) { UseShellExecute = true })?.Dispose();
             }
             catch (Exception ex)
             {
@@ -1968,10 +1965,7 @@ namespace ReportGenerator
                 }
 
                 //open document
-                using (Process exeProcess = Process.Start(previewPath))
-                {
-                    exeProcess.Close();
-                }
+                Process.Start(new ProcessStartInfo(previewPath) { UseShellExecute = true })?.Dispose();
             }
             catch (Exception ex)
             {

@@ -210,10 +210,7 @@ namespace ReportGenerator.UserControls
                     wordPackage.Save();
                 }
 
-                using (System.Diagnostics.Process process = System.Diagnostics.Process.Start(savePath))
-                {
-                    process.Close();
-                }
+                System.Diagnostics.Process.Start(new ProcessStartInfo(savePath) { UseShellExecute = true })?.Dispose();
             }
             catch (Exception ex)
             {
@@ -269,10 +266,7 @@ namespace ReportGenerator.UserControls
                     wordPackage.Save();
                 }
 
-                using (System.Diagnostics.Process process = System.Diagnostics.Process.Start(savePath))
-                {
-                    process.Close();
-                }
+                System.Diagnostics.Process.Start(new ProcessStartInfo(savePath) { UseShellExecute = true })?.Dispose();
             }
             catch (Exception ex)
             {
