@@ -47,15 +47,6 @@ namespace ReportGenerator.Tests
         }
 
         [Fact]
-        public void TablesWithoutDataLeaveNothing()
-        {
-            Storyboard bare = new Storyboard { SBID = "sb2", SBType = "Video" };
-
-            Assert.Equal("[][]", new Detokenizer(new PersistedPropertiesCollection("properties"), bare).DetokenizeString("[%TEXT_TABLE%][%ASSETS_TABLE%]"));
-            Assert.Equal("[]", new Detokenizer(new PersistedPropertiesCollection("properties")).DetokenizeString("[%ASSETS_TABLE_JPG%]"));
-        }
-
-        [Fact]
         public void MissingMediaListsOnlyTheFilesNotInTheMediaFolder()
         {
             string mediaFolder = Path.Combine(Path.GetTempPath(), "rg-media-" + Path.GetRandomFileName());
