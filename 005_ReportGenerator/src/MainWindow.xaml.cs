@@ -1042,6 +1042,7 @@ namespace ReportGenerator
                     {
                         //Make it the reports folder
                         ProjectVariables.ReportsFolder = parsedDir;
+                        _printReportUI.AddReports();
                     }
                 }
             }
@@ -1885,10 +1886,7 @@ namespace ReportGenerator
                 }
 
                 //open document
-                using (Process exeProcess = Process.Start(storyboardPreviewPath))
-                {
-                    exeProcess.Close();
-                }
+                Process.Start(new ProcessStartInfo(storyboardPreviewPath) { UseShellExecute = true })?.Dispose();
             }
             catch (Exception ex)
             {
@@ -1967,10 +1965,7 @@ namespace ReportGenerator
                 }
 
                 //open document
-                using (Process exeProcess = Process.Start(previewPath))
-                {
-                    exeProcess.Close();
-                }
+                Process.Start(new ProcessStartInfo(previewPath) { UseShellExecute = true })?.Dispose();
             }
             catch (Exception ex)
             {
