@@ -55,10 +55,11 @@ Public Enum PackageOptions
     DontUpdateDatabase = 16
     PermanentlyDeleteFiles = 32   '0x00000020
     None = [Default]
-    ' A ZIP is made whenever the course names a ZIP file (DontZipResult turns that off), and the
-    ' package root is used as given, with no folder of its own, so these two ask for the default.
+    ' A ZIP is made whenever the course names a ZIP file, so CreateZipFile asks for the default. The
+    ' package root is used as given, with no folder of its own; without a ZIP (the authoring
+    ' program's no-zip choice) the files stay in that root, so OmitCreatingFolder turns zipping off.
     CreateZipFile = [Default]
-    OmitCreatingFolder = [Default]
+    OmitCreatingFolder = DontZipResult
     DeleteExportFilesAfterZip = DeleteZipSourceFiles
 End Enum
 

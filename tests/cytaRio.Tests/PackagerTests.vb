@@ -131,6 +131,15 @@ Public Class PackagerTests
     End Sub
 
     <Fact>
+    Public Sub OmitCreatingFolder_WritesNoZip()
+        ' The authoring program's options for a lesson with zip unticked.
+        Assert.True(packager.PackageLesson(project.Lesson1ID, project.Course(), project.Db, PackageOptions.OmitCreatingFolder), log.GetLog())
+
+        Assert.True(File.Exists(project.OutPath("L1", "imsmanifest.xml")))
+        Assert.False(File.Exists(project.OutPath("L1.zip")))
+    End Sub
+
+    <Fact>
     Public Sub ClearRootBeforePackaging_RemovesWhatAnEarlierRunLeft()
         Directory.CreateDirectory(project.OutPath("L1"))
         File.WriteAllText(project.OutPath("L1", "stale.txt"), "old")
