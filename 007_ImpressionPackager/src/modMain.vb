@@ -45,7 +45,7 @@ Module modMain
 
         Case PackageProgressEventTypes.Error
 
-          If ShowPopups = ShowPackagingPopupTypes.FatalErrorsOnly Then
+          If ShowPopups <> ShowPackagingPopupTypes.FatalErrorsOnly Then
 
             If MessageBox.Show(String.Format("{0}{1}{1}{2}", .Message, vbLf, "Cancel packaging?"), "Error", _
                                 MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
@@ -55,8 +55,8 @@ Module modMain
 
           ElseIf Not (.Exception Is Nothing) Then
 
-            ' This branch is reached only when an exception is attached, and its text is added
-            ' after the question.
+            ' With fatal errors only, an error still pops up when an exception is attached, and
+            ' its text is added after the question.
             If MessageBox.Show(String.Format("{0}{1}{1}{2}{1}{1}{3}", .Message, vbLf, "Cancel packaging?", .Exception), "Error", _
               MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
               CancelPackaging = True
