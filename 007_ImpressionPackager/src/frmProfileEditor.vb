@@ -341,22 +341,9 @@ Public Class frmProfileEditor
                 RefreshProfileList()
                 lstProfiles.SelectedItem = newPP
             Case CreateCopyRenameProfilePanelTypes.CopyExisting
-                ' Every value is read from SelectedProfile before Add and RefreshProfileList
-                ' change the selection. A property not listed here is not carried to the copy.
-                newPP.OtherFilesSource = SelectedProfile.OtherFilesSource
-                newPP.PackageRootPath = SelectedProfile.PackageRootPath
-                newPP.DataPath = SelectedProfile.DataPath
-                newPP.MediaPath = SelectedProfile.MediaPath
-                newPP.OtherFilesPath = SelectedProfile.OtherFilesPath
-                newPP.LessonFilename = SelectedProfile.LessonFilename
-                newPP.ManifestTemplate = SelectedProfile.ManifestTemplate
-                newPP.ManifestType = SelectedProfile.ManifestType
-                newPP.OptimizeFlags = SelectedProfile.OptimizeFlags
-                newPP.AdditionalFilesSource = SelectedProfile.AdditionalFilesSource
-                newPP.AdditionalFilesPath = SelectedProfile.AdditionalFilesPath
-                newPP.LessonXMLOutputFlags = SelectedProfile.LessonXMLOutputFlags
-                newPP.DontPackageMedia = SelectedProfile.DontPackageMedia
-                newPP.ZipFilename = SelectedProfile.ZipFilename
+                ' The copy is taken from SelectedProfile before Add and RefreshProfileList change
+                ' the selection.
+                newPP = SelectedProfile.Clone(txtCreateCopyRenameProfileName.Text)
                 PackagingProfiles.Add(newPP)
                 RefreshProfileList()
                 lstProfiles.SelectedItem = newPP
