@@ -53,7 +53,7 @@ namespace Impression.Editors.MapEditors
             {
                 // Turning check boxes off drops every check mark.
                 if (!value)
-                    foreach (var n in _map.Items) n.Checked = false;
+                    _map.Check(_map.Root, false, true);
                 _tree.CheckBoxes = value;
                 Rebuild();
             }
@@ -159,7 +159,9 @@ namespace Impression.Editors.MapEditors
 
         private void OnTreeAfterCheck(object sender, TreeViewEventArgs e)
         {
-            if (_rebuilding || !(e.Node.Tag is MapTreeNode node)) return;
+            // The course root's node stands for the map's root, so its tick goes to everything under it.
+            var node = e.Node.Parent == null ? _map.Root : e.Node.Tag as MapTreeNode;
+            if (_rebuilding || node == null) return;
             node.Checked = e.Node.Checked;
             if (e.Action == TreeViewAction.Unknown) return;
             // A tick by the user goes to the item's descendants too.
@@ -200,7 +202,7 @@ namespace Impression.Editors.MapEditors
             try
             {
                 _tree.Nodes.Clear();
-                var root = new TreeNode(_map.Name) { Name = "", ImageKey = "course", SelectedImageKey = "course" };
+                var root = new TreeNode(_map.Name) { Name = "", ImageKey = "course", SelectedImageKey = "course", Checked = _map.Root.Checked };
                 AddNodes(root, _map.Root);
                 _tree.Nodes.Add(root);
                 root.Expand();
