@@ -83,9 +83,11 @@ namespace Impression.Editors.MapEditors
         {
             string selected = SelectedItem;
             var ticked = new HashSet<string>(_map.Items.Where(n => n.Checked).Select(n => n.ID), StringComparer.OrdinalIgnoreCase);
+            bool rootTicked = _map.Root.Checked;
             Descriptions = descriptions ?? new LessonDescriptionCollection();
             _map = MapTree.FromMap(map);
-            // Items still in the map keep their ticks.
+            // The root and the items still in the map keep their ticks.
+            _map.Root.Checked = rootTicked;
             foreach (var n in _map.Items) n.Checked = ticked.Contains(n.ID);
             Rebuild();
             SelectedItem = selected;
