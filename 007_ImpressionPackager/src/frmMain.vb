@@ -128,7 +128,7 @@ Public Class frmMain
         Dim profile As PackagingProfile = SelectedProfile
         Dim title As String = If(modifiedMap Is Nothing, CurrentCourse.Title, modifiedTitle)
         Dim identifier As String = If(modifiedMap Is Nothing, CurrentCourse.Identifier, modifiedIdentifier)
-        AssembledCourse = Packager.CreatePackagerCourseDescription(title, identifier, cme.GetCheckedMap(False), CurrentCourse.LessonDescriptions, CurrentCourse.ProjectProperties, Nothing, profile.PPC, Nothing, Nothing, Nothing)
+        AssembledCourse = Packager.CreatePackagerCourseDescription(title, identifier, cme.GetCheckedMap(False), CurrentCourse.LessonDescriptions, CurrentCourse.ProjectProperties, Nothing, profile.PPC, Nothing, Nothing, profile.MediaSourcePath)
 
         Dim options As PackageOptions = PackageOptions.Default
         If profile.DontPackageMedia Then options = options Or PackageOptions.DontPackageMedia
