@@ -96,7 +96,11 @@ namespace ImpressionScribe.Tests
             using var server = new OpenAIStandIn();
             var session = SessionOn(server);
             using var library = new ReferenceLibraryConnection();
-            Assert.True(await library.ConnectAsync(engine.Identity, new OpenAiFigureVisionModel(session, null), new OpenAiTextEmbeddingModel(session), "test", CancellationToken.None));
+            // As Scribe does after starting the engine: tried again while the engine opens its pipe.
+            bool connected;
+            for (int i = 0; !(connected = await library.ConnectAsync(engine.Identity, new OpenAiFigureVisionModel(session, null), new OpenAiTextEmbeddingModel(session), "test", CancellationToken.None)) && i < 30; i++)
+                await Task.Delay(300);
+            Assert.True(connected);
             var client = library.Client;
             await client.AddDocumentsAsync(new[] { engine.WriteText("extinguisher.txt", "# Inspection\nCheck the pressure gauge every month.\n\n# Use\nPull the pin, aim at the base of the fire and squeeze the handle.\n") }, CancellationToken.None);
             var status = await Engine.IndexedAsync(client, 1);
