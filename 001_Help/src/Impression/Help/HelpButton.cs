@@ -36,11 +36,19 @@ namespace Impression.Help
 		}
 
 		/// <summary>
-		/// Opens help after the base handling of the release, whether or not a click was raised.
+		/// Leaves the release to the base handling; help opens only when a click is raised.
 		/// </summary>
 		protected override void OnMouseLeftButtonUp(MouseButtonEventArgs e)
 		{
 			base.OnMouseLeftButtonUp(e);
+		}
+
+		/// <summary>
+		/// Opens help on a click, whether from the mouse or the keyboard.
+		/// </summary>
+		protected override void OnClick()
+		{
+			base.OnClick();
 			ShowHelp();
 		}
 	}
