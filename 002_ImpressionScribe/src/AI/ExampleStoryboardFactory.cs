@@ -509,6 +509,9 @@ namespace ImpressionScribe.AI
                         }
                     };
 
+                case "color":
+                    return new JObject { ["type"] = "color", ["value"] = "" };
+
                 case "string":
                 default:
                     return new JObject { ["type"] = "string", ["value"] = "" };
