@@ -1168,7 +1168,10 @@ namespace ImpressionScribe.AI.OpenAI
         private async void OnGenerateAudioCaptions(object sender, RoutedEventArgs e)
         {
 
-            // With no active property collection, GetAsset throws here, before any check.
+            // With no active property collection there is nothing to caption.
+            if (_activePPC == null)
+                return;
+
             var ad = _activePPC.GetAsset(_activePropertyName, new AssetData("", "", "", null));
 
             if (string.IsNullOrWhiteSpace(ad.Filename))
@@ -1282,6 +1285,9 @@ namespace ImpressionScribe.AI.OpenAI
 
         private async void OnGenerateVideoCaptions(object sender, RoutedEventArgs e)
         {
+
+            if (_activePPC == null)
+                return;
 
             var ad = _activePPC.GetAsset(_activePropertyName, new AssetData("", "", "", null));
 
@@ -2313,6 +2319,7 @@ namespace ImpressionScribe.AI.OpenAI
             });
 
             process.Start();
+            process.BeginErrorReadLine();
 
             var copyTask = Task.Run(async () =>
             {
