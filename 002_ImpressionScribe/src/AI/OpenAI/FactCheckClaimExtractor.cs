@@ -314,7 +314,7 @@ namespace ImpressionScribe.AI.OpenAI
             {
                 if (child.NodeType == HtmlAgilityPack.HtmlNodeType.Text)
                 {
-                    sb.Append(child.InnerText);
+                    sb.Append(Regex.Replace(child.InnerText, @"[\r\n]+", " "));
                     continue;
                 }
 
