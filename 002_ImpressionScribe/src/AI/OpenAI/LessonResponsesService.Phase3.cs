@@ -386,8 +386,15 @@ namespace ImpressionScribe.AI.OpenAI
     RegisterStoryboardUpdateSuccess(sbid);
     OnStoryboardUpdated(sbid, oldClone);
    }
-   catch
+   catch (OperationCanceledException)
    {
+    throw;
+   }
+   catch (Exception ex)
+   {
+    string failure = "Storyboard '" + sbid + "' enhancement failed and the previous storyboard was preserved. " + ex.Message;
+    RegisterStoryboardUpdateFailure(sbid, failure);
+    ReportLog(failure);
    }
   }
 
