@@ -157,6 +157,7 @@ namespace ImpressionScribe.AI.OpenAI
 			if (_connection != null) { _connection.StateChanged += OnConnectionChanged; _connection.LibraryChanged += OnLibraryChanged; }
 			StateData.LessonChanged += OnLessonChanged;
 			StateData.LessonReplaced += OnLessonChanged;
+			if (_describing) _describeClock?.Start();
 			Refresh();
 		}
 
