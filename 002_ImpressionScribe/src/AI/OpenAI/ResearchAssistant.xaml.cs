@@ -96,8 +96,9 @@ namespace ImpressionScribe.AI.OpenAI
                     return;
                 }
                 // A new service is built for each session change; any initialisation state in the
-                // old one is discarded. IsInititialized is not reset, though, so
-                // InitializeAsssistantAsync returns early for the new service.
+                // old one is discarded, and IsInititialized is reset so
+                // InitializeAsssistantAsync initialises the new service.
+                IsInititialized = false;
                 _researchAssistantService = new ResearchResponsesService(Session, null);
             }
             catch (ArgumentException ex)
