@@ -289,6 +289,7 @@ namespace ImpressionScribe.AI.OpenAI
             // The first argument is the prompt row index and the second is the index of the chosen
             // response. For example, picking the third response on row 1 calls selectAt(1, 3).
             script.AppendLine("                select.addEventListener(\"change\", () => this.#player.selectAt(parseInt(select.getAttribute(\"data-index\"), 10), parseInt(select.value, 10)));");
+            script.AppendLine("                this.#player.selectAt(parseInt(select.getAttribute(\"data-index\"), 10), parseInt(select.value, 10));");
             script.AppendLine("            });");
             script.AppendLine("            const evaluate = this.#container.querySelector(\".generated-template__evaluate\");");
             script.AppendLine("            if (evaluate) evaluate.addEventListener(\"click\", () => { this.#player.evaluate(); triggerEvent(this, new ViewerEventArgs(ViewerEventArgs.DIRECTIONS_CHANGE, this, sb)); });");
