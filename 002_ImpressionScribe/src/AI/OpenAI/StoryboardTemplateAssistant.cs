@@ -247,8 +247,16 @@ namespace ImpressionScribe.AI.OpenAI
 
             // Written as UTF-8 without a byte-order mark, so the file starts directly with the
             // template text.
-            File.WriteAllText(dialog.FileName, templateText, new UTF8Encoding(false));
-            UpdateStatus("Template saved to " + dialog.FileName);
+            try
+            {
+                File.WriteAllText(dialog.FileName, templateText, new UTF8Encoding(false));
+                UpdateStatus("Template saved to " + dialog.FileName);
+            }
+            catch (Exception ex)
+            {
+                AiMessageBox.Show(this, "Could not save template:\n" + ex.Message,
+                    "Storyboard Template", MessageBoxButton.OK, MessageBoxImage.Error);
+            }
         }
 
         private void OnImportTemplateClick(object sender, RoutedEventArgs e)
