@@ -71,7 +71,7 @@ namespace ImpressionScribe.AI.OpenAI
 
 			// Tool rounds must finish before the text is read. Otherwise the assistant text could
 			// be missing or partial while function calls are still pending.
-			response = await RunToolLoopAsync(GetClient(chosen), response, tools, chosen, reasoning, token).ConfigureAwait(false);
+			response = await RunToolLoopAsync(GetClient(chosen), response, tools, chosen, reasoning, options.Instructions, token).ConfigureAwait(false);
 
 			var text = ExtractAssistantText(response) ?? string.Empty;
 			var warnings = new List<string>();
@@ -189,11 +189,10 @@ namespace ImpressionScribe.AI.OpenAI
 				while (markerIndex >= 0)
 				{
 					// Scan back from the marker to the nearest preceding '{' and try to read a
-					// balanced object from there. If the marker sits inside a nested object, this
-					// yields that inner object, and deserializing it usually fails, so the loop
-					// moves on to the next candidate.
+					// balanced object from there. If the marker sits inside a nested object, that
+					// inner object is skipped, so it is never taken for the whole spec.
 					var start = normalized.LastIndexOf('{', markerIndex);
-					var candidate = ExtractBalancedObject(normalized, start);
+					var candidate = IsOuterObject(normalized, start) ? ExtractBalancedObject(normalized, start) : string.Empty;
 					if (!string.IsNullOrWhiteSpace(candidate))
 					{
 						yield return candidate;
@@ -366,6 +365,27 @@ namespace ImpressionScribe.AI.OpenAI
 			}
 
 			return string.Empty;
+		}
+
+		/// <summary>
+		/// True when the '{' at start lies inside no other object: every object read from an earlier
+		/// '{' at the outer level closes before it.
+		/// </summary>
+		private static bool IsOuterObject(string text, int start)
+		{
+			var outer = text.IndexOf('{');
+			while (outer >= 0 && outer < start)
+			{
+				var length = ExtractBalancedObject(text, outer).Length;
+				if (length == 0 || outer + length > start)
+				{
+					return false;
+				}
+
+				outer = text.IndexOf('{', outer + length);
+			}
+
+			return outer == start;
 		}
 
 		/// <summary>
@@ -618,6 +638,7 @@ namespace ImpressionScribe.AI.OpenAI
 			IReadOnlyList<ResponseTool> requestTools,
 			string chosenModel,
 			ResponseReasoningEffortLevel reasoning,
+			string instructions,
 			CancellationToken token,
 			int maxToolRounds = 10)
 		{
@@ -668,7 +689,8 @@ namespace ImpressionScribe.AI.OpenAI
 
 				var followup = new ResponseCreationOptions
 				{
-					PreviousResponseId = response.Id
+					PreviousResponseId = response.Id,
+					Instructions = instructions
 				};
 
 				ReasoningHandler.MaybeAttachReasoning(chosenModel, followup, reasoning);
