@@ -264,13 +264,25 @@ namespace ImpressionScribe.AI.OpenAI
             else
                 _previousResponseId = null;
 
-            if (TryGetFunctionCalls(response, out _))
+            if (TryGetFunctionCalls(response, out var pending))
             {
-                // No tools are attached, so the model has to answer in text; this ends any pending
-                // calls.
+                // No tools are attached, so the model has to answer in text; each pending call gets
+                // an output saying no more tools are available.
+                var pendingOutputs = new List<ResponseItem>();
+                var pendingIds = new HashSet<string>(StringComparer.Ordinal);
+                foreach (var call in pending)
+                {
+                    var pendingId = GetFunctionCallId(call);
+                    if (!string.IsNullOrEmpty(pendingId) && pendingIds.Add(pendingId))
+                        pendingOutputs.Add(ResponseItem.CreateFunctionCallOutputItem(
+                            pendingId, "{\"error\":\"No more tool calls are available.\"}"));
+                }
+
+                // When no pending call can be answered, the request is sent again on the chain it
+                // started from.
                 var finalOpts = new ResponseCreationOptions
                 {
-                    PreviousResponseId = response.Id,
+                    PreviousResponseId = pendingOutputs.Count > 0 ? response.Id : options.PreviousResponseId,
                     Instructions = instructions
                 };
 
@@ -278,13 +290,13 @@ namespace ImpressionScribe.AI.OpenAI
                     "FINALIZATION (no tools available)\r\n" +
                     "Return ONLY the final text for the Impression system.";
 
-                var finalInput = new List<ResponseItem>
-                {
+                var finalInput = new List<ResponseItem>(pendingOutputs);
+                if (pendingOutputs.Count == 0) finalInput.AddRange(input);
+                finalInput.Add(
                     ResponseItem.CreateUserMessageItem(new List<ResponseContentPart>
                     {
                         ResponseContentPart.CreateInputTextPart(finalizer)
-                    })
-                };
+                    }));
 
                 try
                 {
