@@ -146,9 +146,11 @@ namespace ImpressionScribe
                 // Last-resort guard: log the failing step and exception so a
                 // silent exit leaves a trail in the diagnostics.
                 try { Logger.LogException("Startup failed at step: " + step, ex); } catch { }
-                // The splash stays open after a failure so these status lines are visible.
+                // The splash stays open until the error dialog is dismissed so these status lines are visible.
                 AppendSplashStatus("ERROR: Startup failed at " + step);
                 AppendSplashStatus(GetStartupErrorSummary(ex));
+                TryShowFatalMessageBox(ex);
+                RequestShutdown(-1);
             }
         }
 
