@@ -266,6 +266,8 @@ namespace ImpressionScribe
                 // Write the new templates file.  We re-load this from file tos et the new title in the file.
                 // Also remove the definition element we use to pass it in to the parser if it exists.
                 HtmlDocument newDoc = new HtmlDocument();
+                newDoc.OptionWriteEmptyNodes = true;
+                newDoc.OptionOutputOriginalCase = true;
                 // The source file is loaded again instead of saving doc. doc is only used for
                 // validation and title lookup, and def keeps pointing into doc, so the definition
                 // JSON is still read from it after this copy is saved.
