@@ -75,10 +75,12 @@ namespace ImpressionScribe
       // if timeout is not up yet - adjust timeout to fire
       // with potentially new Action parameters           
       DateTime now = DateTime.UtcNow;
-      // Example: with interval 100 and the last call 30 ms ago, the timer fires in 70 ms. A call
+      // Example: with interval 100 and the current interval begun 30 ms ago, the timer fires in 70 ms. A call
       // 150 ms later keeps the full 100.
       if (now.Subtract(timerStarted).TotalMilliseconds < interval)
         interval -= (int)now.Subtract(timerStarted).TotalMilliseconds;
+      else
+        timerStarted = now;
 
       timer = new DispatcherTimer(TimeSpan.FromMilliseconds(interval), priority, (s, e) =>
       {
@@ -91,7 +93,6 @@ namespace ImpressionScribe
       }, disp);
 
       timer.Start();
-      timerStarted = now;
     }
     public void Cancel()
     {
