@@ -443,9 +443,8 @@ namespace ImpressionScribe.Dialogs
 
             // Get the layout for this item
             CanvasLayoutEditor.Reset();
-            // The layout is read from "Layout", while saving writes "layout"; a new action stores
-            // its default under "Layout".
-            CanvasLayoutEditor.LayoutString = ppc.GetString("Layout", "<Action></Action>");
+            // The layout is read from "layout", the key saving and the report generator use.
+            CanvasLayoutEditor.LayoutString = ppc.GetString("layout", "<Action></Action>");
         }
 
         // If the canvas has changed, ensure that HasChanges is set to true so
@@ -588,25 +587,24 @@ namespace ImpressionScribe.Dialogs
                         return;
                     }
 
+                    // If the user has indicated they want to save, then save.
+                    if (mr == MessageBoxResult.Yes)
+                    {
+                        // Runs before the export, so these changes are part of the exported file.
+                        SaveCanvasSettings();                       
+                    }
+
                     // If user has data, export it to XML in our new format
                     try
                     {
-                        // The export runs before the save chosen below, so it uses the settings as
-                        // they were before this save.
+                        // The export runs after the save chosen above, so it uses the settings
+                        // including this save.
                         HelperFunctions.ExportConfigurationFile();
                         MessageBox.Show("Configuration Export successful.", "", MessageBoxButton.OK, MessageBoxImage.Asterisk);
                     }
                     catch (ArgumentException excep)
                     {
                         MessageBox.Show(excep.Message, "Export Failed", MessageBoxButton.OK, MessageBoxImage.Stop);
-                    }
-
-                    // If the user has indicated they want to save, then save.
-                    if (mr == MessageBoxResult.Yes)
-                    {
-                        // Runs after the export, so these changes are saved but were not part of
-                        // the exported file.
-                        SaveCanvasSettings();                       
                     }
                 }
                 else  // The user has NOT got data to save, only export it.
@@ -711,7 +709,6 @@ namespace ImpressionScribe.Dialogs
                         // Save the Layout for our Action selection that is currently loaded
                         var actions = _canvasProps.GetPPC("Actions", new PersistedPropertiesCollection("Actions"));
                         var ppc = actions.GetPPC(SelectedAction.Name, new PersistedPropertiesCollection("properties"));
-                        // Writes to the "layout" key, while loading and new actions use "Layout".
                         ppc.SetString("layout", plainLayout, EncodingTypes.Raw);
 
                         actions.SetPPC(SelectedAction.Name, ppc, EncodingTypes.Raw);
