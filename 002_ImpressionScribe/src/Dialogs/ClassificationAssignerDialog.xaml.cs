@@ -146,7 +146,7 @@ namespace ImpressionScribe.Dialogs {
 
             // The confirmation is shown before the null checks, so Cancel returns first; after OK
             // an empty old value or missing new selection still aborts with no change.
-            if (MessageBox.Show($"Are you sure you want to replace all storyboards with classification \"{oldClassification}\" with \"{newClassification.Name}\"", "Replace Classification", MessageBoxButton.OKCancel, MessageBoxImage.Question) == MessageBoxResult.Cancel)
+            if (MessageBox.Show($"Are you sure you want to replace all storyboards with classification \"{oldClassification}\" with \"{newClassification?.Name}\"", "Replace Classification", MessageBoxButton.OKCancel, MessageBoxImage.Question) == MessageBoxResult.Cancel)
                 return;
 
             if (string.IsNullOrEmpty(oldClassification))
