@@ -68,6 +68,7 @@ namespace ImpressionScribe.Dialogs
             CME.LabelStyle = Impression.Editors.MapEditors.LabelStyles.Title;
             CME.TreeView.ShowLines = true;
             StateData.DatabaseChanged += OnDatabaseChanged;
+            Closed += (s, args) => StateData.DatabaseChanged -= OnDatabaseChanged;
             db = StateData.Database!;
             CME.DescriptionRequest += OnRequestDescription;
             CME.SelectionChanged += OnMapSelectionChanged;
