@@ -80,6 +80,8 @@ namespace ImpressionScribe.Dialogs
                 // A validation failure in CreateTemplate throws, skips Close, and leaves the
                 // dialog open with the error shown.
                 CreateTemplate();
+                if (string.IsNullOrEmpty(_templatePath))
+                    return;
                 try
                 {
                     // Throws when the window was not shown with ShowDialog; the message is shown
@@ -157,8 +159,8 @@ namespace ImpressionScribe.Dialogs
                     // Check if template already exists
                     if (File.Exists(Path.Combine(templatePath, templateFilename)))
                     {
-                        // Returns without throwing, so OnCreateClick still sets DialogResult and
-                        // closes the dialog even though no file was written.
+                        // Returns without throwing or setting the template path, so OnCreateClick
+                        // leaves the dialog open and no file is written.
                         if (MessageBox.Show(
                                 "A template with this name already exists.  Would you like to overwrite the existing template?",
                                 "Overwrite template", MessageBoxButton.OKCancel, MessageBoxImage.Warning) ==
