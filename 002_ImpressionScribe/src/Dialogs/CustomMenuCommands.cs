@@ -39,8 +39,7 @@ namespace ImpressionScribe.Dialogs
                 );
 
         /// <summary>
-        /// Delete is also bound to Ctrl+W, the same gesture as CloseTemplate, so which command
-        /// handles it depends on the order of the bindings.
+        /// Delete is bound to the Delete key, separate from the CloseTemplate gesture.
         /// </summary>
         public static readonly RoutedUICommand Delete = new RoutedUICommand
                 (
@@ -49,7 +48,7 @@ namespace ImpressionScribe.Dialogs
                         typeof(CustomMenuCommands),
                         new InputGestureCollection()
                         {
-                            new KeyGesture(Key.W, ModifierKeys.Control)
+                            new KeyGesture(Key.Delete)
                         }
                 );
     }
