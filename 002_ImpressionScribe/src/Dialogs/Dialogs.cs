@@ -167,8 +167,8 @@ namespace ImpressionScribe.Dialogs
             WindowStartupLocation = WindowStartupLocation.CenterOwner;
             Owner = Application.Current.MainWindow;
 
-            // Loading fills the AvailableStoryboardsList panel as a side effect; the list it
-            // returns is always empty.
+            // Loading fills the AvailableStoryboardsList panel as a side effect and returns one
+            // entry per option, in the same order.
             AvailableStoryboards = CreateAvailableStoryboardList();
         }
 
@@ -193,8 +193,11 @@ namespace ImpressionScribe.Dialogs
             get
             {
                 List<StoryboardItem> x = new List<StoryboardItem>();
-                foreach (AvailableStoryboard asb in _availableStoryboards)
+                for (int i = 0; i < _availableStoryboards.Count; i++)
                 {
+                    AvailableStoryboard asb = _availableStoryboards[i];
+                    StoryboardChooserOption opt = i < AvailableStoryboardsList.Children.Count ? AvailableStoryboardsList.Children[i] as StoryboardChooserOption : null;
+                    if (opt != null) { asb.IsSelected = opt.IsSelected; }
                     if (asb.IsSelected)
                     {
                         x.Add(new StoryboardItem()
@@ -322,6 +325,7 @@ namespace ImpressionScribe.Dialogs
                     // empty layout.
                     StoryboardChooserOption asbcb = new StoryboardChooserOption(title, node==null?"":node.InnerHtml, "Proin vel odio nec ante sollicitudin scelerisque et non enim.", true);
                     AvailableStoryboardsList.Children.Add(asbcb);
+                    ret.Add(new AvailableStoryboard() { Title = title, Layout = node == null ? "" : node.InnerHtml, IsSelected = true });
                 }                
                 return ret;
 	        }
@@ -357,8 +361,7 @@ namespace ImpressionScribe.Dialogs
         }
 
         /// <summary>
-        /// Walks _availableStoryboards, which the loader leaves empty, so this loop runs only if
-        /// that list is filled elsewhere.
+        /// Walks _availableStoryboards, which the loader fills with one entry per option.
         /// </summary>
         private void OnStoryboardItemClick(object sender, RoutedEventArgs e)
         {
