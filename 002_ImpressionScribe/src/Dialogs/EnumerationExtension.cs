@@ -41,9 +41,9 @@ namespace ImpressionScribe.Dialogs
 
         public override object ProvideValue(IServiceProvider serviceProvider)
         {
-            // For a Nullable type this uses the stored type; Enum.GetValues accepts only enum
+            // For a Nullable type this uses the underlying type; Enum.GetValues accepts only enum
             // types.
-            var enumValues = Enum.GetValues(EnumType);
+            var enumValues = Enum.GetValues(Nullable.GetUnderlyingType(EnumType) ?? EnumType);
 
             return ( from object enumValue in enumValues
               select new EnumerationMember{
@@ -70,7 +70,7 @@ namespace ImpressionScribe.Dialogs
         /// </summary>
         private string GetDescription(object enumValue)
         {
-            return (EnumType
+            return ((Nullable.GetUnderlyingType(EnumType) ?? EnumType)
                 .GetField(enumValue.ToString())
                 .GetCustomAttributes(typeof(DescriptionAttribute), false)
                     .FirstOrDefault() as DescriptionAttribute)?.Description ?? enumValue.ToString();
