@@ -47,10 +47,9 @@ namespace ImpressionScribe.Dialogs
                 _prefix = lesson.Properties.GetString("Meta_Prefix", _prefix);
                 _courseNumber = lesson.Properties.GetString("Meta_CourseNumber", _courseNumber);
                 _description = lesson.Properties.GetString("Meta_Description", _description);
-                // The fallback passed here is the description loaded just above, so a lesson
-                // without a Meta_Keywords entry starts with its description split on ';' as
-                // keywords.
-                _keywords = CreateKeywordCollection(lesson.Properties.GetString("Meta_Keywords", _description));
+                // The fallback passed here is an empty string, so a lesson without a
+                // Meta_Keywords entry starts with a single blank keyword row.
+                _keywords = CreateKeywordCollection(lesson.Properties.GetString("Meta_Keywords", string.Empty));
 
             }
 
