@@ -359,10 +359,10 @@ namespace ImpressionScribe.Dialogs
 
 		public DatabaseLockEx(DBLock dbLock)
 		{
-			// Assumes the locked lesson is still in the lock's database; a null lesson throws.
+			// The locked lesson may no longer be in the lock's database; its title and identifier then stay empty.
 			var lesson = dbLock.Database.Lessons.GetLesson(dbLock.LessonID);
-			_lessonTitle = lesson.Title;
-			_lessonIdentifier = lesson.Identifier;
+			_lessonTitle = lesson?.Title ?? "";
+			_lessonIdentifier = lesson?.Identifier ?? "";
 
 			DatabaseLock = dbLock;
 		}
