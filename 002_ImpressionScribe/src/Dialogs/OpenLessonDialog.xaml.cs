@@ -42,6 +42,7 @@ namespace ImpressionScribe.Dialogs
             this.CME.TreeView.ShowLines = true;
 
             StateData.DatabaseChanged += new EventHandler(OnDatabaseChanged);
+            Closed += (s, e) => StateData.DatabaseChanged -= new EventHandler(OnDatabaseChanged);
             db = StateData.Database;
 
             InitializeCourseMap();
