@@ -127,6 +127,8 @@ namespace ImpressionScribe.Dialogs.Pages
                 return;
             }
 
+            _importSettings.MismatchedClassifications.Clear();
+
             bool classificationSupported = ProjectProperties.Classification.GetBoolean("SupportsClassification", false);
 
             // An empty lesson-level classification is taken to mean the file has no classification
@@ -160,8 +162,8 @@ namespace ImpressionScribe.Dialogs.Pages
                     if (!string.IsNullOrEmpty(classification))
                     {
                         sbclasses += classification + "\n";
-                        // MismatchedClassifications is never cleared here, so names recorded on an
-                        // earlier Next click through this page stay in it.
+                        // MismatchedClassifications is cleared above on each Next click, so only
+                        // names from the current lesson are recorded in it.
                         if (!projectClassifications.Contains(classification) && !_importSettings.MismatchedClassifications.Contains(classification))
                         {
                             _importSettings.MismatchedClassifications.Add(classification);
