@@ -237,8 +237,9 @@ namespace ImpressionScribe.Dialogs.Pages
                 // Give error message
                 Dispatcher.Invoke(() => MessageBox.Show(Window.GetWindow(this), string.Format("There was an error while preparing the lesson for packaging.\n\nError: {0}", ex.Message),
                                 "Packaging Error", MessageBoxButton.OK, MessageBoxImage.Error));
-                // A failure here happens before packaging starts, so PackageEnd may not fire and
-                // the buttons can stay disabled.
+                // A failure here happens before packaging starts, so PackageEnd may not fire; the
+                // buttons are re-enabled here.
+                Dispatcher.Invoke(new Action(() => this.IsNotPackaging = true));
                 return;
             }
 
