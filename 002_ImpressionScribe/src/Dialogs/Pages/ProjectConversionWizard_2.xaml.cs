@@ -191,6 +191,16 @@ namespace ImpressionScribe.Dialogs.Pages
                     OnCourseDataConversionComplete(this, new Persistence.StoryboardDataConversionCompleteEventArgs(false, new System.Collections.Generic.List<string>() { "The conversion stopped: " + ex.Message }));
                 }
             }
+            else
+            {
+                // A new project has no storyboard data to convert, so the conversion ends here.
+                ConversionStatus.Enqueue("Conversion complete.");
+                NotifyPropertyChanged("ConversionStatus");
+                LoadingMessage = "Conversion complete.";
+                _parent.Success = true;
+                ConversionComplete = true;
+                _busyIndicator.IsBusy = false;
+            }
         }
 
         public void OnStoryboardDataConversionStatus(object sender, Persistence.StoryboardConversionStatusEventArgs e)
