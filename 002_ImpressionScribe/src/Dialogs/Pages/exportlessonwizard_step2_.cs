@@ -299,9 +299,8 @@ namespace ImpressionScribe.Dialogs.Pages
                 return path;
 
             var sep = path.LastIndexOfAny(new[] { '\\', '/' });
-            // A trailing separator leaves the whole path as the result, so "C:\Out\" is checked as
-            // a whole and fails on its ':' and '\'.
-            if (sep >= 0 && sep < path.Length - 1)
+            // A trailing separator leaves no file name, so an empty string is returned.
+            if (sep >= 0)
                 return path.Substring(sep + 1);
 
             return path;
