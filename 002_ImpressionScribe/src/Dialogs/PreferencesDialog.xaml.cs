@@ -178,7 +178,7 @@ namespace ImpressionScribe.Dialogs
 				EncodeInLessonDumps = false,
 				AutosaveFrequency = AutoSaveOptions.lessonClosed
 			};
-			Settings.Default.Preferences = _preferenceSettings;
+			Settings.Default.Preferences = (PreferenceSettings)_preferenceSettings.Clone();
 			Settings.Default.Save();
 			NotifyPropertyChanged("CustomDictionaryPath");
 			NotifyPropertyChanged("ShouldPromptWhenDelete");
@@ -229,7 +229,7 @@ namespace ImpressionScribe.Dialogs
 		/// </summary>
 		private void Save()
 		{
-			Settings.Default.Preferences = _preferenceSettings;
+			Settings.Default.Preferences = (PreferenceSettings)_preferenceSettings.Clone();
 			Settings.Default.Save();
 			PreferencesChanged?.Invoke(this, new EventArgs());
 		}
