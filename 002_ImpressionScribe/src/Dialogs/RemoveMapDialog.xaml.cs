@@ -56,21 +56,32 @@ namespace ImpressionScribe.Dialogs
         {
             System.Windows.Forms.Screen curScreen = System.Windows.Forms.Screen.FromPoint(System.Windows.Forms.Control.MousePosition);
 
-            double left = System.Windows.Forms.Control.MousePosition.X;
-            double top = System.Windows.Forms.Control.MousePosition.Y;
+            double scaleX, scaleY;
+            using (System.Drawing.Graphics g = System.Drawing.Graphics.FromHwnd(IntPtr.Zero))
+            {
+                scaleX = 96.0 / g.DpiX;
+                scaleY = 96.0 / g.DpiY;
+            }
+            double areaX = curScreen.WorkingArea.X * scaleX;
+            double areaY = curScreen.WorkingArea.Y * scaleY;
+            double areaWidth = curScreen.WorkingArea.Width * scaleX;
+            double areaHeight = curScreen.WorkingArea.Height * scaleY;
+
+            double left = System.Windows.Forms.Control.MousePosition.X * scaleX;
+            double top = System.Windows.Forms.Control.MousePosition.Y * scaleY;
 
             // The window is flipped to the left of the cursor only when it would overflow the
             // right edge and there is room on the left; otherwise it is left overflowing.
-            if (left + this.Width > curScreen.WorkingArea.Width + curScreen.WorkingArea.X)
+            if (left + this.Width > areaWidth + areaX)
             {
-                if (left - curScreen.WorkingArea.X - this.Width > 0)
+                if (left - areaX - this.Width > 0)
                     left = left - this.Width;
             }
 
             // The same rule applies vertically, flipping above the cursor.
-            if (top + this.Height > curScreen.WorkingArea.Height + curScreen.WorkingArea.Y)
+            if (top + this.Height > areaHeight + areaY)
             {
-                if (top - curScreen.WorkingArea.Y - this.Height > 0)
+                if (top - areaY - this.Height > 0)
                     top = top - this.Height;
             }
 
