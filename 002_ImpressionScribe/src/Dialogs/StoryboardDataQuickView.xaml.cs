@@ -37,7 +37,7 @@ namespace ImpressionScribe.Dialogs
         /// stashed attributes and the revert snapshot are dropped so they cannot leak onto another
         /// storyboard.
         /// </summary>
-        string _currentSBID = string.Empty;
+        string _currentSBID = StateData.Storyboard?.SBID ?? string.Empty;
 
         /// <summary>
         /// Snapshot taken the first time a storyboard is shown and kept until the selection moves
