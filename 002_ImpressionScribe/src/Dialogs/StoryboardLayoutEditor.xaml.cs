@@ -103,6 +103,16 @@ namespace ImpressionScribe.Dialogs
                         // save finishes. LayoutEditor.LayoutString is read here, before it is
                         // replaced.
                         Save(previousItem.Name, LayoutEditor.LayoutString);
+
+                        if (!_busyIndicator.IsBusy)
+                        {
+                            listBox.SelectionChanged -= OnStoryboardTypeSelected;
+                            listBox.SelectedItem = e.RemovedItems[0];
+                            listBox.Items.Refresh();
+                            listBox.SelectionChanged += OnStoryboardTypeSelected;
+
+                            return;
+                        }
                     }
                 }
                 else if (result == MessageBoxResult.Cancel)
@@ -309,7 +319,7 @@ namespace ImpressionScribe.Dialogs
             {
                 worker.DoWork += _save;
                 worker.RunWorkerCompleted += OnSaveProcessingWorkerComplete;
-                worker.RunWorkerAsync(new object[] { propName, layout });
+                worker.RunWorkerAsync(new object[] { propName, layout, _initialCategory });
             }
         }
 
@@ -362,6 +372,7 @@ namespace ImpressionScribe.Dialogs
             var args = e.Argument as object[];
             var propName = (string)args[0];
             var layout = (string)args[1];
+            var initialCategory = (string)args[2];
 
             try
             {
@@ -396,7 +407,7 @@ namespace ImpressionScribe.Dialogs
                 ProjectProperties.SetCollection(_projectProps);
                 StateData.Database.Course.SaveProjectProperties(_projectProps);
 
-                e.Result = new object[] { true, "" };
+                e.Result = new object[] { true, "", propName, layout, initialCategory };
             }
             catch (Exception ex)
             {
@@ -421,12 +432,20 @@ namespace ImpressionScribe.Dialogs
 
             var categoryChanged = false;
 
-            // Compares against the editor text, not the stored layout, because RemoveFormatting
-            // does not change the category attribute.
-            if (GetLayoutCategory(LayoutEditor.LayoutString) != _initialCategory)
+            // Compares the saved text against the baseline taken when the save started, because
+            // the editor may already hold another item. RemoveFormatting does not change the
+            // category attribute.
+            var savedCategory = GetLayoutCategory((string)results[3]);
+
+            if (savedCategory != (string)results[4])
             {
                 categoryChanged = true;
-                _initialCategory = GetLayoutCategory(LayoutEditor.LayoutString);
+
+                if ((StoryboardTypesListBox.SelectedItem as StoryboardLayoutItem)?.Name == (string)results[2])
+                {
+                    _initialCategory = savedCategory;
+                }
+
                 CategoryChanged = true;
             }
             else
