@@ -54,7 +54,11 @@ public static class LayoutParser
             if (node.NodeType == XmlNodeType.Element)
             {
                 var childElement = ParseElement((XmlElement)node);
-                if (childElement != null)
+                if (childElement != null && ContainerOnlyElements.Contains(node.Name) && childElement.Children.Count > 0)
+                {
+                    layoutPlan.Children.AddRange(childElement.Children);
+                }
+                else if (childElement != null)
                 {
                     layoutPlan.Children.Add(childElement);
                 }
@@ -132,10 +136,10 @@ public static class LayoutParser
         }
 
         // Skip elements that have neither meta nor a description
-        if (!hasMeta)
+        if (!hasMeta && !ContainerOnlyElements.Contains(element.Name))
         {
-            // An element with neither meta nor a non-blank description is dropped together with
-            // its whole subtree, so described fields nested inside it never reach the tree.
+            // A non-container element with neither meta nor a non-blank description is dropped
+            // together with its whole subtree.
             if (string.IsNullOrWhiteSpace(planElement.Description))
             {
                 return null;
@@ -151,12 +155,10 @@ public static class LayoutParser
                 var childPlanElement = ParseElement(childElement);
                 if (childPlanElement != null)
                 {
-                    // For Group and Row, each kept child replaces the container itself, so the
-                    // last kept child is what gets returned and the container's own meta and
-                    // description are dropped.
-                    if (ContainerOnlyElements.Contains(element.Name))
+                    // A Group or Row with kept children is replaced by all of them.
+                    if (ContainerOnlyElements.Contains(childElement.Name) && childPlanElement.Children.Count > 0)
                     {
-                        planElement = childPlanElement;
+                        planElement.Children.AddRange(childPlanElement.Children);
                     }
                     else
                     {
@@ -165,6 +167,11 @@ public static class LayoutParser
                     }
                 }
             }
+        }
+
+        if (!hasMeta && string.IsNullOrWhiteSpace(planElement.Description) && planElement.Children.Count == 0)
+        {
+            return null;
         }
 
         return planElement;
