@@ -121,7 +121,7 @@ namespace ImpressionScribe
 
                 // Close any other if applicable...
                 if (StateData.Lesson != null)
-                    db.Locks.RemoveSessionLock(StateData.Lesson.LessonID);
+                    StateData.Database.Locks.RemoveSessionLock(StateData.Lesson.LessonID);
 
                 if (!db.Equals(StateData.Database))
                     StateData.Database = db;
