@@ -19,7 +19,7 @@ internal static bool Move(IEnumerable<TreeViewStoryboard> selection, MoveTypes t
 /// Nodes are removed deepest first. When children are kept, they are spliced into the removed
 /// node's slot in their original order, so they end up at its position under its parent.
 /// </summary>
-internal static void Delete(IEnumerable<TreeViewStoryboard> selection,bool includeChildren) { foreach(var node in (includeChildren?Roots(selection):selection.Distinct().ToList()).OrderByDescending(n=>Ancestors(n).Count()).ToList()){ var parent=node.Parent;int i=parent.Children.IndexOf(node);parent.Children.Remove(node); if(!includeChildren) foreach(var child in node.Children.ToList()){node.Children.Remove(child);parent.Children.Insert(i++,child);child.Parent=parent;} } }
+internal static void Delete(IEnumerable<TreeViewStoryboard> selection,bool includeChildren) { foreach(var node in (includeChildren?Roots(selection):selection.Where(n=>n!=null && n.Parent!=null).Distinct().ToList()).OrderByDescending(n=>Ancestors(n).Count()).ToList()){ var parent=node.Parent;int i=parent.Children.IndexOf(node);parent.Children.Remove(node); if(!includeChildren) foreach(var child in node.Children.ToList()){node.Children.Remove(child);parent.Children.Insert(i++,child);child.Parent=parent;} } }
 /// <summary>
 /// A drop onto a node, or onto any node below a selected node, is refused because it would make a
 /// subtree its own descendant. Above a root is refused because a root has no parent to insert into.
