@@ -42,6 +42,7 @@ namespace ImpressionScribe {
         /// Hover delay before a collapsed row expands during a drag.
         /// </summary>
         DispatcherTimer _expandTimer = new DispatcherTimer() { Interval = TimeSpan.FromMilliseconds(1200) };
+        EventHandler _expandTickHandler;
         /// <summary>
         /// Delay after the initial selection is restored before the selected row is scrolled into
         /// view.
@@ -1028,10 +1029,9 @@ namespace ImpressionScribe {
             // A collapsed row expands after the pointer has hovered over it for 1200 ms during a
             // drag. Entering another row restarts the timer.
             if (!item.IsExpanded) {
-                _expandTimer.Tick -= delegate (object s, EventArgs args) {
-                    item.IsExpanded = true; _expandTimer.Stop();
-                };
-                _expandTimer.Tick += delegate (object s, EventArgs args) { item.IsExpanded = true; _expandTimer.Stop(); };
+                if (_expandTickHandler != null) _expandTimer.Tick -= _expandTickHandler;
+                _expandTickHandler = delegate (object s, EventArgs args) { item.IsExpanded = true; _expandTimer.Stop(); };
+                _expandTimer.Tick += _expandTickHandler;
 
                 _expandTimer.Start();
             }
@@ -1572,7 +1572,9 @@ namespace ImpressionScribe {
                     if (addedItem != null) addedItem.BeginAnimation(OpacityProperty, anim);
 
                 }
-                catch { }
+                catch (Exception ex) {
+                    Xceed.Wpf.Toolkit.MessageBox.Show("Could not paste item.\n\nError: " + ex.Message, "Lesson Tree Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                }
             }
 
         }
