@@ -34,13 +34,15 @@ namespace ImpressionScribe
     /// <summary>
     /// Fields are read by position, and missing or unparsable fields default to false or 0. For
     /// example, "C:\dict.dic,True" gives PromptWhenDelete true and every later field false. A path
-    /// that contains a comma shifts every later field.
+    /// that contains a comma is kept whole when all five fields are present.
     /// </summary>
     public override object ConvertFrom(ITypeDescriptorContext context, CultureInfo culture, object value)
     {
       if (value is string)
       {
         string[] values = ((string)value).Split(new char[] { ',' });
+        if (values.Length > 5)
+          values = new string[] { string.Join(",", values, 0, values.Length - 4), values[values.Length - 4], values[values.Length - 3], values[values.Length - 2], values[values.Length - 1] };
         return new PreferenceSettings()
         {
           CustomDictionaryPath = values[0],
