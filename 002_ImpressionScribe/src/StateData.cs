@@ -189,6 +189,7 @@ namespace ImpressionScribe
                 }
                 catch (Exception ex)
                 {
+                    _lessonIsEditable = false;
                     MessageBox.Show(String.Format("Set Lesson failed.\nError: {0}", ex.Message), "", MessageBoxButton.OK, MessageBoxImage.Information);
                 }
             }
