@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.IO;
+using System.Threading;
 using System.Windows;
 using System.Windows.Documents;
 using Impression.DB;
@@ -186,7 +187,13 @@ namespace ImpressionScribe
                     {
                       // RTF is loaded into a FlowDocument and saved back as XAML, which the HTML
                       // converter then reads. StreamWriter uses UTF-8 here, and the RTF reader
-                      // takes the encoding from the RTF itself.
+                      // takes the encoding from the RTF itself. The WPF document objects need a
+                      // single-threaded apartment, so this runs on its own STA thread.
+                      Exception rtfError = null;
+                      var rtfThread = new Thread(() =>
+                      {
+                      try
+                      {
                       var document = new FlowDocument();
                       var range = new TextRange(document.ContentStart, document.ContentEnd);
                       using (var rtfStream = new MemoryStream())
@@ -210,6 +217,17 @@ namespace ImpressionScribe
                           xaml = reader.ReadToEnd();
                         }
                       }
+                      }
+                      catch (Exception rtfException)
+                      {
+                        rtfError = rtfException;
+                      }
+                      });
+                      rtfThread.SetApartmentState(ApartmentState.STA);
+                      rtfThread.Start();
+                      rtfThread.Join();
+                      if (rtfError != null)
+                        throw rtfError;
                       string html = HTMLConverter.HtmlFromXamlConverter.ConvertXamlToHtml(xaml);
                       storyboard.Properties.SetString("rtfText", html);
                     }
