@@ -16,11 +16,10 @@ namespace ImpressionScribe
 		public static readonly string GRAPHIC_FILTER = "graphic files (*.gif,*.png,*.jpg,*.jpeg)|*.gif;*.png;*.jpg*;*.jpeg|" +
 														"gif files (*.gif)|*.gif|png files (*.png)|*.png|jpeg files (*.jpg, *.jpeg)|*.jpg;*.jpeg|all files|*.*";
 		/// <summary>
-		/// The parts after "; " are not valid filter pairs. Check the dialog before relying on the
-		/// WebM or ogg entries.
+		/// Each format is listed as its own filter pair, followed by a single all files entry.
 		/// </summary>
-		public static readonly string VIDEO_FILTER = "mp4 files (*.mp4)|*.mp4|all files|*.*; WebM files(*.ogv)|*.webm|all files|*.*";
-		public static readonly string AUDIO_FILTER = "mp3 files (*.mp3)|*.mp3|all files|*.*; ogg files (*.ogg)|*.ogg|all files|*.*";
+		public static readonly string VIDEO_FILTER = "mp4 files (*.mp4)|*.mp4|WebM files (*.webm)|*.webm|all files|*.*";
+		public static readonly string AUDIO_FILTER = "mp3 files (*.mp3)|*.mp3|ogg files (*.ogg)|*.ogg|all files|*.*";
 		public static readonly string ASSET_FILTER = "pdf files|*.pdf|xml files (*.xml)|*.xml|vtt files(*.vtt)|*.vtt|json files (*.json)|*.json|oam files (*.oam)|*.oam|all files|*.*";
 
 		public static readonly string IMPORT_RIGHTS = "users";
