@@ -354,6 +354,7 @@ namespace ImpressionScribe.UndoRedo
               default:
                 break;
             }
+            _undoRedoItem.PPC.SetValue(_undoRedoItem.PropertyName, location);
 
             ILayoutControl layoutControl2 = _undoRedoItem.Control as ILayoutControl;
             if (layoutControl2 != null)
@@ -853,6 +854,7 @@ namespace ImpressionScribe.UndoRedo
               default:
                 break;
             }
+            _undoRedoItem.PPC.SetValue(_undoRedoItem.PropertyName, location);
 
             ILayoutControl layoutControl2 = _undoRedoItem.Control as ILayoutControl;
             if (layoutControl2 != null)
