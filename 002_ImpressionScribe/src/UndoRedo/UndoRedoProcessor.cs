@@ -739,6 +739,7 @@ namespace ImpressionScribe.UndoRedo
                 }
                 catch
                 {
+                    undoRedoDescription = undoRedoDescription ?? new UndoRedoDescription("", "", "");
                     undoRedoDescription.Action = "Undo Change";
                     undoRedoDescription.ChangedData = "";
                 }
@@ -1273,6 +1274,7 @@ namespace ImpressionScribe.UndoRedo
                 }
                 catch
                 {
+                    undoRedoDescription = undoRedoDescription ?? new UndoRedoDescription("", "", "");
                     undoRedoDescription.Action = "Redo Change";
                     undoRedoDescription.ChangedData = "";
                 }
