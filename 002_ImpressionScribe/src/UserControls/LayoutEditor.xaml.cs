@@ -57,8 +57,8 @@ namespace ImpressionScribe.UserControls
 
 			_layoutGenerator = new LayoutGenerator(LayoutPreview);
 
-			// Handlers for the layout editor text are attached only in LoadLayoutFromString; until
-			// a layout is loaded, typing neither redraws nor autocompletes.
+			// Handlers for the layout editor text are attached only when a layout or template is
+			// loaded; until then, typing neither redraws nor autocompletes.
 			this.ElementMarkup.TextChanged += new EventHandler(OnMarkupChanged);
 
 			// 1/3 second timer to delay redraws during typing
@@ -546,10 +546,10 @@ namespace ImpressionScribe.UserControls
 		}
 
 		/// <summary>
-		/// The timer is static, so every LayoutEditor instance shares it; each instance adds its
-		/// own Tick handler in Initialize, and one tick runs the handler of every instance.
+		/// Each LayoutEditor instance has its own timer and adds its own Tick handler in
+		/// Initialize, so one tick runs only the handler of that instance.
 		/// </summary>
-		static DispatcherTimer _textChangeDelayTimer = new();
+		DispatcherTimer _textChangeDelayTimer = new();
 		#endregion Fields and Properties
 
 		#region Methods
@@ -1118,10 +1118,10 @@ namespace ImpressionScribe.UserControls
 						{
 							var closingTag = "</" + elementAtCursor + ">";
 							// The look-ahead window ends at most closingTag.Length + 50 characters
-							// from the start of the text, so a matching closing tag already
+							// after the caret, so a matching closing tag already
 							// present just after the caret is found and not inserted twice.
 							// Math.Max keeps the length at zero or more near the end of the text.
-							var isSlashAlreadyTyped = editor.Text.Substring(caretOffset, Math.Max(0, Math.Min(closingTag.Length + 50, editor.Text.Length) - caretOffset - 1)).TrimStart().StartsWith(closingTag);
+							var isSlashAlreadyTyped = editor.Text.Substring(caretOffset, Math.Max(0, Math.Min(caretOffset + closingTag.Length + 50, editor.Text.Length) - caretOffset)).TrimStart().StartsWith(closingTag);
 							if (!isSlashAlreadyTyped)
 							{
 								editor.TextArea.Document.Insert(caretOffset, closingTag);
@@ -1858,8 +1858,8 @@ namespace ImpressionScribe.UserControls
 			// text, not in place of it.
 			this.LayoutTextEditor.Document.Insert(0, document);
 
-			this.LayoutTextEditor.TextChanged -= this.OnDocumentChanged;
-			this.LayoutTextEditor.TextArea.TextEntered -= this.TextArea_TextEntered;
+			this.LayoutTextEditor.TextChanged += this.OnDocumentChanged;
+			this.LayoutTextEditor.TextArea.TextEntered += this.TextArea_TextEntered;
 
 			Redraw();
 		}
