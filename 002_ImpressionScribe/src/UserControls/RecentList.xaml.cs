@@ -309,7 +309,7 @@ namespace ImpressionScribe.UserControls
                 // EndProjectOpen runs here and again in finally. That is harmless: the second call
                 // finds _projectOpenOwner null and only resets flags already reset.
                 EndProjectOpen();
-                MessageBox.Show(System.Windows.Application.Current.MainWindow, string.Format("Project load failed.\n\nError: " + ex.Message), "Project load Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                MessageBox.Show(System.Windows.Application.Current.MainWindow, string.Format("Project load failed.\n\nError: {0}", ex.Message), "Project load Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
             finally
             {
@@ -362,7 +362,7 @@ namespace ImpressionScribe.UserControls
             catch (Exception ex)
             {
                 EndProjectOpen();
-                MessageBox.Show(System.Windows.Application.Current.MainWindow, string.Format("Lesson load failed.\n\nError: " + ex.Message), "Lesson load Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                MessageBox.Show(System.Windows.Application.Current.MainWindow, string.Format("Lesson load failed.\n\nError: {0}", ex.Message), "Lesson load Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
             finally
             {
