@@ -546,7 +546,7 @@ namespace ImpressionScribe.UserControls
                     e.Result = null;
                 }
 
-                if (_currentWorker != null && _currentWorker.CancellationPending) e.Cancel = true;
+                if (sender is BackgroundWorker worker && worker.CancellationPending) e.Cancel = true;
             }
             catch (Exception ex)
             {
