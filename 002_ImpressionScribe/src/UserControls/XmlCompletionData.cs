@@ -79,8 +79,8 @@ namespace ImpressionScribe.UserControls
             else if (_isAttributeValue)
             {
                 // A quote right at the caret means the value is already closed, so only the text
-                // is inserted. GetCharAt at the document end or offset zero is outside this check.
-                if (textArea.Document.GetCharAt(textArea.Caret.Offset).ToString() == "\"" || textArea.Document.GetCharAt(textArea.Caret.Offset).ToString() == "'")
+                // is inserted. GetCharAt at offset zero is outside this check.
+                if (textArea.Caret.Offset < textArea.Document.TextLength && (textArea.Document.GetCharAt(textArea.Caret.Offset).ToString() == "\"" || textArea.Document.GetCharAt(textArea.Caret.Offset).ToString() == "'"))
                 {
                     textArea.Document.Replace(completionSegment, Text);
                 }
