@@ -145,6 +145,12 @@ namespace Impression.References.Pipe
                 Close();
                 throw new ReferencePipeException("The connection to the Reference Library is closed.", ex);
             }
+            catch (OperationCanceledException)
+            {
+                // A cancelled write may also leave a partial frame on the stream.
+                Close();
+                throw;
+            }
             finally
             {
                 _writeGate.Release();
