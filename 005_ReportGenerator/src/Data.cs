@@ -323,10 +323,14 @@ namespace ReportGenerator
         public void AddProperty()
         {
             // Tokens are numbered from the current count plus one, so an empty list gets
-            // "%VALUE_1%" and a list of three gets "%VALUE_4%". After a removal the next number
-            // can repeat an existing token: removing the first of three leaves two, and the next
-            // added is "%VALUE_3%" again.
-            this._paragraphDataCollection.Add(new ParagraphData(string.Format("%VALUE_{0}%", this._paragraphDataCollection.Count + 1)));
+            // "%VALUE_1%" and a list of three gets "%VALUE_4%". If that token is already in use,
+            // the number is raised until it is free.
+            int number = this._paragraphDataCollection.Count + 1;
+            while (this._paragraphDataCollection.Any(x => string.Equals(x.Token, string.Format("%VALUE_{0}%", number), StringComparison.OrdinalIgnoreCase)))
+            {
+                number++;
+            }
+            this._paragraphDataCollection.Add(new ParagraphData(string.Format("%VALUE_{0}%", number)));
         }
 
         public void RemoveProperty(ParagraphData prop)
