@@ -223,12 +223,16 @@ namespace ReportGenerator
                 {
                     // An empty cell gets a single space so that the row keeps its cell structure.
                     string propertyName = string.IsNullOrEmpty(item.PropertyName) ? " " : EscapeRtfTableCellText(item.PropertyName);
-                    string text = string.IsNullOrEmpty(item.Text) ? " " : EscapeRtfTableCellText(item.Text);
+                    string text = string.IsNullOrEmpty(item.Text) ? " " : item.Text;
                     
-                    // The check runs on text that has already been escaped and HTML-decoded.
+                    // The check runs on the raw text, before any escaping or HTML decoding.
                     if(text.IsHtmlText())
                     { 
                         text = text.ConvertTextToRTF();
+                    }
+                    else
+                    {
+                        text = EscapeRtfTableCellText(text);
                     }
 
 					rtfBuilder.Append(@"\trowd\trgaph108\trleft0");
