@@ -148,9 +148,10 @@ namespace ReportGenerator.Dialogs
                         if (foundTemplate != null)
                         {
                             ProjectVariables.ProjectData.Templates.Remove(foundTemplate);
-                            // Templates returns the same list instance, so the combo may not
-                            // redraw from this notification alone.
+                            // Templates returns the same list instance, so the combo's items
+                            // are refreshed as well as notified.
                             this.NotifyPropertyChanged("Templates");
+                            this._templateSelector.Items.Refresh();
                             this._isDirty = true;
                         }
                     }
