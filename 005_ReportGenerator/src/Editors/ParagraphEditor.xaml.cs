@@ -664,15 +664,15 @@ namespace ReportGenerator.Editors
             richTextBox.FontFamily = ProjectVariables.ProjectData.ReportSettings.DefaultFont.Family;
             richTextBox.FontSize = ProjectVariables.ProjectData.ReportSettings.DefaultFont.PixelSize;
 
-            // Both styles are added with Resources.Add, which throws if the key is already
-            // present. This is only safe while Loaded runs once for each editor instance.
+            // Both styles are set through the indexer, which replaces an existing entry, so
+            // Loaded can run more than once for the same editor instance.
             var style = new Style(typeof(Paragraph));
             style.Setters.Add(new Setter(Paragraph.MarginProperty, new Thickness(0, 5, 0, 5)));
-            richTextBox.Resources.Add(typeof(Paragraph), style);
+            richTextBox.Resources[typeof(Paragraph)] = style;
 
             var listStyle = new Style(typeof(List));
             listStyle.Setters.Add(new Setter(TextElement.FontFamilyProperty, ProjectVariables.ProjectData.ReportSettings.DefaultFont.Family));
-            richTextBox.Resources.Add(typeof(List), listStyle);
+            richTextBox.Resources[typeof(List)] = listStyle;
 
             // When there is no stored text, the load is skipped and the box starts empty with only
             // the defaults set above.
@@ -689,10 +689,9 @@ namespace ReportGenerator.Editors
                 _rtb.TextChanged -= RichTextBox_TextChanged;
                 using (MemoryStream ms = new MemoryStream(Encoding.UTF8.GetBytes(AdditionalText)))
                 {
-                    // Loading into the selection of a freshly loaded, empty box inserts the stored
-                    // content at the caret. Calling this a second time would add a second copy
-                    // instead of replacing the first.
-                    richTextBox.Selection.Load(ms, DataFormats.Rtf);
+                    // Loading over the whole document replaces what the box holds, so a second
+                    // Loaded does not add a second copy.
+                    new TextRange(richTextBox.Document.ContentStart, richTextBox.Document.ContentEnd).Load(ms, DataFormats.Rtf);
                 }
             }
             catch (Exception ex)
