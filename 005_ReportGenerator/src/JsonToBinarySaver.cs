@@ -18,8 +18,8 @@ namespace ReportGenerator
         /// <param name="filePath">The path to save the binary .irpt file.</param>
         public void SaveAsIrpt(string jsonString, string filePath)
         {
-            // WriteAllBytes overwrites an existing file. Errors are only written to the console,
-            // so callers get no signal that saving failed.
+            // WriteAllBytes overwrites an existing file. Errors are written to the console and
+            // rethrown, so callers must handle a failed save.
             try
             {
                 // Convert JSON string to a byte array
@@ -33,6 +33,7 @@ namespace ReportGenerator
             catch (Exception ex)
             {
                 Console.WriteLine($"An error occurred while saving the file: {ex.Message}");
+                throw;
             }
         }
 
@@ -56,7 +57,7 @@ namespace ReportGenerator
             catch (Exception ex)
             {
                 Console.WriteLine($"An error occurred while loading the file: {ex.Message}");
-                // Unlike saving, load errors are rethrown after logging, so callers must handle
+                // As with saving, load errors are rethrown after logging, so callers must handle
                 // missing or unreadable files.
                 throw;
             }
