@@ -28,6 +28,7 @@ namespace ReportGenerator
         /// </summary>
         private ObservableCollection<TreeViewElement> _layoutSequenceData = new ObservableCollection<TreeViewElement>();
         private DispatcherTimer _expandTimer = new DispatcherTimer { Interval = TimeSpan.FromMilliseconds(1200) };
+        private EventHandler _expandTickHandler;
         private DispatcherTimer _treeviewLoadedDelay = new DispatcherTimer { Interval = TimeSpan.FromMilliseconds(500) };
         /// <summary>
         /// int.MinValue is the "no press recorded" marker that MouseMove checks before starting a
@@ -163,7 +164,7 @@ namespace ReportGenerator
 
             try
             {
-                string selectedID = _tvw.SelectedElement.ID;
+                string selectedID = _tvw.SelectedElement?.ID;
                 TreeViewElement map = _tvw.GetNodeByID(id);
 
                 // The previous selection ID is captured before deleting, because DeleteNode can
@@ -228,7 +229,7 @@ namespace ReportGenerator
             TreeViewElement element = _tvw.GetNodeByID(elementID);
 
             // The worker is only started when MoveNode succeeds. When the move fails, the method
-            // returns false and _tvw is left disabled.
+            // enables _tvw again and returns false.
             if (_tvw.MoveNode(element, moveType))
             {
                 using (BackgroundWorker worker = new BackgroundWorker())
@@ -244,6 +245,7 @@ namespace ReportGenerator
 
                 return true;
             }
+            _tvw.IsEnabled = true;
             return false;
 
         }
@@ -631,11 +633,11 @@ namespace ReportGenerator
                 // user has collapsed.
                 if (item.IsExpanded == false)
                 {
-                    // Each lambda is a new delegate instance, so the -= does not remove the
-                    // handler that an earlier call added. Tick handlers therefore build up over
-                    // repeated drag-enters, and each one expands the item it captured.
-                    _expandTimer.Tick -= (s, args) => { item.IsExpanded = true; _expandTimer.Stop(); };
-                    _expandTimer.Tick += (s, args) => { item.IsExpanded = true; _expandTimer.Stop(); };
+                    // The handler added by an earlier call is removed, so only the item entered
+                    // last expands.
+                    if (_expandTickHandler != null) _expandTimer.Tick -= _expandTickHandler;
+                    _expandTickHandler = (s, args) => { item.IsExpanded = true; _expandTimer.Stop(); };
+                    _expandTimer.Tick += _expandTickHandler;
                     _expandTimer.Start();
                 }
 
@@ -781,7 +783,7 @@ namespace ReportGenerator
         /// <summary>
         /// Moves sourceItem relative to targetItem while keeping the nesting rules: a column goes
         /// into a row (as its first child) or after another column, and any other element goes into
-        /// a column (as its first child) or after a non-column sibling. AboveNode always moves the
+        /// a column (as its first child) or after a non-column sibling. AboveNode moves a non-column
         /// element to the first position at the top level.
         /// </summary>
         private bool MoveStoryboard(TreeViewElement sourceItem, TreeViewElement targetItem, TreeViewEx.InsertMarkLocations insertLocation = TreeViewEx.InsertMarkLocations.BelowNode)
@@ -802,6 +804,10 @@ namespace ReportGenerator
 
             TreeViewElement sourceParent = sourceItem.Parent;
             TreeViewElement targetParent = targetItem.Parent;
+
+            // A column may not be placed at the top level.
+            if (insertLocation == TreeViewEx.InsertMarkLocations.AboveNode && sourceItem.DocumentElement is ColumnElement)
+                return false;
 
             // The original index is saved before removal, so the catch block can put the element
             // back where it was if the insert fails.
