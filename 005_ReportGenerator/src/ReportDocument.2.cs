@@ -102,7 +102,7 @@ namespace ReportGenerator
                     //Process the all storyboards template
                     ProcessFormatCollection(allSbTemplate.DocumentFormatCollection, _mainDocumentPart, _body, null, sb);
                 }
-                //Remove the last paragraph of the body if it holds neither text nor a page break.
+                //Remove the last paragraph of the body if it holds no text, image, drawing or page break.
                 var par = _body.Elements<Paragraph>().LastOrDefault();
                 // An empty trailing paragraph from the general template would add a blank line
                 // before the type template; a paragraph holding a page break is kept so breaks
@@ -111,7 +111,9 @@ namespace ReportGenerator
                 {
                     bool hasText = par.Descendants<Run>().Any(run =>
                         !string.IsNullOrWhiteSpace(run.InnerText) ||
-                        run.Descendants<Break>().Any(br => br.Type?.Value == BreakValues.Page));
+                        run.Descendants<Break>().Any(br => br.Type?.Value == BreakValues.Page) ||
+                        run.Descendants<DocumentFormat.OpenXml.Wordprocessing.Drawing>().Any() ||
+                        run.Descendants<DocumentFormat.OpenXml.Wordprocessing.Picture>().Any());
                     if (!hasText) par.Remove();
                 }
                 if (matchingSbTemplate != null)
