@@ -62,10 +62,10 @@ namespace ReportGenerator
             // repeated calls replace the value instead of adding more.
             paragraphProperties.RemoveAllChildren<Justification>();
 
-            paragraphProperties.Append(new Justification()
+            paragraphProperties.Justification = new Justification()
             {
                 Val = justificationValue
-            });
+            };
         }
 
         private static string GetInlineForeground(TextElement inline, string inherited)
@@ -103,30 +103,30 @@ namespace ReportGenerator
                 // normal.
                 if (bold || run.FontWeight == FontWeights.Bold)
                 {
-                    properties.AppendChild(new W.Bold());
+                    properties.Bold = new W.Bold();
                 }
 
                 if (italic || run.FontStyle == System.Windows.FontStyles.Italic)
                 {
-                    properties.AppendChild(new W.Italic());
+                    properties.Italic = new W.Italic();
                 }
 
                 // Underline comes only from an enclosing Underline span. The run's own
                 // TextDecorations are not read.
                 if (underline)
                 {
-                    properties.AppendChild(new W.Underline()
+                    properties.Underline = new W.Underline()
                     {
                         Val = UnderlineValues.Single
-                    });
+                    };
                 }
 
                 if (!string.IsNullOrEmpty(foreground))
                 {
-                    properties.AppendChild(new W.Color()
+                    properties.Color = new W.Color()
                     {
                         Val = foreground
-                    });
+                    };
                 }
 
                 string fontFamily = run.FontFamily?.Source;
@@ -140,12 +140,12 @@ namespace ReportGenerator
 
                 // The same family is set for ASCII, high-ANSI and complex-script text so that
                 // mixed scripts render in one face.
-                properties.AppendChild(new W.RunFonts()
+                properties.RunFonts = new W.RunFonts()
                 {
                     Ascii = fontFamily,
                     HighAnsi = fontFamily,
                     ComplexScript = fontFamily
-                });
+                };
 
                 double inlineFontSize = run.FontSize;
 
@@ -159,10 +159,10 @@ namespace ReportGenerator
                     double pointSize =
                         inlineFontSize * 72d / 96d;
 
-                    properties.AppendChild(new W.FontSize()
+                    properties.FontSize = new W.FontSize()
                     {
                         Val = ((int)Math.Round(pointSize * 2d)).ToString()
-                    });
+                    };
                 }
 
                 W.Run openXmlRun = new W.Run();
