@@ -560,7 +560,7 @@ namespace ReportGenerator
                                 {
                                     var ppc = childElement.GetPPC(actionType);
 
-                                    package = ppc?.GetPackage(propertyName, new PackageData("", null));
+                                    package = ppc?.GetPackage(propertyName, null);
                                 }
                                 else
                                 {
