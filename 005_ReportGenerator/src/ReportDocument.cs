@@ -697,7 +697,7 @@ namespace ReportGenerator
 
             Storyboard storyboard = ConnectionInformation.Storyboard;
             var templates = project.Templates;
-            bool matchingTemplate = template.StoryboardType.ToLower() == storyboard.SBType.ToLower();
+            bool matchingTemplate = template.StoryboardType?.ToLower() == storyboard.SBType?.ToLower();
 
             var usableAllTemplate = templates.Find(x => x.StoryboardType?.ToLower() == "all");
             bool excluded = ProjectVariables.ProjectData.ReportSettings.AllTemplateExclusions.Contains(storyboard.SBType, StringComparer.OrdinalIgnoreCase);
@@ -721,7 +721,9 @@ namespace ReportGenerator
             var lastParagraph = _body.Elements<DocumentFormat.OpenXml.Wordprocessing.Paragraph>().LastOrDefault();
             if (lastParagraph != null)
             {
-                if (!lastParagraph.Descendants<Run>().Any(run => !string.IsNullOrWhiteSpace(run.InnerText)))
+                if (!lastParagraph.Descendants<Run>().Any(run => !string.IsNullOrWhiteSpace(run.InnerText))
+                    && !lastParagraph.Descendants<DocumentFormat.OpenXml.Wordprocessing.Drawing>().Any()
+                    && !lastParagraph.Descendants<DocumentFormat.OpenXml.Wordprocessing.Break>().Any())
                 {
                     lastParagraph.Remove();
                 }
@@ -803,7 +805,9 @@ namespace ReportGenerator
             var lastParagraph = _body.Elements<DocumentFormat.OpenXml.Wordprocessing.Paragraph>().LastOrDefault();
             if (lastParagraph != null)
             {
-                if (!lastParagraph.Descendants<Run>().Any(run => !string.IsNullOrWhiteSpace(run.InnerText)))
+                if (!lastParagraph.Descendants<Run>().Any(run => !string.IsNullOrWhiteSpace(run.InnerText))
+                    && !lastParagraph.Descendants<DocumentFormat.OpenXml.Wordprocessing.Drawing>().Any()
+                    && !lastParagraph.Descendants<DocumentFormat.OpenXml.Wordprocessing.Break>().Any())
                 {
                     lastParagraph.Remove();
                 }
