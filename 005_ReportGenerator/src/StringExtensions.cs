@@ -78,7 +78,7 @@ namespace ReportGenerator
                         {
                             // For example, a parentWidth of 600 with 4 columns gives each column a
                             // width of 150.
-                            ele2.Attribute("Width").Value = (parentWidth / itemColumn.Count()).ToString();
+                            ele2.Attribute("Width").Value = (parentWidth / itemColumn.Count()).ToString(System.Globalization.CultureInfo.InvariantCulture);
                         }
 
 
