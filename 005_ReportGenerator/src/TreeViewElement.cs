@@ -58,8 +58,8 @@ namespace ReportGenerator
 
                 var index = Parent.Children.IndexOf(this);
                 // This also returns null when the node is missing from Parent.Children, because
-                // IndexOf gives -1 and Count is then at most 0.
-                if (Parent.Children.Count <= (index + 1))
+                // IndexOf then gives -1.
+                if (index < 0 || Parent.Children.Count <= (index + 1))
                     return null;
 
                 return Parent.Children[index + 1];
