@@ -110,7 +110,7 @@ namespace ReportGenerator
 
                 if (generator != null)
                 {
-                    if (generator.HasItems && !generator.IsExpanded)
+                    if (generator.HasItems)
                     {
                         generator.ExpandSubtree();
                     }
@@ -204,10 +204,9 @@ namespace ReportGenerator
             {
                 if (childItem.Children.Count > 0)
                 {
-                    // This assumes a container exists for a parent with children; a null here
-                    // throws NullReferenceException.
+                    // A parent with children that has no generated container is skipped.
                     TreeViewItem generator = this.ContainerFromItem(this.ItemContainerGenerator, childItem);
-                    if (ContainsNode(generator.Items, item))
+                    if (generator != null && ContainsNode(generator.Items, item))
                         return true;
                 }
             }
@@ -466,12 +465,13 @@ namespace ReportGenerator
                         else
                             return false;                      
                     case MoveTypes.PreviousRoot:
-                        // This tests rootNode.NextItem the same way NextRoot does. Top ancestors
-                        // have no Parent, so NextItem is null and both cases always return false.
+                        // This tests rootNode.PrevItem the way NextRoot tests NextItem. Top
+                        // ancestors have no Parent, so these links are null and both cases always
+                        // return false.
                         if (node.Parent != null)
                         {
                             TreeViewElement rootNode = this.GetTopAncestor(node);
-                            if (rootNode.NextItem != null)
+                            if (rootNode.PrevItem != null)
                                 return true;
                             else
                                 return false;
@@ -807,7 +807,13 @@ namespace ReportGenerator
                     child.Parent = node.Parent;
                     // Each child is inserted just before the node, so after all moves the children
                     // keep their order, for example [c1, c2, node].
-                    node.Parent.Children.Insert(node.Parent.Children.IndexOf(node), child);
+                    if (node.Parent != null)
+                        node.Parent.Children.Insert(node.Parent.Children.IndexOf(node), child);
+                    else
+                    {
+                        ObservableCollection<TreeViewElement> roots = (ObservableCollection<TreeViewElement>)this.ItemsSource;
+                        roots.Insert(roots.IndexOf(node), child);
+                    }
                 }
             }
 
