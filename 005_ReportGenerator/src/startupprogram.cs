@@ -46,7 +46,7 @@ namespace ReportGenerator
             AppDomain.CurrentDomain.AssemblyResolve += (s, e) =>
             {
                 AssemblyName assemblyName = new AssemblyName(e.Name);
-                string finalAssemblyName = $"{assemblyName}.dll";
+                string finalAssemblyName = $"{assemblyName.Name}.dll";
 
                 // A hit needs the requested name plus ".dll" to equal a resource name exactly;
                 // otherwise null leaves the request unresolved by this handler.
