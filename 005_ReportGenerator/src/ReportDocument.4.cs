@@ -801,7 +801,7 @@ namespace ReportGenerator
                     == FontWeights.Bold
             )
             {
-                runProperties.AppendChild(new DocumentFormat.OpenXml.Wordprocessing.Bold());
+                runProperties.Bold = new DocumentFormat.OpenXml.Wordprocessing.Bold();
             }
 
             if (
@@ -809,9 +809,7 @@ namespace ReportGenerator
                 == FontStyles.Italic
             )
             {
-                runProperties.AppendChild(
-                    new DocumentFormat.OpenXml.Wordprocessing.Italic()
-                );
+                runProperties.Italic = new DocumentFormat.OpenXml.Wordprocessing.Italic();
             }
 
             return runProperties;
