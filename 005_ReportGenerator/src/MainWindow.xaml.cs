@@ -231,6 +231,12 @@ namespace ReportGenerator
             {
                 string filePath = sf.FileName;
                 Save(filePath);
+                // A failed save leaves IsDirty set; the report is then neither listed nor reloaded.
+                if (IsDirty)
+                {
+                    return;
+                }
+
                 _mruManager.AddFile(filePath);
                 // Loads the file that was just saved again, from the newest MRU entry, so the
                 // window reflects the new path.
