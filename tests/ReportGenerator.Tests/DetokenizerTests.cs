@@ -70,5 +70,15 @@ namespace ReportGenerator.Tests
                 Directory.Delete(mediaFolder, true);
             }
         }
+
+        [Fact]
+        public void EscapedTextInTheTextTableStaysPlainText()
+        {
+            TextTableData data = new TextTableData { new TextTableRow { PropertyName = "Note", Text = "x &lt; y and y &gt; z" } };
+
+            string table = new Detokenizer(new PersistedPropertiesCollection("properties"), MakeStoryboard()).GenerateTextTable(data, PageOrientation.Portrait);
+
+            Assert.Contains(@"\pard\intbl Note\cell x < y and y > z\cell\row", table);
+        }
     }
 }
