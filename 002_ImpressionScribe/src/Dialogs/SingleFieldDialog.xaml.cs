@@ -113,21 +113,28 @@ namespace ImpressionScribe.Dialogs
         /// </summary>
         private void PositionWindowOnScreen()
         {
-            // Mouse coordinates are in screen pixels while Width and Height are WPF units, so the
-            // fit test is exact only at 100% scaling.
+            // Mouse coordinates and the working area are in screen pixels, so they are scaled to
+            // WPF units before the fit test.
             System.Windows.Forms.Screen currentScreen = System.Windows.Forms.Screen.FromPoint(System.Windows.Forms.Control.MousePosition);
-            double xTemp = System.Windows.Forms.Control.MousePosition.X;
-            double yTemp = System.Windows.Forms.Control.MousePosition.Y;
+            double scaleX, scaleY;
+            using (System.Drawing.Graphics g = System.Drawing.Graphics.FromHwnd(IntPtr.Zero))
+            {
+                scaleX = 96.0 / g.DpiX;
+                scaleY = 96.0 / g.DpiY;
+            }
+            System.Drawing.Rectangle area = currentScreen.WorkingArea;
+            double xTemp = System.Windows.Forms.Control.MousePosition.X * scaleX;
+            double yTemp = System.Windows.Forms.Control.MousePosition.Y * scaleY;
 
-            if (xTemp + Width > currentScreen.WorkingArea.Width + currentScreen.WorkingArea.X) 
+            if (xTemp + Width > (area.Width + area.X) * scaleX) 
             {
                 // Example: working area from 0 to 1920, mouse at 1800 with width 350: 2150 passes
                 // the edge and 1450 is positive, so the left edge moves to 1450.
-                if (xTemp - currentScreen.WorkingArea.X - Width > 0) xTemp -= Width;
+                if (xTemp - area.X * scaleX - Width > 0) xTemp -= Width;
             }
-            if (yTemp + Height > currentScreen.WorkingArea.Height + currentScreen.WorkingArea.Y)
+            if (yTemp + Height > (area.Height + area.Y) * scaleY)
             {
-                if (yTemp - currentScreen.WorkingArea.Y - Height > 0) yTemp -= Height;
+                if (yTemp - area.Y * scaleY - Height > 0) yTemp -= Height;
             }
 
             WindowStartupLocation = WindowStartupLocation.Manual;
