@@ -66,5 +66,16 @@ namespace ImpressionScribe.Tests
             Assert.Equal("map(a,b1,b2,c)", Shape(map));
             Assert.Same(map, b1.Parent);
         }
+
+        [Fact]
+        public void Delete_KeepingChildren_WithTheMapRootSelected_DeletesTheOthers()
+        {
+            var map = Node("map", null);
+            Node("a", map); var b = Node("b", map); Node("b1", b);
+
+            LessonMapBatchOperations.Delete(new[] { map, b }, includeChildren: false);
+
+            Assert.Equal("map(a,b1)", Shape(map));
+        }
     }
 }
