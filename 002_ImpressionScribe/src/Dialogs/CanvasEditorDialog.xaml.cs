@@ -24,9 +24,9 @@ namespace ImpressionScribe.Dialogs
 
             ImpressionCanvas.WindowParameters info = new ImpressionCanvas.WindowParameters();
 
-            //Fix for Issue 589 - this ensures that the dialog was not opening up at preferred position/size but instead was opening up at same size
+            //This ensures that the dialog was not opening up at preferred position/size but instead was opening up at same size
             WindowState = WindowState.Normal;
-            //Fix for issue 595 - it was not opening up after the first occurrence. It was honoring the last saved state.
+            //It was not opening up after the first occurrence. It was honoring the last saved state.
             Height = info.WindowHeight;
             Width = info.WindowWidth;
             Top = info.WindowTop;
