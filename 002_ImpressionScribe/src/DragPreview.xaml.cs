@@ -53,34 +53,34 @@ namespace ImpressionScribe
             if (Enum.IsDefined(typeof(Impression.Persistence.StoryboardCategories), value.ToString().ToLower()))
             {
                 var ct = (Impression.Persistence.StoryboardCategories)Enum.Parse(typeof(Impression.Persistence.StoryboardCategories), value.ToString().ToLower());
-                BitmapImage bi3 = new BitmapImage();
-                bi3.BeginInit();
+                BitmapImage bitmap = new BitmapImage();
+                bitmap.BeginInit();
                 switch(ct)
                 {
                     case Impression.Persistence.StoryboardCategories.prompt:
-                        bi3.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-container32.png");
+                        bitmap.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-container32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.dialog:
-                        bi3.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-layout32.png");
+                        bitmap.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-layout32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.menu:
-                        bi3.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-menu32.png");
+                        bitmap.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-menu32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.other:
-                        bi3.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-other32.png");
+                        bitmap.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-other32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.questions:
-                        bi3.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-question32.png");
+                        bitmap.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LessonMap/icon-question32.png");
                         break;
                     default:
-                        bi3.UriSource = null;
+                        bitmap.UriSource = null;
                         return;
                 }
 
                 // Reached only after a case above has set UriSource. The image loads from the
                 // application's embedded resources.
-                bi3.EndInit();
-                _icon.Source = bi3;
+                bitmap.EndInit();
+                _icon.Source = bitmap;
             }
         }
     }

@@ -40,7 +40,7 @@ namespace ImpressionScribe
         // through to the plain load at the end.
         if( persistedProps != null )
         {
-          PersistedPropertiesCollection persistedProps2 = projectProperties.GetPPC("General", new PersistedPropertiesCollection("properties"));
+          PersistedPropertiesCollection generalProps = projectProperties.GetPPC("General", new PersistedPropertiesCollection("properties"));
 
           Detokenizer detokenizer = new Detokenizer(db);
           var conversionChoicedlg = new ImpressionScribe.Dialogs.LegacyConversionDialog(App.Current.MainWindow, System.IO.Path.GetFileNameWithoutExtension(databasePath) + "_legacy.mdb");
@@ -116,7 +116,7 @@ namespace ImpressionScribe
                     if (!projectProperties.Contains("templates"))
                       projectProperties.SetPPC("templates", new PersistedPropertiesCollection("templates"));
 
-                    PersistedPropertiesCollection persistedProps3 = projectProperties.GetPPC("templates", new PersistedPropertiesCollection("Templates"));
+                    PersistedPropertiesCollection templates = projectProperties.GetPPC("templates", new PersistedPropertiesCollection("Templates"));
 
                     foreach (var storyboardInfo in convertedStoryboards)
                     {
@@ -137,9 +137,9 @@ namespace ImpressionScribe
                       LayoutManager.AddLayout(new Impression.Editors.DataEditors.LayoutDefinition(storyboardInfo.Name, layout, null));
                       // SetPPC replaces any existing entry of the same name, so a storyboard
                       // converted again overwrites its earlier layout.
-                      persistedProps3.SetPPC(storyboardInfo.Name, new PersistedPropertiesCollection(storyboardInfo.Name));
-                      PersistedPropertiesCollection persistedProps4 = persistedProps3.GetPPC(storyboardInfo.Name, new PersistedPropertiesCollection(storyboardInfo.Name));
-                      persistedProps4.SetString("Layout", layout);
+                      templates.SetPPC(storyboardInfo.Name, new PersistedPropertiesCollection(storyboardInfo.Name));
+                      PersistedPropertiesCollection template = templates.GetPPC(storyboardInfo.Name, new PersistedPropertiesCollection(storyboardInfo.Name));
+                      template.SetString("Layout", layout);
                     }
                     db.Course.SaveProjectProperties(projectProperties);
                     // A successful conversion leaves the switch and continues to the normal

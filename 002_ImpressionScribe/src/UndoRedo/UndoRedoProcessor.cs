@@ -360,39 +360,39 @@ namespace ImpressionScribe.UndoRedo
                                     break;
                                 case "nextbuttonenabled":
                                     undoRedoDescription.Action = "Revert Next Button Enabled back to: ";
-                                    string test = "[EMPTY]";
+                                    string nextButtonSetting = "[EMPTY]";
                                     // The stored values end in a semicolon. Any value other than
                                     // the three listed, or a null value, is shown as "[EMPTY]".
                                     switch (undo.ChangedData?.ToString().ToLower()??string.Empty)
                                     {
                                         case "always;":
-                                            test = "Always Enabled";
+                                            nextButtonSetting = "Always Enabled";
                                             break;
                                         case "never;":
-                                            test = "Never Enabled";
+                                            nextButtonSetting = "Never Enabled";
                                             break;
                                         case "whencomplete;":
-                                            test = "Enabled When Complete";
+                                            nextButtonSetting = "Enabled When Complete";
                                             break;
                                     }
-                                    undoRedoDescription.ChangedData = test;
+                                    undoRedoDescription.ChangedData = nextButtonSetting;
                                     break;
                                 case "backbuttonenabled":
                                     undoRedoDescription.Action = "Revert Back Button Enabled back to: ";
-                                    string test2 = "[EMPTY]";
+                                    string backButtonSetting = "[EMPTY]";
                                     switch (undo.ChangedData?.ToString().ToLower() ?? string.Empty)
                                     {
                                         case "always;":
-                                            test2 = "Always Enabled";
+                                            backButtonSetting = "Always Enabled";
                                             break;
                                         case "never;":
-                                            test2 = "Never Enabled";
+                                            backButtonSetting = "Never Enabled";
                                             break;
                                         case "whencomplete;":
-                                            test2 = "Enabled When Complete";
+                                            backButtonSetting = "Enabled When Complete";
                                             break;
                                     }
-                                    undoRedoDescription.ChangedData = test2;
+                                    undoRedoDescription.ChangedData = backButtonSetting;
                                     break;
                                 default:
                                     undoRedoDescription.Action = "Revert back to: ";
@@ -928,37 +928,37 @@ namespace ImpressionScribe.UndoRedo
                                     break;
                                 case "nextbuttonenabled":
                                     undoRedoDescription.Action = "Revert Next Button Enabled back to: ";
-                                    string test = "[EMPTY]";
+                                    string nextButtonSetting = "[EMPTY]";
                                     switch (undo.OriginalData?.ToString().ToLower() ?? string.Empty)
                                     {
                                         case "always;":
-                                            test = "Always Enabled";
+                                            nextButtonSetting = "Always Enabled";
                                             break;
                                         case "never;":
-                                            test = "Never Enabled";
+                                            nextButtonSetting = "Never Enabled";
                                             break;
                                         case "whencomplete;":
-                                            test = "Enabled When Complete";
+                                            nextButtonSetting = "Enabled When Complete";
                                             break;
                                     }
-                                    undoRedoDescription.ChangedData = test;
+                                    undoRedoDescription.ChangedData = nextButtonSetting;
                                     break;
                                 case "backbuttonenabled":
                                     undoRedoDescription.Action = "Revert Back Button Enabled back to: ";
-                                    string test2 = "[EMPTY]";
+                                    string backButtonSetting = "[EMPTY]";
                                     switch (undo.OriginalData?.ToString().ToLower() ?? string.Empty)
                                     {
                                         case "always;":
-                                            test2 = "Always Enabled";
+                                            backButtonSetting = "Always Enabled";
                                             break;
                                         case "never;":
-                                            test2 = "Never Enabled";
+                                            backButtonSetting = "Never Enabled";
                                             break;
                                         case "whencomplete;":
-                                            test2 = "Enabled When Complete";
+                                            backButtonSetting = "Enabled When Complete";
                                             break;
                                     }
-                                    undoRedoDescription.ChangedData = test2;
+                                    undoRedoDescription.ChangedData = backButtonSetting;
                                     break;
                                 default:
                                     undoRedoDescription.Action = "Revert back to: ";
