@@ -82,9 +82,8 @@ namespace ImpressionScribe.AI.OpenAI
             _videoSequencerTool = new VideoSequencerGenerationTool(_session);
             // The base tool list is built once per instance and never changed afterward.
             // Per-request tools go into a copy.
-            var base1 = BuildTools();
             // Optional reference tools are added per request.
-            _baseTools = base1;
+            _baseTools = BuildTools();
         }
 
         public Task InitializeAsync(string storyboardGuidelines, CommonLayoutSummary commonLayout, CancellationToken token)
