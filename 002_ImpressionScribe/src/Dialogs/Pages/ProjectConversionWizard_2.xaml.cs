@@ -6,7 +6,7 @@ using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Controls;
 using DB = Impression.DB;
-using Persistence = ImpressionScribe;
+using Scribe = ImpressionScribe;
 using System.ComponentModel;
 
 
@@ -86,9 +86,9 @@ namespace ImpressionScribe.Dialogs.Pages
 
             // Set up the project conversion
             this._templateConverter = new TemplateLayoutConverter(this._projectProps);
-            this._templateConverter.StoryboardLayoutConversionStart += new Persistence.StoryboardLayoutConversionStartEventHandler(OnStoryboardConversionStart);
-            this._templateConverter.StoryboardLayoutConversionComplete += new Persistence.StoryboardLayoutConversionCompleteEventHandler(OnStoryboardLayoutConversionComplete);
-            this._templateConverter.DatabaseConversionComplete += new Persistence.DatabaseConversionCompleteEventHandler(OnDatabaseConversioncomplete);
+            this._templateConverter.StoryboardLayoutConversionStart += new Scribe.StoryboardLayoutConversionStartEventHandler(OnStoryboardConversionStart);
+            this._templateConverter.StoryboardLayoutConversionComplete += new Scribe.StoryboardLayoutConversionCompleteEventHandler(OnStoryboardLayoutConversionComplete);
+            this._templateConverter.DatabaseConversionComplete += new Scribe.DatabaseConversionCompleteEventHandler(OnDatabaseConversioncomplete);
         }
 
         public ProjectConversionWizard_2(DB.ContentDatabase db, ConcurrentQueue<ConvertedStoryboardInfo> convertedStoryboards, ProjectConversionWizard parent)
@@ -105,9 +105,9 @@ namespace ImpressionScribe.Dialogs.Pages
 
             // Set up the project conversion
             this._templateConverter = new TemplateLayoutConverter(this._projectProps);
-            this._templateConverter.StoryboardLayoutConversionStart += new Persistence.StoryboardLayoutConversionStartEventHandler(OnStoryboardConversionStart);
-            this._templateConverter.StoryboardLayoutConversionComplete += new Persistence.StoryboardLayoutConversionCompleteEventHandler(OnStoryboardLayoutConversionComplete);
-            this._templateConverter.DatabaseConversionComplete += new Persistence.DatabaseConversionCompleteEventHandler(OnDatabaseConversioncomplete);
+            this._templateConverter.StoryboardLayoutConversionStart += new Scribe.StoryboardLayoutConversionStartEventHandler(OnStoryboardConversionStart);
+            this._templateConverter.StoryboardLayoutConversionComplete += new Scribe.StoryboardLayoutConversionCompleteEventHandler(OnStoryboardLayoutConversionComplete);
+            this._templateConverter.DatabaseConversionComplete += new Scribe.DatabaseConversionCompleteEventHandler(OnDatabaseConversioncomplete);
 
 
 
@@ -179,16 +179,16 @@ namespace ImpressionScribe.Dialogs.Pages
                         }
                     }
 
-                    Persistence.StoryboardDataConverter converter = new Persistence.StoryboardDataConverter(_database, layoutCategories);
-                    converter.StoryboardDataConversionStatus += new Persistence.StoryboardDataConversionStatusEventHandler(OnStoryboardDataConversionStatus);
-                    converter.CourseDataConversionComplete += new Persistence.StoryboardDataConversionCompleteEventHandler(OnCourseDataConversionComplete);
+                    Scribe.StoryboardDataConverter converter = new Scribe.StoryboardDataConverter(_database, layoutCategories);
+                    converter.StoryboardDataConversionStatus += new Scribe.StoryboardDataConversionStatusEventHandler(OnStoryboardDataConversionStatus);
+                    converter.CourseDataConversionComplete += new Scribe.StoryboardDataConversionCompleteEventHandler(OnCourseDataConversionComplete);
                     converter.BeginConversion();
                 }
                 catch (Exception ex)
                 {
                     // A failure while starting the data conversion goes through the normal
                     // completion path, so the page still ends up failed and no longer busy.
-                    OnCourseDataConversionComplete(this, new Persistence.StoryboardDataConversionCompleteEventArgs(false, new System.Collections.Generic.List<string>() { "The conversion stopped: " + ex.Message }));
+                    OnCourseDataConversionComplete(this, new Scribe.StoryboardDataConversionCompleteEventArgs(false, new System.Collections.Generic.List<string>() { "The conversion stopped: " + ex.Message }));
                 }
             }
             else
@@ -203,13 +203,13 @@ namespace ImpressionScribe.Dialogs.Pages
             }
         }
 
-        public void OnStoryboardDataConversionStatus(object sender, Persistence.StoryboardConversionStatusEventArgs e)
+        public void OnStoryboardDataConversionStatus(object sender, Scribe.StoryboardConversionStatusEventArgs e)
         {
             // Don't queue status updates here, just update the message so we don't flush the memory
             LoadingMessage = "Storyboards converted : " + e.NumberComplete.ToString();
         }
 
-        public void OnCourseDataConversionComplete(object sender, Persistence.StoryboardDataConversionCompleteEventArgs e)
+        public void OnCourseDataConversionComplete(object sender, Scribe.StoryboardDataConversionCompleteEventArgs e)
         {
 
             // Replacing the queue with a copy gives bindings a new instance when ConversionStatus
