@@ -164,13 +164,13 @@ namespace Impression.References.Pipe
                 PipeMethods.Hello, hello, token).ConfigureAwait(false);
             // Only protocol version 1 is accepted; a missing reply is reported as version 0. The
             // channel is disposed before throwing, so the client stays unusable afterwards.
-            if (shake == null || shake.ProtocolVersion != 1)
+            if (shake == null || shake.ProtocolVersion != ProtocolVersion)
             {
                 Dispose();
                 throw new ReferencePipeException(
                     "The Reference Library speaks protocol version "
                     + (shake?.ProtocolVersion ?? 0) + "; this assistant speaks version "
-                    + 1
+                    + ProtocolVersion
                     + ". Update the older one.");
             }
 

@@ -47,7 +47,7 @@ namespace Impression.References.Pipe
     [DataContract]
     public sealed class HelloRequest
     {
-        [DataMember(Name = "protocolVersion")] public int ProtocolVersion { get; set; } = 1;
+        [DataMember(Name = "protocolVersion")] public int ProtocolVersion { get; set; } = ReferencePipeClient.ProtocolVersion;
         [DataMember(Name = "client")] public string Client { get; set; }
         [DataMember(Name = "clientVersion", EmitDefaultValue = false)] public string ClientVersion { get; set; }
         [DataMember(Name = "provider")] public string Provider { get; set; }
