@@ -38,7 +38,7 @@ namespace ReportGenerator
             _body = _document.AppendChild(new DocumentFormat.OpenXml.Wordprocessing.Body());
             PageSize pageSize = GetPageSize(project);
             // Margins are in twentieths of a point, so 500 on each side is about 0.35 inch.
-            PageMargin pageMargin = new PageMargin() { Left = (UInt32Value)500U, Bottom = (Int32Value)500, Top = (Int32Value)500, Right = (UInt32Value)500U };
+            PageMargin pageMargin = new PageMargin() { Left = PageMarginLeft, Bottom = PageMarginBottom, Top = PageMarginTop, Right = PageMarginRight };
 
 
             // A freshly created body has no section properties, so normally the first branch runs;
@@ -309,8 +309,8 @@ namespace ReportGenerator
             if (sectionProperties == null)
             {
                 sectionProperties = new SectionProperties();
-                sectionProperties.AppendChild(new PageSize() { Width = 10000, Height = 17000 });
-                sectionProperties.AppendChild(new PageMargin() { Left = (UInt32Value)500U, Bottom = (Int32Value)500, Top = (Int32Value)500, Right = (UInt32Value)500U });
+                sectionProperties.AppendChild(new PageSize() { Width = PageWidth, Height = PageHeight });
+                sectionProperties.AppendChild(new PageMargin() { Left = PageMarginLeft, Bottom = PageMarginBottom, Top = PageMarginTop, Right = PageMarginRight });
                 _body.Append(sectionProperties);
             }
             HeaderReference headerReference = new HeaderReference() { Type = HeaderFooterValues.Default, Id = headerPartId };
@@ -345,8 +345,8 @@ namespace ReportGenerator
             if (sectionProperties == null)
             {
                 sectionProperties = new SectionProperties();
-                sectionProperties.AppendChild(new PageSize() { Width = 10000, Height = 17000 });
-                sectionProperties.AppendChild(new PageMargin() { Left = (UInt32Value)500U, Bottom = (Int32Value)500, Top = (Int32Value)500, Right = (UInt32Value)500U });
+                sectionProperties.AppendChild(new PageSize() { Width = PageWidth, Height = PageHeight });
+                sectionProperties.AppendChild(new PageMargin() { Left = PageMarginLeft, Bottom = PageMarginBottom, Top = PageMarginTop, Right = PageMarginRight });
                 _body.Append(sectionProperties);
             }
             FooterReference footerReference = new FooterReference() { Type = HeaderFooterValues.Default, Id = footerPartId };
