@@ -14,7 +14,7 @@ namespace ReportGenerator
     /// Converter that is true only for the first top-level container of the enclosing TreeView,
     /// found by walking up the visual and logical tree.
     /// </summary>
-    class TreeViewLineConverter1 : IValueConverter
+    class TreeViewFirstLineConverter : IValueConverter
     {
         public object Convert(object value, Type targetType, object parameter, CultureInfo culture)
         {
