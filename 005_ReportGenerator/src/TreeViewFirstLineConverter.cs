@@ -19,7 +19,6 @@ namespace ReportGenerator
         public object Convert(object value, Type targetType, object parameter, CultureInfo culture)
         {
             var item = (TreeViewItem)value;
-            var header = item.Header;
 
             var treeView = this.ParentOfType<TreeView>(item);
             if (treeView == null)

@@ -15,7 +15,6 @@ namespace ReportGenerator
         public object Convert(object value, Type targetType, object parameter, CultureInfo culture)
         {
             var item = (TreeViewItem)value;
-            var header = item.Header;
 
             var itemsControl = ItemsControl.ItemsControlFromItemContainer(item);
             if (itemsControl == null)
