@@ -193,13 +193,9 @@ namespace ImpressionScribe.Dialogs.Pages
             }
             else
             {
-                // A new project has no storyboard data to convert, so the conversion ends here.
-                ConversionStatus.Enqueue("Conversion complete.");
-                NotifyPropertyChanged("ConversionStatus");
-                LoadingMessage = "Conversion complete.";
-                _parent.Success = true;
-                ConversionComplete = true;
-                _busyIndicator.IsBusy = false;
+                // A new project has no storyboard data to convert, so the conversion ends here,
+                // through the normal completion path.
+                OnCourseDataConversionComplete(this, new Scribe.StoryboardDataConversionCompleteEventArgs(true, new System.Collections.Generic.List<string>()));
             }
         }
 
