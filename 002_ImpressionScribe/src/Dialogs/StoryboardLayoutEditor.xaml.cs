@@ -92,6 +92,7 @@ namespace ImpressionScribe.Dialogs
             if (HasChanges && e.RemovedItems.Count > 0)
             {
                 var result = MessageBox.Show("The layout in the editor has unsaved changes.  Would you like to save before continuing?", "Changes Pending", MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation);
+                var saveNotStarted = false;
 
                 if (result == MessageBoxResult.Yes)
                 {
@@ -103,19 +104,13 @@ namespace ImpressionScribe.Dialogs
                         // save finishes. LayoutEditor.LayoutString is read here, before it is
                         // replaced.
                         Save(previousItem.Name, LayoutEditor.LayoutString);
-
-                        if (!_busyIndicator.IsBusy)
-                        {
-                            listBox.SelectionChanged -= OnStoryboardTypeSelected;
-                            listBox.SelectedItem = e.RemovedItems[0];
-                            listBox.Items.Refresh();
-                            listBox.SelectionChanged += OnStoryboardTypeSelected;
-
-                            return;
-                        }
+                        // A save that did not start (invalid markup, or the duplicate warning
+                        // cancelled) keeps the previous item, as Cancel does.
+                        saveNotStarted = !_busyIndicator.IsBusy;
                     }
                 }
-                else if (result == MessageBoxResult.Cancel)
+
+                if (result == MessageBoxResult.Cancel || saveNotStarted)
                 {
                     // Detached while the previous item is put back, so restoring the selection
                     // does not raise this handler again and repeat the prompt.
