@@ -47,6 +47,7 @@ namespace ImpressionScribe.AI.OpenAI
         private string _currentSBID = string.Empty;
 
         private CancellationTokenSource _cts = new CancellationTokenSource();
+        private CancellationTokenSource _templateCts;
         private readonly ReferenceLibraryConnection _referenceLibrary = new ReferenceLibraryConnection();
         private string _referenceProjectRoot;
         public ReferenceLibraryConnection ReferenceLibrary { get { return _referenceLibrary; } }
@@ -210,6 +211,7 @@ namespace ImpressionScribe.AI.OpenAI
                 AiOperationHub.Instance.CancelAll();
                 _graphicFactory?.CancelGeneration();
                 CancelAndRefreshTokens();
+                try { _templateCts?.Cancel(); } catch { }
                 _storyboardTemplateAssistantWindow?.Close();
             }
             if (_graphicFactory != null) _graphicFactory.IsEnabled = IsEnabled;
@@ -531,10 +533,11 @@ namespace ImpressionScribe.AI.OpenAI
                 return;
             }
 
-            // The window gets the token current at open time; a later CancelAndRefreshTokens
-            // cancels it, so a window opened before a lock or database change keeps a cancelled
-            // token until it is closed and reopened.
-            _storyboardTemplateAssistantWindow = new StoryboardTemplateAssistant(SharedSession, _cts?.Token ?? CancellationToken.None)
+            // The window gets its own token, which CancelAndRefreshTokens does not touch; it is
+            // cancelled when the lesson becomes read-only or the control shuts down.
+            _templateCts?.Dispose();
+            _templateCts = new CancellationTokenSource();
+            _storyboardTemplateAssistantWindow = new StoryboardTemplateAssistant(SharedSession, _templateCts.Token)
             {
                 Owner = OwnerWindow
             };
@@ -555,6 +558,7 @@ namespace ImpressionScribe.AI.OpenAI
                 return;
 
             _shutDown = true;
+            try { _templateCts?.Cancel(); } catch { }
             _storyboardTemplateAssistantWindow?.Close();
             if (_graphicFactory != null)
             {
