@@ -28,6 +28,7 @@ namespace ImpressionScribe.AI
                 // that cannot be loaded throws here and is reported as an Exception line.
                 settings.Schemas.Add(null, schemaPath);
                 settings.ValidationType = ValidationType.Schema;
+                settings.ValidationFlags |= XmlSchemaValidationFlags.ReportValidationWarnings;
                 settings.ValidationEventHandler += (sender, e) =>
                 {
                     errors.Add($"{e.Severity}: {e.Message}");
