@@ -296,7 +296,7 @@ Friend Class MediaAssetPackager
                 ' "*.*" with AllDirectories lists every file in the whole folder tree, not
                 ' just the top level.
                 files = IO.Directory.EnumerateFiles(candidate, "*.*",
-                      IO.SearchOption.AllDirectories)
+                      IO.SearchOption.AllDirectories).ToList()
             Catch
                 Continue For
             End Try
