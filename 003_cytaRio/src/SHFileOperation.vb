@@ -73,7 +73,7 @@ Class SHFileOperation
         ' SHCopyFlags values equal the native FOF_ bits, so the cast passes them through
         ' unchanged.
         shcop.fFlags = CType(flags, SHFileOperationFlags)
-        Dim result As Integer = ShellFileOperation(shcop)
+        Dim result As Integer = RunShellFileOperation(shcop)
 
         ' A nonzero result is a shell error code. A copy the user cancels returns zero but sets
         ' fAnyOperationsAborted, so both are checked.
@@ -135,7 +135,7 @@ Class SHFileOperation
         shcop.pFrom = source
         shcop.pTo = destination
         shcop.fFlags = CType(flags, SHFileOperationFlags)
-        Dim result As Integer = ShellFileOperation(shcop)
+        Dim result As Integer = RunShellFileOperation(shcop)
 
         If result <> 0 Then
             Throw New Exception("SHFileOperation (copy) failed with error code 0x" + result.ToString("X") + ".")
@@ -201,6 +201,39 @@ Class SHFileOperation
     ''' ByRef lets the caller see fAnyOperationsAborted after the shell writes it.
     ''' </summary>
     Protected Declare Function ShellFileOperation Lib "shell32.dll" Alias "SHFileOperationW" (ByRef lpFileOp As SHFILEOPSTRUCT) As Integer
+
+    ''' <summary>
+    ''' 32-bit layout of the native structure: byte-packed, with a 2-byte WORD for the flags.
+    ''' </summary>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode, Pack:=1)> _
+    Private Structure SHFILEOPSTRUCT32
+        Public hwnd As System.IntPtr
+        Public wFunc As SHFileOperationTypes
+        <MarshalAs(UnmanagedType.LPWStr)> Public pFrom As String
+        <MarshalAs(UnmanagedType.LPWStr)> Public pTo As String
+        Public fFlags As UShort
+        Public fAnyOperationsAborted As Boolean
+        Public hNameMappings As System.IntPtr
+        <MarshalAs(UnmanagedType.LPWStr)> Public lpszProgressTitle As String
+    End Structure
+
+    Private Declare Function ShellFileOperation32 Lib "shell32.dll" Alias "SHFileOperationW" (ByRef lpFileOp As SHFILEOPSTRUCT32) As Integer
+
+    Private Shared Function RunShellFileOperation(ByRef op As SHFILEOPSTRUCT) As Integer
+        If IntPtr.Size <> 4 Then Return ShellFileOperation(op)
+        Dim op32 As New SHFILEOPSTRUCT32
+        op32.hwnd = op.hwnd
+        op32.wFunc = op.wFunc
+        op32.pFrom = op.pFrom
+        op32.pTo = op.pTo
+        op32.fFlags = CUShort(op.fFlags)
+        op32.hNameMappings = op.hNameMappings
+        op32.lpszProgressTitle = op.lpszProgressTitle
+        Dim result As Integer = ShellFileOperation32(op32)
+        op.fAnyOperationsAborted = op32.fAnyOperationsAborted
+        op.hNameMappings = op32.hNameMappings
+        Return result
+    End Function
 
 #End Region
 
