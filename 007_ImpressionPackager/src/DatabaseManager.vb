@@ -421,6 +421,8 @@ Public Class DatabaseManager
     Private Sub UseCCTSettings_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkSQLUseCCTSettings.LinkClicked, lnkMDBUseCCTSettings.LinkClicked
         ' Clear current user settings
         settings.ClearSettings()
+        contentDB = Nothing
+        RaiseEvent ContentDBChanged(Me, New EventArgs())
 
         ' Reload the form, defaulting to CCT settings
         LoadDatabase()
