@@ -19,18 +19,21 @@ Public Class GradientPanel
 
     Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
         Dim graphic As Graphics = e.Graphics
-        Dim brush As New System.Drawing.Drawing2D.LinearGradientBrush(ClientRectangle, _gradientBeginColor, _gradientEndColor, _gradientMode)
-        graphic.FillRectangle(brush, ClientRectangle)
+        If ClientRectangle.Width <= 0 OrElse ClientRectangle.Height <= 0 Then Return
+        Using brush As New System.Drawing.Drawing2D.LinearGradientBrush(ClientRectangle, _gradientBeginColor, _gradientEndColor, _gradientMode)
+            graphic.FillRectangle(brush, ClientRectangle)
+        End Using
 
         ' Transparent is the "no border" value.
         If BorderColor <> Color.Transparent Then
 
-            Dim pen As System.Drawing.Pen = New Pen(_borderColor, 1)
-            Dim r As System.Drawing.Rectangle = ClientRectangle
-            ' A 1-pixel pen draws from x through x+Width, so shrinking keeps the right and bottom
-            ' edges inside. A 100x50 client draws from (1,1) to (99,49).
-            r.Inflate(-1, -1)
-            graphic.DrawRectangle(pen, r)
+            Using pen As System.Drawing.Pen = New Pen(_borderColor, 1)
+                Dim r As System.Drawing.Rectangle = ClientRectangle
+                ' A 1-pixel pen draws from x through x+Width, so shrinking keeps the right and bottom
+                ' edges inside. A 100x50 client draws from (1,1) to (99,49).
+                r.Inflate(-1, -1)
+                graphic.DrawRectangle(pen, r)
+            End Using
 
         End If
 
