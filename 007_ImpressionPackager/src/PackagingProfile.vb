@@ -272,15 +272,15 @@ Public Class PackagingProfile
       Return False
     End Try
 
-    ' Only the first node is examined, so a leading XML declaration or comment makes the file
-    ' fail this check.
-    If doc.FirstChild Is Nothing Then
+    ' Only the root element is examined, so a leading XML declaration or comment is passed
+    ' over.
+    If doc.DocumentElement Is Nothing Then
       errorMessage = "File is empty."
       Return False
-    ElseIf doc.FirstChild.Name <> "packageProfile" Then
+    ElseIf doc.DocumentElement.Name <> "packageProfile" Then
       errorMessage = "Root node is not a <packageProfile> element."
       Return False
-    ElseIf doc.FirstChild.FirstChild Is Nothing Then
+    ElseIf doc.DocumentElement.FirstChild Is Nothing Then
       errorMessage = "Profile properties element not found."
       Return False
     End If
@@ -288,7 +288,7 @@ Public Class PackagingProfile
     Try
       ' TryCast gives Nothing when the first child is not an element, and any exception from
       ' FromXml becomes the error message.
-      If ChildElement.FromXml(TryCast(doc.FirstChild.FirstChild, XmlElement)) Is Nothing Then
+      If ChildElement.FromXml(TryCast(doc.DocumentElement.FirstChild, XmlElement)) Is Nothing Then
         errorMessage = "Profile properties element has an invalid format."
         Return False
       End If
@@ -312,7 +312,7 @@ Public Class PackagingProfile
       Dim doc As New XmlDocument
       doc.XmlResolver = Nothing
       doc.Load(filename)
-      Dim ce As ChildElement = ChildElement.FromXml(CType(doc.FirstChild.FirstChild, XmlElement))
+      Dim ce As ChildElement = ChildElement.FromXml(CType(doc.DocumentElement.FirstChild, XmlElement))
       Return New PackagingProfile(ce, False)
     Catch ex As Exception
       Return Nothing
