@@ -94,11 +94,13 @@ Public Class frmProgress
     End Sub
 
     Private Sub packagerObject_PackagerProgress(sender As Object, e As cytaRio.PackageProgressEventArgs) Handles packagerObject.PackagerProgress
+        ' Kept, as closing the window during DoEvents sets the field to Nothing.
+        Dim packager As cytaRio.Packager = Me.packagerObject
         ' DoEvents lets pending clicks, including the Cancel button, run during the packaging call
         ' before the flag is checked. Cancellation only takes effect at these progress callbacks.
         Application.DoEvents()
         If CancelPackaging Then
-            Me.packagerObject.Cancel()
+            packager.Cancel()
         End If
         Me.lblStatus.Text = e.Message
         Me.lnkUnifiedLog.Visible = True
@@ -122,7 +124,7 @@ Public Class frmProgress
         ShowPackagerPopup(e)
         Application.DoEvents()
         If CancelPackaging Then
-            Me.packagerObject.Cancel()
+            packager.Cancel()
         End If
     End Sub
 
