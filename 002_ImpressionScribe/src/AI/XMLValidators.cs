@@ -70,6 +70,7 @@ namespace ImpressionScribe.AI
                 XmlReaderSettings settings = new XmlReaderSettings();
                 settings.Schemas.Add(null, schemaPath);
                 settings.ValidationType = ValidationType.Schema;
+                settings.ValidationFlags |= XmlSchemaValidationFlags.ReportValidationWarnings;
                 settings.ValidationEventHandler += (sender, e) =>
                 {
                     errors.Add($"{e.Severity}: {e.Message}");
