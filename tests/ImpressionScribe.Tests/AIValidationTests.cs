@@ -96,6 +96,17 @@ namespace ImpressionScribe.Tests
         }
 
         [Fact]
+        public void XmlValidatorsRefuseARootTheSchemaDoesNotDeclare()
+        {
+            string xsd = Xsd();
+            const string foreign = "<storyboard xmlns=\"urn:other\" sbid=\"1\"><title>Alarm</title></storyboard>";
+            Assert.False(XMLValidators.ValidateStoryboardXml(foreign, xsd, out var errors));
+            Assert.Contains("urn:other:storyboard", errors);
+            Assert.False(XMLValidators.ValidateLessonXml(foreign, xsd, out _));
+            File.Delete(xsd);
+        }
+
+        [Fact]
         public void FactCheckClaimsAreTheStoryboardsSentences()
         {
             var lesson = new Lesson("Fire safety", true);
