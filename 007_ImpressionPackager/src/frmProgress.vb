@@ -129,9 +129,11 @@ Public Class frmProgress
     End Sub
 
     Private Sub packagerObject_PackagerZipProgress(sender As Object, e As cytaRio.PackageZipProgressEventArgs) Handles packagerObject.PackagerZipProgress
+        ' Kept, as closing the window during DoEvents sets the field to Nothing.
+        Dim packager As cytaRio.Packager = Me.packagerObject
         Application.DoEvents()
         If CancelPackaging Then
-            Me.packagerObject.Cancel()
+            packager.Cancel()
         End If
 
         Select Case e.EventType
@@ -153,7 +155,7 @@ Public Class frmProgress
             ' Setting e.Cancel tells the zip step to stop from inside its own event.
             ' Packager.Cancel alone would wait for the next callback.
             e.Cancel = True
-            Me.packagerObject.Cancel()
+            packager.Cancel()
         End If
     End Sub
 
