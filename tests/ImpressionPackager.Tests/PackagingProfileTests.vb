@@ -144,6 +144,18 @@ Public Class PackagingProfileTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AProfileFileStartingWithAnXmlDeclarationImports()
+        Dim file = Path.GetTempFileName()
+        Try
+            IO.File.WriteAllText(file, "<?xml version=""1.0"" encoding=""utf-8""?>" & New PackagingProfilesCollection(ProjectProperties()).Item("SCORM").ToProfileXML.OuterXml)
+
+            Assert.Equal("scorm.zip", PackagingProfile.FromProfileXMLFile(file).ZipFilename)
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
     <Theory>
     <InlineData("<profile><p/></profile>", "Root node is not a <packageProfile> element.")>
     <InlineData("<packageProfile name=""x""/>", "Profile properties element not found.")>
