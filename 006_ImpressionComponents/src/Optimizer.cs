@@ -892,8 +892,8 @@ namespace Impression.Components {
         }
 
         /// <summary>
-        /// Removes every property of ppc that no definition accounts for. Despite its name,
-        /// keepProp set to true means the property is removed. It is cleared when the property is a
+        /// Removes every property of ppc that no definition accounts for. removeProp set to true
+        /// means the property is removed. It is cleared when the property is a
         /// general storyboard property (only if checkGeneralProps is set), or when its value fits
         /// the type declared for it in fields or in reservedFields. Names are copied to a list
         /// first so the collection can be changed inside the loop.
@@ -903,17 +903,17 @@ namespace Impression.Components {
             foreach (string propertyName in ppc.PropertyNames) {
                 propNames.Add(propertyName);
             }
-            bool keepProp = true;
+            bool removeProp = true;
             CommandFieldTypes cft = CommandFieldTypes.NotAvailable;
             foreach (string propertyName in propNames) {
-                keepProp = true;
-                if (checkGeneralProps && isGeneralSBProperty(propertyName)) { keepProp = false; }
+                removeProp = true;
+                if (checkGeneralProps && isGeneralSBProperty(propertyName)) { removeProp = false; }
                 cft = getFieldType(fields, propertyName);
-                if (doesPropertyMatchType(ppc, propertyName, cft)) { keepProp = false; }
+                if (doesPropertyMatchType(ppc, propertyName, cft)) { removeProp = false; }
                 cft = getFieldType(reservedFields, propertyName);
-                if (doesPropertyMatchType(ppc, propertyName, cft)) { keepProp = false; }
+                if (doesPropertyMatchType(ppc, propertyName, cft)) { removeProp = false; }
 
-                if (keepProp) {
+                if (removeProp) {
                     ppc.Remove(propertyName);
                 }
             }

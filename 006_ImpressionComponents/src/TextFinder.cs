@@ -19,12 +19,12 @@ namespace Impression.Components
         {
             if (projectProperties == null) throw new ArgumentException("Project properties cannot be null.");
 
-            PersistedPropertiesCollection genra = projectProperties.GetPPC("General", new PersistedPropertiesCollection("properties"));
+            PersistedPropertiesCollection general = projectProperties.GetPPC("General", new PersistedPropertiesCollection("properties"));
             PersistedPropertiesCollection classifications = projectProperties.GetPPC("Classification", new PersistedPropertiesCollection("properties"));
             // mediaRes is read but never used by the search.
             PersistedPropertiesCollection mediaRes = projectProperties.GetPPC("media", new PersistedPropertiesCollection("properties"));
 
-            supportsIdentifier = genra.GetBoolean("SupportsIdentifier", false);
+            supportsIdentifier = general.GetBoolean("SupportsIdentifier", false);
             supportsClassification = classifications.GetBoolean("SupportsClassification", false);
         }
 
@@ -73,11 +73,11 @@ namespace Impression.Components
                 ShowOptimizationNotice();
 
             // Only storyboards that the merged map resolves from lesson.Storyboards are searched.
-            Storyboard[] sbErries = searchMap.ToArray(lesson.Storyboards);
+            Storyboard[] storyboards = searchMap.ToArray(lesson.Storyboards);
 
-            for (int i = 0; i < sbErries.Length; i++)
+            for (int i = 0; i < storyboards.Length; i++)
             {
-                StoryboardMatch sbMatch = GetSBMatch(sbErries[i]);
+                StoryboardMatch sbMatch = GetSBMatch(storyboards[i]);
 
                 // Storyboards with no match are left out, so every result holds at least one hit.
                 if (sbMatch.Count > 0)
