@@ -465,7 +465,7 @@ namespace Impression.Components
             if (contentDB is DB.MDBContentDatabase)
             {
                 Tokens.SetString("%MDB_PATH%", ((DB.MDBContentDatabase)contentDB).DirectoryName, EncodingTypes.Expanded);
-                Tokens.SetString("%DATABASE_CATALOG%", ((DB.MDBContentDatabase)contentDB).Title, EncodingTypes.Expanded);
+                Tokens.SetString("%DATABASE_CATALOG%", contentDB.Title, EncodingTypes.Expanded);
             }
             else if (contentDB is DB.SQLContentDatabase)
             {

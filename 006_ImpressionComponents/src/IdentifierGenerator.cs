@@ -144,7 +144,7 @@ namespace Impression.Components
 		{
 			// PadLeft never truncates, and a negative number is padded before its minus sign, for
 			// example "0-1".
-			return number.ToString().PadLeft(digits, System.Convert.ToChar("0"));
+			return number.ToString().PadLeft(digits, '0');
 		}
 
 		#endregion Identifier Tokens

@@ -966,16 +966,16 @@ namespace Impression.Components {
                 }
             }
             else if (propValue is bool) {
-                return Convert.ToBoolean(fieldType == CommandFieldTypes.BooleanValue);
+                return fieldType == CommandFieldTypes.BooleanValue;
             }
             else if (propValue is ColorData) {
-                return Convert.ToBoolean(fieldType == CommandFieldTypes.Color);
+                return fieldType == CommandFieldTypes.Color;
             }
             else if (propValue is int || propValue is double || propValue is float || propValue is uint) {
-                return Convert.ToBoolean(fieldType == CommandFieldTypes.Number);
+                return fieldType == CommandFieldTypes.Number;
             }
             else if (propValue is FontData) {
-                return Convert.ToBoolean(fieldType == CommandFieldTypes.Font);
+                return fieldType == CommandFieldTypes.Font;
             }
             else if (propValue is LocationData) {
                 switch (fieldType) {

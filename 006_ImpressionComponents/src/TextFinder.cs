@@ -151,12 +151,12 @@ namespace Impression.Components
         {
             List<PropertyMatch> pl = new List<PropertyMatch> ();
 
-            if ((locations & TextFinderLocations.ChildElementNames) != 0 && StringIsMatch(((PersistedPropertiesCollection)container).Name))
+            if ((locations & TextFinderLocations.ChildElementNames) != 0 && StringIsMatch(container.Name))
                 pl.Add(new PropertyMatch ("(element name)", ""));
 
             pl.AddRange(GetPropertyMatchList(container));
 
-            return new PropertyContainerMatch (propertyName, ((PersistedPropertiesCollection)container).Name, container.ElementType, 
+            return new PropertyContainerMatch (propertyName, container.Name, container.ElementType, 
                                                TextFinderContainerTypes.ChildElement, pl);
         }
 
@@ -170,7 +170,7 @@ namespace Impression.Components
 
             for (int i = 0; i < container.Length; i++)
             {
-                PropertyContainerMatch pc = GetCEMatch(((List<ChildElement>)container)[i], i.ToString());
+                PropertyContainerMatch pc = GetCEMatch(container[i], i.ToString());
 
                 if (pc.Count > 0)
                     plist.Add(pc);

@@ -228,7 +228,7 @@ namespace Impression.Components
         protected static bool ShouldUseEncodingValues(XmlOutputFlags flags)
         {
             // Encoding is on by default; only the DontEncodeProperties bit (0x100) turns it off.
-            return Convert.ToBoolean((flags & XmlOutputFlags.DontEncodeProperties) == 0);
+            return (flags & XmlOutputFlags.DontEncodeProperties) == 0;
         }
 
         /// <summary>
@@ -236,7 +236,7 @@ namespace Impression.Components
         /// </summary>
         static protected bool ShouldPrettyPrint(XmlOutputFlags flags)
         {
-            return Convert.ToBoolean((flags & XmlOutputFlags.Prettyprint) != 0);
+            return (flags & XmlOutputFlags.Prettyprint) != 0;
         }
 
         /// <summary>
@@ -244,7 +244,7 @@ namespace Impression.Components
         /// </summary>
         static protected bool ShouldIncludeProcessingInstructions(XmlOutputFlags flags)
         {
-            return Convert.ToBoolean((flags & XmlOutputFlags.IncludeProcessingInstructions) != 0);
+            return (flags & XmlOutputFlags.IncludeProcessingInstructions) != 0;
         }
 
         /// <summary>
@@ -253,7 +253,7 @@ namespace Impression.Components
         /// <param name="flags">XmlFlags settings contains the flag to determine whether or not to include</param>
         static protected bool ShouldIncludeLessonTokens(XmlOutputFlags flags)
         {
-            return Convert.ToBoolean((flags & XmlOutputFlags.IncludeLessonTokens) != 0);
+            return (flags & XmlOutputFlags.IncludeLessonTokens) != 0;
         }
     }
 }
