@@ -160,7 +160,7 @@ namespace Impression.Components
             // affected lessons as Error.
             if (!ValidateConnector(sqlConnector))
             {
-                LoadingInfo.Tasks.Add("Connector database not found.");
+                LoadingInfo.Tasks.Add(LoadingInfo.StatusMessages.CONNECTOR_ERROR);
                 System.Threading.Thread.Sleep(1000);
 
                 return null;
