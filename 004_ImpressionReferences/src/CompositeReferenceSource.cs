@@ -83,7 +83,7 @@ namespace Impression.References
             foreach (var result in results) combined.Warnings.AddRange(result.Warnings);
 
             // Interleave by rank so each source is represented, then cap.
-            var lists = results.Select(r => r.Hits.Where(h => h.Kind != "keyword").ToList()).ToList();
+            var lists = results.Select(r => r.Hits.Where(h => h.Kind != ReferenceKinds.KeywordResearch).ToList()).ToList();
             // A cap below 1 becomes 1, and a null query falls back to 6, the same default as
             // ReferenceQuery.MaxResults.
             int cap = Math.Max(1, query?.MaxResults ?? 6);
@@ -101,7 +101,7 @@ namespace Impression.References
             {
                 // Keyword hits keep their source order and are appended whole, so the result may
                 // hold more than the cap.
-                combined.Hits.AddRange(result.Hits.Where(h => h.Kind == "keyword"));
+                combined.Hits.AddRange(result.Hits.Where(h => h.Kind == ReferenceKinds.KeywordResearch));
             }
             return combined;
         }

@@ -90,9 +90,9 @@ namespace Impression.References.Pipe
                     Page = hit.Page > 0 ? (int?)hit.Page : null,
                     PageLabel = hit.PageLabel,
                     SectionPath = hit.SectionPath,
-                    Kind = hit.Kind ?? "text",
-                    Origin = hit.Origin ?? "native",
-                    Text = hit.Origin == "derived" && !string.IsNullOrEmpty(hit.DescribedBy)
+                    Kind = hit.Kind ?? ReferenceKinds.Text,
+                    Origin = hit.Origin ?? ReferenceOrigins.Native,
+                    Text = hit.Origin == ReferenceOrigins.Derived && !string.IsNullOrEmpty(hit.DescribedBy)
                         ? "[Description written by " + hit.DescribedBy + "] " + hit.Text
                         : hit.Text,
                     Score = hit.Score,
