@@ -195,10 +195,9 @@ namespace Impression.References.Pipe
                     }
                     else if (envelope.Kind == "request")
                     {
-                        var request = envelope;
                         // Answered off the read loop so a slow handler does not stop responses
                         // from being read.
-                        Task.Run(() => AnswerAsync(request));
+                        Task.Run(() => AnswerAsync(envelope));
                     }
                 }
             }
