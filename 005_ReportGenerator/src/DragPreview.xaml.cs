@@ -57,34 +57,34 @@ namespace ReportGenerator
             {
                 Impression.Persistence.StoryboardCategories enumValue_StoryboardCategories = (Impression.Persistence.StoryboardCategories)Enum.Parse(typeof(Impression.Persistence.StoryboardCategories), value.ToString().ToLower());
              
-                BitmapImage bi2 = new BitmapImage();
+                BitmapImage iconImage = new BitmapImage();
                 // Each known category maps to its 32-pixel icon among the application's resources.
-                bi2.BeginInit();
+                iconImage.BeginInit();
 
                 switch (enumValue_StoryboardCategories)
                 {
                     case Impression.Persistence.StoryboardCategories.container:
-                        bi2.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-container32.png");
+                        iconImage.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-container32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.layout:
-                        bi2.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-layout32.png");
+                        iconImage.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-layout32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.menu:
-                        bi2.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-menu32.png");
+                        iconImage.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-menu32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.other:
-                        bi2.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-other32.png");
+                        iconImage.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-other32.png");
                         break;
                     case Impression.Persistence.StoryboardCategories.question:
-                        bi2.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-question32.png");
+                        iconImage.UriSource = new Uri("pack://application:,,,/ImpressionScribe;component/Images/LayoutMap/icon-question32.png");
                         break;
                     // A defined category without a case here returns before EndInit.
                     default:
-                        bi2.UriSource = null;
+                        iconImage.UriSource = null;
                         return;
                 }
 
-                bi2.EndInit();
+                iconImage.EndInit();
             }
         }
     }

@@ -628,8 +628,8 @@ public partial class ReportDocument
 							{
 								imagePart = ((MainDocumentPart)documentPart).AddImagePart(partTypeInfo);
 							}
-							var rel = 0.0;
-							var rel2 = 0.0;
+							var width = 0.0;
+							var height = 0.0;
 							var useCustomDimensions = false;
 							using (var fileStream = new FileStream(location, FileMode.Open, FileAccess.Read))
 							{
@@ -645,21 +645,21 @@ public partial class ReportDocument
 
 								decoder.Freeze();
 
-								rel = decoder.PixelWidth;
-								rel2 = decoder.PixelHeight;
+								width = decoder.PixelWidth;
+								height = decoder.PixelHeight;
 
 								// Custom dimensions are applied only when the image decoded to a
 								// non-zero size.
-								if (graphicElement.CurrentGraphicData.UseCustomDimensions && rel > 0 && rel2 > 0)
+								if (graphicElement.CurrentGraphicData.UseCustomDimensions && width > 0 && height > 0)
 								{
-									ApplyCustomDimensions(graphicElement.CurrentGraphicData, ref rel, ref rel2, out useCustomDimensions);
+									ApplyCustomDimensions(graphicElement.CurrentGraphicData, ref width, ref height, out useCustomDimensions);
 								}
 							}
 
 							// This converts pixels to EMUs at 9525 per pixel (96 DPI). For
 							// example, 100 px becomes 952500.
-							rel = (int)Math.Round((decimal)rel * 9525m);
-							rel2 = (int)Math.Round((decimal)rel2 * 9525m);
+							width = (int)Math.Round((decimal)width * 9525m);
+							height = (int)Math.Round((decimal)height * 9525m);
 
 							if (documentPart is HeaderPart)
 							{
@@ -668,8 +668,8 @@ public partial class ReportDocument
 								AddImageToContainer(
 									parent ?? oElement,
 									((HeaderPart)documentPart).GetIdOfPart(imagePart),
-									rel2,
-									rel,
+									height,
+									width,
 									availableWidth: effectiveAvailableWidth,
 									useCustomDimensions,
 									graphicElement.CurrentGraphicData.HorizontalAlignment,
@@ -684,8 +684,8 @@ public partial class ReportDocument
 								AddImageToContainer(
 									parent ?? oElement,
 									((FooterPart)documentPart).GetIdOfPart(imagePart),
-									rel2,
-									rel,
+									height,
+									width,
 									availableWidth: effectiveAvailableWidth,
 									useCustomDimensions,
 									graphicElement.CurrentGraphicData.HorizontalAlignment,
@@ -700,8 +700,8 @@ public partial class ReportDocument
 								AddImageToContainer(
 									parent ?? oElement,
 									((MainDocumentPart)documentPart).GetIdOfPart(imagePart),
-									rel2,
-									rel,
+									height,
+									width,
 									availableWidth: effectiveAvailableWidth,
 									useCustomDimensions,
 									graphicElement.CurrentGraphicData.HorizontalAlignment,
