@@ -77,7 +77,7 @@ public partial class ReportDocument
 								InsideVerticalBorder = new InsideVerticalBorder()
 								{
 									Val = BorderValues.Single,
-									Size = (UInt32Value)GetBorderSize(rowElement.SeparatorThickness),
+									Size = GetBorderSize(rowElement.SeparatorThickness),
 									Color = ToOpenXmlColor(rowElement.SeparatorColor.ToString(), "000000")
 								}
 							};
@@ -221,25 +221,25 @@ public partial class ReportDocument
 										// than omitted, so borders stay off even when ShowBorders
 										// is set.
 										topBorder.Val = new EnumValue<BorderValues>(columnElement.BorderTop > 0 ? BorderValues.Single : BorderValues.None);
-										topBorder.Size = (UInt32Value)GetBorderSize(columnElement.BorderTop);
+										topBorder.Size = GetBorderSize(columnElement.BorderTop);
 										topBorder.Color = ToOpenXmlColor(columnElement.BorderColor, "000000");
 										borders.AppendChild(topBorder);
 
 										var bottomBorder = new BottomBorder();
 										bottomBorder.Val = new EnumValue<BorderValues>(columnElement.BorderBottom > 0 ? BorderValues.Single : BorderValues.None);
-										bottomBorder.Size = (UInt32Value)GetBorderSize(columnElement.BorderBottom);
+										bottomBorder.Size = GetBorderSize(columnElement.BorderBottom);
 										bottomBorder.Color = ToOpenXmlColor(columnElement.BorderColor, "000000");
 										borders.AppendChild(bottomBorder);
 
 										var rightBorder = new RightBorder();
 										rightBorder.Val = new EnumValue<BorderValues>(columnElement.BorderRight > 0 ? BorderValues.Single : BorderValues.None);
-										rightBorder.Size = (UInt32Value)GetBorderSize(columnElement.BorderRight);
+										rightBorder.Size = GetBorderSize(columnElement.BorderRight);
 										rightBorder.Color = ToOpenXmlColor(columnElement.BorderColor, "000000");
 										borders.AppendChild(rightBorder);
 
 										var leftBorder = new LeftBorder();
 										leftBorder.Val = new EnumValue<BorderValues>(columnElement.BorderLeft > 0 ? BorderValues.Single : BorderValues.None);
-										leftBorder.Size = (UInt32Value)GetBorderSize(columnElement.BorderLeft);
+										leftBorder.Size = GetBorderSize(columnElement.BorderLeft);
 										leftBorder.Color = ToOpenXmlColor(columnElement.BorderColor, "000000");
 										borders.AppendChild(leftBorder);
 

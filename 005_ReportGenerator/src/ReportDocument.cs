@@ -649,10 +649,10 @@ namespace ReportGenerator
             PageSize pageSize = GetPageSize(project);
             PageMargin pageMargin = new PageMargin
             {
-                Left = UInt32Value.FromUInt32(PageMarginLeft),
+                Left = PageMarginLeft,
                 Bottom = PageMarginBottom,
                 Top = PageMarginTop,
-                Right = UInt32Value.FromUInt32(PageMarginRight)
+                Right = PageMarginRight
             };
 
             // The body has just been created, so this is normally null. The else branch covers
@@ -756,10 +756,10 @@ namespace ReportGenerator
             PageSize pageSize = GetPageSize(project);
             PageMargin pageMargin = new PageMargin
             {
-                Left = UInt32Value.FromUInt32(PageMarginLeft),
+                Left = PageMarginLeft,
                 Bottom = PageMarginBottom,
                 Top = PageMarginTop,
-                Right = UInt32Value.FromUInt32(PageMarginRight)
+                Right = PageMarginRight
             };
 
             SectionProperties sectionProperties = _body.Descendants<SectionProperties>().FirstOrDefault();
