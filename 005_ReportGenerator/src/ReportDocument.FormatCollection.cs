@@ -658,8 +658,8 @@ public partial class ReportDocument
 
 							// This converts pixels to EMUs at 9525 per pixel (96 DPI). For
 							// example, 100 px becomes 952500.
-							width = (int)Math.Round((decimal)width * 9525m);
-							height = (int)Math.Round((decimal)height * 9525m);
+							width = (int)Math.Round((decimal)width * (decimal)EmuPerPixel);
+							height = (int)Math.Round((decimal)height * (decimal)EmuPerPixel);
 
 							if (documentPart is HeaderPart)
 							{
