@@ -299,9 +299,7 @@ namespace ReportGenerator
         public static IntPtr SendCustomMessage(IntPtr hWnd)
         {
             // Send the custom message
-            IntPtr result = NativeMethods.SendMessage(hWnd, WM_CUSTOM_MESSAGE, IntPtr.Zero, IntPtr.Zero);
-
-            return result;
+            return NativeMethods.SendMessage(hWnd, WM_CUSTOM_MESSAGE, IntPtr.Zero, IntPtr.Zero);
         }
 
         private void OnWindowLoaded(object sender, RoutedEventArgs e)
@@ -311,8 +309,7 @@ namespace ReportGenerator
                 string[] args = Environment.GetCommandLineArgs();
                 if (args != null && args.Length == 4)
                 {
-                    IntPtr parentPtr2 = SendCustomMessage(new IntPtr(Int32.Parse(args[3])));
-                    ViewMode = (int)parentPtr2;
+                    ViewMode = (int)SendCustomMessage(new IntPtr(Int32.Parse(args[3])));
 
                 }
 
