@@ -507,9 +507,9 @@ namespace ImpressionScribe
           if (StateData.Lesson.LessonID != newLesson.LessonID)
             return;
 
-          Persistence.Lesson newLesson2 = (Persistence.Lesson)newLesson.Clone();
+          Persistence.Lesson newLessonCopy = (Persistence.Lesson)newLesson.Clone();
           StateData.Lesson = newLesson;
-          DataChanged?.Invoke(this, new DataChangedEventArgs("Lesson", newLesson2, origLesson, DataChangeTypes.Replaced, null, null, null));
+          DataChanged?.Invoke(this, new DataChangedEventArgs("Lesson", newLessonCopy, origLesson, DataChangeTypes.Replaced, null, null, null));
           if (_connectServerInstance.ActiveLessonID == StateData.Lesson.LessonID)
             _connectServerInstance.LessonUpdated(StateData.Lesson.LessonID);
         }

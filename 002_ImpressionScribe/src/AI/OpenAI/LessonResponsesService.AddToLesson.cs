@@ -349,10 +349,10 @@ namespace ImpressionScribe.AI.OpenAI
    // Validate strictly: must parse as Storyboard JSON
    try
    {
-    if (!JsonRepair.TryParseRobust(updated, out var token0, out string normalized,
+    if (!JsonRepair.TryParseRobust(updated, out var parsedToken, out string normalized,
       out _))
      continue;
-    if (token0 is not JObject json) continue;
+    if (parsedToken is not JObject json) continue;
     if (!TryValidatePresentationSequencerStoryboard(json, out string presentationError))
     {
      string rejection = "Storyboard '" + sbid + "' enhancement was rejected and the previous storyboard was preserved. " + presentationError;

@@ -447,15 +447,15 @@ namespace ImpressionScribe.AI.OpenAI
                 if (!string.IsNullOrEmpty(identityBeforeParse) && _ignoredSbids.Contains(identityBeforeParse))
                     return JsonConvert.SerializeObject(new { ok = false, error = "Storyboard '" + identityBeforeParse + "' was deleted from the lesson map. Do not update it." });
 
-                string retryKey2 = GetStoryboardSchemaRetryKey(storyboardObject, identityBeforeParse);
-                string lessonTitle2 = GetLessonDisplayTitle();
-                string storyboardTitle2 = GetStoryboardDisplayTitle(storyboardObject, identityBeforeParse);
+                string schemaRetryKey = GetStoryboardSchemaRetryKey(storyboardObject, identityBeforeParse);
+                string lessonDisplayTitle = GetLessonDisplayTitle();
+                string storyboardDisplayTitle = GetStoryboardDisplayTitle(storyboardObject, identityBeforeParse);
 
                 // Reaching this point means the JSON parsed, so any earlier malformed-JSON attempt
                 // count and stored text for this storyboard are cleared. A later parse failure of
                 // the same storyboard then gets its own automatic retry again.
-                _storyboardParseAttempts.Remove(retryKey2);
-                _pendingMalformedStoryboardJson.Remove(retryKey2);
+                _storyboardParseAttempts.Remove(schemaRetryKey);
+                _pendingMalformedStoryboardJson.Remove(schemaRetryKey);
 
                 string requiredErrors;
                 // The content checks run in a fixed order, and the first failure returns. Only the
@@ -515,7 +515,7 @@ namespace ImpressionScribe.AI.OpenAI
                         schemaErrors = string.Join(" | ", errors ?? new List<string>());
 
                         int attemptsForStoryboard;
-                        _storyboardSchemaAttempts.TryGetValue(retryKey2, out attemptsForStoryboard);
+                        _storyboardSchemaAttempts.TryGetValue(schemaRetryKey, out attemptsForStoryboard);
 
                         // Only the first schema failure for a storyboard asks the model to retry,
                         // and it includes an example when one is available. A second failure, or a
@@ -523,9 +523,9 @@ namespace ImpressionScribe.AI.OpenAI
                         // content is applied as a partial success.
                         if (allowSchemaRetry && attemptsForStoryboard == 0)
                         {
-                            _storyboardSchemaAttempts[retryKey2] = 1;
-                            _pendingInvalidStoryboardJson[retryKey2] = storyboardJson;
-                            string retryMessage = "Lesson '" + lessonTitle2 + "', storyboard '" + storyboardTitle2 + "' did not pass JSON schema validation. Impression is automatically asking the model to correct the generated content. " + schemaErrors;
+                            _storyboardSchemaAttempts[schemaRetryKey] = 1;
+                            _pendingInvalidStoryboardJson[schemaRetryKey] = storyboardJson;
+                            string retryMessage = "Lesson '" + lessonDisplayTitle + "', storyboard '" + storyboardDisplayTitle + "' did not pass JSON schema validation. Impression is automatically asking the model to correct the generated content. " + schemaErrors;
                             ReportLog(retryMessage);
 
                             return JsonConvert.SerializeObject(new
@@ -541,15 +541,15 @@ namespace ImpressionScribe.AI.OpenAI
                         keepPartialAfterDuplicateSchemaFailure = true;
                         // The count keeps growing past 1, so later failures of the same key never
                         // trigger another retry until a schema-valid version clears the entry.
-                        _storyboardSchemaAttempts[retryKey2] = attemptsForStoryboard + 1;
-                        _pendingInvalidStoryboardJson.Remove(retryKey2);
-                        ReportLog("Lesson '" + lessonTitle2 + "', storyboard '" + storyboardTitle2 + "' still contained invalid generated content after an automatic correction attempt. Impression kept the content it could recover. Review this storyboard before publishing. " + schemaErrors);
+                        _storyboardSchemaAttempts[schemaRetryKey] = attemptsForStoryboard + 1;
+                        _pendingInvalidStoryboardJson.Remove(schemaRetryKey);
+                        ReportLog("Lesson '" + lessonDisplayTitle + "', storyboard '" + storyboardDisplayTitle + "' still contained invalid generated content after an automatic correction attempt. Impression kept the content it could recover. Review this storyboard before publishing. " + schemaErrors);
                     }
                     else
                     {
                         // A schema-valid version clears any earlier retry state for the key.
-                        _storyboardSchemaAttempts.Remove(retryKey2);
-                        _pendingInvalidStoryboardJson.Remove(retryKey2);
+                        _storyboardSchemaAttempts.Remove(schemaRetryKey);
+                        _pendingInvalidStoryboardJson.Remove(schemaRetryKey);
                     }
                 }
 
@@ -597,7 +597,7 @@ namespace ImpressionScribe.AI.OpenAI
                         {
                             keepPartialAfterDuplicateSchemaFailure = true;
                             schemaErrors = warning;
-                            ReportLog("Lesson '" + lessonTitle2 + "', storyboard '" + storyboardTitle2 + "' contained generated properties that could not be read. Impression kept the remaining recoverable content. Review this storyboard before publishing. " + warning);
+                            ReportLog("Lesson '" + lessonDisplayTitle + "', storyboard '" + storyboardDisplayTitle + "' contained generated properties that could not be read. Impression kept the remaining recoverable content. Review this storyboard before publishing. " + warning);
                         }
                     }
                 }
@@ -677,7 +677,7 @@ namespace ImpressionScribe.AI.OpenAI
 
                 if (keepPartialAfterDuplicateSchemaFailure)
                 {
-                    var message = "Lesson '" + lessonTitle2 + "': storyboard '" + createdTitle + "' contained generated content that could not be fully read. Impression applied the recoverable content; review this storyboard before publishing.";
+                    var message = "Lesson '" + lessonDisplayTitle + "': storyboard '" + createdTitle + "' contained generated content that could not be fully read. Impression applied the recoverable content; review this storyboard before publishing.";
                     ReportBusy(message);
                     RegisterStoryboardPartialSuccess(parsed.SBID, message);
                 }

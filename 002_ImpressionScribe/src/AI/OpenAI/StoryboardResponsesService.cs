@@ -479,26 +479,26 @@ Validation:
                 // Final validation of repaired output
                 repairedJson = (repairedJson ?? string.Empty).Trim();
 
-                string normalized2;
+                string repairedNormalizedJson;
                 // The value is preset because, when repairedJson is blank, the short-circuit skips
                 // TryValidateStoryboardJson and leaves this message for the exception text.
-                string errors2 = "Repair returned no storyboard JSON.";
+                string repairErrors = "Repair returned no storyboard JSON.";
                 if (!string.IsNullOrWhiteSpace(repairedJson) &&
-                    TryValidateStoryboardJson(repairedJson, out normalized2, out errors2, out List<PropertyDefinition> repairedMissingProperties))
+                    TryValidateStoryboardJson(repairedJson, out repairedNormalizedJson, out repairErrors, out List<PropertyDefinition> repairedMissingProperties))
                 {
                     // After repair, the id of the repair response becomes the conversation head
                     // for this storyboard.
                     StorePreviousResponseId(storyboardId, repairedResponseId);
                     diagnostics.SetOutcome("ok after repair");
-                    return normalized2;
+                    return repairedNormalizedJson;
                 }
 
-                System.Console.WriteLine("Storyboard repair failed validation: " + errors2);
+                System.Console.WriteLine("Storyboard repair failed validation: " + repairErrors);
                 diagnostics.SetOutcome("failed: repair did not validate");
-                diagnostics.Event("repair_failed", new Dictionary<string, object> { ["errors"] = AiDiagnosticsLog.Truncate(errors2) });
+                diagnostics.Event("repair_failed", new Dictionary<string, object> { ["errors"] = AiDiagnosticsLog.Truncate(repairErrors) });
                 throw new InvalidOperationException(
                     "The generated storyboard was invalid and its automatic repair also failed. " +
-                    "Initial validation: " + valErrors + " Repair validation: " + errors2);
+                    "Initial validation: " + valErrors + " Repair validation: " + repairErrors);
             }
         }
 
