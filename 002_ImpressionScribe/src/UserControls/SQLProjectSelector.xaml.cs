@@ -9,7 +9,7 @@ using System.Windows;
 using System.Windows.Controls;
 using Impression.DB;
 using ImpressionScribe.Dialogs;
-using PersistedProperties = Impression.Persistence;
+using Persistence = Impression.Persistence;
 
 namespace ImpressionScribe.UserControls
 {
@@ -294,15 +294,15 @@ namespace ImpressionScribe.UserControls
                 if (_switchPreparation is null) return;
 
                 // Check if legacy data structures are present
-                PersistedProperties.PersistedPropertiesCollection settings =
+                Persistence.PersistedPropertiesCollection settings =
                     await ReadProjectPropertiesAsync(db);
                 // The presence of an "sbTypeSpecific" collection marks legacy project data and
                 // triggers the conversion offer.
                 if (settings.GetPPC("sbTypeSpecific", null) != null)
                 {
                     // Import the old properties and detokenizer
-                    PersistedProperties.PersistedPropertiesCollection generalSettings =
-                        settings.GetPPC("General", new PersistedProperties.PersistedPropertiesCollection("properties"));
+                    Persistence.PersistedPropertiesCollection generalSettings =
+                        settings.GetPPC("General", new Persistence.PersistedPropertiesCollection("properties"));
                     Impression.Components.Detokenizer detokenizer = new Impression.Components.Detokenizer(db);
 
                     // Show this user message dialog, which gives the user the option to cancel or to upgrade now.
@@ -344,8 +344,8 @@ namespace ImpressionScribe.UserControls
                                     // Makes sure a "templates" collection exists before converted
                                     // layouts are written into it.
                                     if (settings.Contains("templates") == false)
-                                        settings.SetPPC("templates", new PersistedProperties.PersistedPropertiesCollection("templates"));
-                                    PersistedProperties.PersistedPropertiesCollection templates = settings.GetPPC("templates", new PersistedProperties.PersistedPropertiesCollection("Templates"));
+                                        settings.SetPPC("templates", new Persistence.PersistedPropertiesCollection("templates"));
+                                    Persistence.PersistedPropertiesCollection templates = settings.GetPPC("templates", new Persistence.PersistedPropertiesCollection("Templates"));
 
                                     // Add layouts and converted scripts
                                     foreach (ConvertedStoryboardInfo ci in cSBInfos)
@@ -357,8 +357,8 @@ namespace ImpressionScribe.UserControls
 
                                         LayoutManager.AddLayout(new Impression.Editors.DataEditors.LayoutDefinition(ci.Name, layout));
 
-                                        templates.SetPPC(ci.Name, new PersistedProperties.PersistedPropertiesCollection(ci.Name));
-                                        templates.GetPPC(ci.Name, new PersistedProperties.PersistedPropertiesCollection(ci.Name)).SetString("Layout", layout);
+                                        templates.SetPPC(ci.Name, new Persistence.PersistedPropertiesCollection(ci.Name));
+                                        templates.GetPPC(ci.Name, new Persistence.PersistedPropertiesCollection(ci.Name)).SetString("Layout", layout);
                                     }
 
                                     // Save the database's properties
@@ -437,7 +437,7 @@ namespace ImpressionScribe.UserControls
             }
         }
 
-        private async Task<PersistedProperties.PersistedPropertiesCollection> ReadProjectPropertiesAsync(
+        private async Task<Persistence.PersistedPropertiesCollection> ReadProjectPropertiesAsync(
             SQLContentDatabase database)
         {
             var read = Task.Run(database.Course.GetProjectProperties);
@@ -781,7 +781,7 @@ namespace ImpressionScribe.UserControls
                         // On success only, activate the new state.
                         // On failure, StateData still points at the previous
                         // project context.
-                        PersistedProperties.PersistedPropertiesCollection? projectProperties =
+                        Persistence.PersistedPropertiesCollection? projectProperties =
                             args.ProjectProperties;
                         // A successful result without properties is turned into a failure here,
                         // before StateData is changed, so the state is never half switched.
