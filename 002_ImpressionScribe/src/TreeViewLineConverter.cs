@@ -219,7 +219,7 @@ namespace ImpressionScribe {
     /// Returns true only when the given item is the container of the tree's first top-level item.
     /// Returns false when no enclosing TreeView is found.
     /// </summary>
-    class TreeViewLineConverter1 : IValueConverter {
+    class TreeViewFirstLineConverter : IValueConverter {
         public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture) {
             var item = (TreeViewItem)value;
             var header = item.Header;
