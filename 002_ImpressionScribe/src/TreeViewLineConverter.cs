@@ -222,7 +222,6 @@ namespace ImpressionScribe {
     class TreeViewFirstLineConverter : IValueConverter {
         public object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture) {
             var item = (TreeViewItem)value;
-            var header = item.Header;
             var treeview = this.ParentOfType<TreeView>(item);
             if (treeview == null)
                 return false;
@@ -230,8 +229,7 @@ namespace ImpressionScribe {
             // Returns null if the first container hasn't been generated yet, for example under
             // virtualisation. The comparison is then false.
             var firstRootNode = (TreeViewItem)treeview.ItemContainerGenerator.ContainerFromIndex(0);
-            var isTop = (item == firstRootNode);
-            return isTop;
+            return item == firstRootNode;
         }
 
         public object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture) {
@@ -245,8 +243,7 @@ namespace ImpressionScribe {
             if (element == null)
                 return null;
             var parents = GetParents(element);
-            var match = parents.OfType<T>().FirstOrDefault();
-            return match;
+            return parents.OfType<T>().FirstOrDefault();
         }
 
         public IEnumerable<DependencyObject> GetParents(DependencyObject element) {

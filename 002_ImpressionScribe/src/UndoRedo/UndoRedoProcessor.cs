@@ -613,9 +613,8 @@ namespace ImpressionScribe.UndoRedo
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                     undoRedoDescription.ChangedData = boolVal.ToString();
                                     break;
-                                case ChildElementData re:
+                                case ChildElementData ce:
                                     {
-                                        ChildElementData ce = re;
                                         undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                         // The target ID is resolved to the name of a child of the
                                         // item's storyboard. An empty ID, or one that is not
@@ -623,25 +622,22 @@ namespace ImpressionScribe.UndoRedo
                                         undoRedoDescription.ChangedData = string.IsNullOrEmpty(ce.TargetID) ? "[NONE]" : GetChildElementTitle(undo.Storyboard, ce.TargetID);
                                     }
                                     break;
-                                case ColorData colordata:
-                                    ColorData cd = colordata as ColorData;
+                                case ColorData cd:
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                     undoRedoDescription.ChangedData = cd.HTMLString;
                                     break;
                                 case FontData fd:
-                                    FontData fdd = fd as FontData;
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                     // Normal style and normal weight are left out. For example,
                                     // Arial at 12 points with normal style and bold weight gives
                                     // "Arial Bold 12pt" followed by the hex colour.
-                                    undoRedoDescription.ChangedData = string.Format("{0}{1}{2} {3}pt {4}", fdd.FamilyName,
-                                        fdd.FontStyle.ToString() == FontStyles.Normal.ToString() ? "" : " " + fdd.FontStyle.ToString(),
-                                        fdd.FontWeight.ToString() == FontWeights.Normal.ToString() ? "" : " " + fdd.FontWeight.ToString(),
-                                        fdd.EmSize,
-                                        fdd.FontColor.ToHexString());
+                                    undoRedoDescription.ChangedData = string.Format("{0}{1}{2} {3}pt {4}", fd.FamilyName,
+                                        fd.FontStyle.ToString() == FontStyles.Normal.ToString() ? "" : " " + fd.FontStyle.ToString(),
+                                        fd.FontWeight.ToString() == FontWeights.Normal.ToString() ? "" : " " + fd.FontWeight.ToString(),
+                                        fd.EmSize,
+                                        fd.FontColor.ToHexString());
                                     break;
-                                case System.Drawing.Rectangle drawingRectangle:
-                                    System.Drawing.Rectangle r = drawingRectangle;
+                                case System.Drawing.Rectangle r:
 
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                     // The fields shown depend on the editor control. With any
@@ -665,8 +661,7 @@ namespace ImpressionScribe.UndoRedo
                                         undoRedoDescription.ChangedData = string.Format("Width: {0};  Height: {1}", r.Width, r.Height);
                                     }
                                     break;
-                                case LocationData lod:
-                                    LocationData ld = lod as LocationData;
+                                case LocationData ld:
                                     // An EndPoint change is described through the start point, and
                                     // a StartPoint change through the end point.
                                     if (undo.ChangeType == DataChangeTypes.EndPoint)
@@ -688,8 +683,7 @@ namespace ImpressionScribe.UndoRedo
                                         undoRedoDescription.ChangedData = sb != null ? sb.Title : "(NONE)";
                                     }
                                     break;
-                                case ChildElementCollection ccdat:
-                                    ChildElementCollection ccNode = ccdat as ChildElementCollection;
+                                case ChildElementCollection ccNode:
                                     if (undo.ChangeType == DataChangeTypes.AddOperation)
                                     {
                                         undoRedoDescription.Action = string.Format("Undo Add Item in {0} ({1})", GetControlCaption(undo), undo.PropertyName);
@@ -1157,29 +1151,25 @@ namespace ImpressionScribe.UndoRedo
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                     undoRedoDescription.ChangedData = boolVal.ToString();
                                     break;
-                                case ChildElementData re:
+                                case ChildElementData ce:
                                     {
-                                        ChildElementData ce = re;
                                         undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                         undoRedoDescription.ChangedData = string.IsNullOrEmpty(ce.TargetID) ? "[NONE]" : GetChildElementTitle(undo.Storyboard, ce.TargetID);
                                     }
                                     break;
-                                case ColorData colordata:
-                                    ColorData cd = colordata as ColorData;
+                                case ColorData cd:
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                     undoRedoDescription.ChangedData = cd.HTMLString;
                                     break;
                                 case FontData fd:
-                                    FontData fdd = fd as FontData;
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
-                                    undoRedoDescription.ChangedData = string.Format("{0}{1}{2} {3}pt {4}", fdd.FamilyName,
-                                        fdd.FontStyle.ToString() == FontStyles.Normal.ToString() ? "" : " " + fdd.FontStyle.ToString(),
-                                        fdd.FontWeight.ToString() == FontWeights.Normal.ToString() ? "" : " " + fdd.FontWeight.ToString(),
-                                        fdd.EmSize,
-                                        fdd.FontColor.ToHexString());
+                                    undoRedoDescription.ChangedData = string.Format("{0}{1}{2} {3}pt {4}", fd.FamilyName,
+                                        fd.FontStyle.ToString() == FontStyles.Normal.ToString() ? "" : " " + fd.FontStyle.ToString(),
+                                        fd.FontWeight.ToString() == FontWeights.Normal.ToString() ? "" : " " + fd.FontWeight.ToString(),
+                                        fd.EmSize,
+                                        fd.FontColor.ToHexString());
                                     break;
-                                case System.Drawing.Rectangle drawingRectangle:
-                                    System.Drawing.Rectangle r = drawingRectangle;
+                                case System.Drawing.Rectangle r:
                                     undoRedoDescription.Action = string.Format("Revert {0} ({1}) back to: ", GetControlCaption(undo), undo.PropertyName);
                                     if (undo.Control is PositionControl)
                                     {
@@ -1198,8 +1188,7 @@ namespace ImpressionScribe.UndoRedo
                                         undoRedoDescription.ChangedData = string.Format("Width: {0};  Height: {1}", r.Width, r.Height);
                                     }
                                     break;
-                                case LocationData lod:
-                                    LocationData ld = lod as LocationData;
+                                case LocationData ld:
                                     if (undo.ChangeType == DataChangeTypes.EndPoint)
                                     {
                                         undoRedoDescription.Action = string.Format("Revert {0} ({1}) Start Point back to: ", GetControlCaption(undo), undo.PropertyName);
@@ -1219,8 +1208,7 @@ namespace ImpressionScribe.UndoRedo
                                         undoRedoDescription.ChangedData = sb != null ? sb.Title : "(NONE)";
                                     }
                                     break;
-                                case ChildElementCollection ccdat:
-                                    ChildElementCollection ccNode = ccdat as ChildElementCollection;
+                                case ChildElementCollection ccNode:
                                     if (undo.ChangeType == DataChangeTypes.AddOperation)
                                     {
                                         undoRedoDescription.Action = string.Format("Redo Add Item in {0} ({1})", GetControlCaption(undo), undo.PropertyName);

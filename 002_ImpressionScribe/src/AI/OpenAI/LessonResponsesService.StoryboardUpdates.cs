@@ -593,8 +593,7 @@ OUTPUT RULES:
                     var mi = rt.GetMethod("ToString", Type.EmptyTypes);
                     if (mi != null)
                     {
-                        var txt = (string)mi.Invoke(raw, null);
-                        return txt;
+                        return (string)mi.Invoke(raw, null);
                     }
                 }
 

@@ -1139,12 +1139,9 @@ namespace ImpressionScribe.AI.OpenAI
             }
             // Full paths are compared with trailing separators removed and case ignored, as
             // Windows file paths are.
-            string text = Path.GetFullPath(leftPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
-            string fullPath = Path.GetFullPath(rightPath);
-            char directorySeparatorChar = Path.DirectorySeparatorChar;
-            char altDirectorySeparatorChar = Path.AltDirectorySeparatorChar;
-            string text2 = fullPath.TrimEnd(directorySeparatorChar, altDirectorySeparatorChar);
-            return string.Equals(text, text2, StringComparison.OrdinalIgnoreCase);
+            string leftFullPath = Path.GetFullPath(leftPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
+            string rightFullPath = Path.GetFullPath(rightPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
+            return string.Equals(leftFullPath, rightFullPath, StringComparison.OrdinalIgnoreCase);
         }
         private static string ResolveMediaPath()
         {

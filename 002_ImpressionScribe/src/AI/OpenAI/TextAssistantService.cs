@@ -195,14 +195,12 @@ namespace ImpressionScribe.AI.OpenAI
             OpenAIResponse response;
             try
             {
-                var res = await client.CreateResponseAsync(input, options, token).ConfigureAwait(false);
-                response = res;
+                response = await client.CreateResponseAsync(input, options, token).ConfigureAwait(false);
             }
             catch (Exception ex) when (ReasoningHandler.LooksLikeReasoningUnsupported(ex))
             {
                 options.ReasoningOptions = null;
-                var res2 = await client.CreateResponseAsync(input, options, token).ConfigureAwait(false);
-                response = res2;
+                response = await client.CreateResponseAsync(input, options, token).ConfigureAwait(false);
             }
 
             int guard = 0;
