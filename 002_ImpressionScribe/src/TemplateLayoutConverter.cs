@@ -677,7 +677,6 @@ namespace ImpressionScribe
             bool autoSizeBackgrounds = ppc.GetBoolean("AutosizeBackground", true);
             bool supportsCommands = ppc.GetBoolean("SupportsCommand", false);
             bool supportsDisplayRange = ppc.GetBoolean("SupportsDisplayRange", false);
-            bool supportsClickNarration = ppc.GetBoolean("SupportsElementNarration", false);
             bool supportsHyperlink = ppc.GetBoolean("SupportsHyperLink", false);
             bool supportPlaySound = ppc.GetBoolean("SupportsPlaySound", false);
             bool supportPopupGraphic = ppc.GetBoolean("SupportsPopupGraphic", false);
@@ -692,7 +691,6 @@ namespace ImpressionScribe
             int defaultLineStrokeSize = ppc.GetInt("DefaultWidth", -1);
             int editorWidth = ppc.GetInt("EditorWidth", -1);
             int editorHeight = ppc.GetInt("EditorHeight", -1);
-            int jumpWidth = ppc.GetInt("JumpWidth", -1);
 
             _canvasProps.SetInt("CanvasWidth", editorWidth, EncodingTypes.Plain);
             _canvasProps.SetInt("CanvasHeight", editorHeight, EncodingTypes.Plain);
@@ -1655,9 +1653,6 @@ namespace ImpressionScribe
         /// </summary>
         private string CreateMenu(PersistedPropertiesCollection ppc)
         {
-            int breakEvery = ppc.GetInt("BreakEvery", 10);
-            int maxItems = ppc.GetInt("MaxItems", 10);
-
             XElement newLayout = new XElement("Layout");
             newLayout.SetAttributeValue("category", "menu");
 
@@ -1697,8 +1692,6 @@ namespace ImpressionScribe
 
         private string CreateFlashObject(PersistedPropertiesCollection ppc)
         {
-            bool hasDescription = _mediaProps.GetBoolean("SupportsDescription", false);
-
             XElement newLayout = new XElement("Layout");
             newLayout.SetAttributeValue("category", "other");
 
