@@ -879,7 +879,7 @@ namespace ImpressionScribe {
         /// </summary>
         private void TreeView_PreviewMouseLeftButtonDown(object sender, System.Windows.Input.MouseButtonEventArgs e) {
             this.HandleMapMouseDown(sender, e);
-            _lastMouseDown = e.GetPosition((System.Windows.IInputElement)_tvw);
+            _lastMouseDown = e.GetPosition(_tvw);
         }
 
 

@@ -228,7 +228,7 @@ namespace ImpressionScribe
 			try
 			{
 				var names = new System.Collections.Generic.List<string>();
-				Xceed.Wpf.AvalonDock.Layout.ILayoutElement el = a as Xceed.Wpf.AvalonDock.Layout.ILayoutElement;
+				Xceed.Wpf.AvalonDock.Layout.ILayoutElement el = a;
 				while (el != null)
 				{
 					names.Add(el.GetType().FullName);

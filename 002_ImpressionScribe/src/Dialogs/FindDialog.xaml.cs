@@ -272,7 +272,7 @@ namespace ImpressionScribe.Dialogs
                 if (m is PropertyContainerMatch)
                 {
                     txtResults.Inlines.Add(new Bold(new Run(indentationPadding + m.Caption + "\n")));
-                    AddPropertyContainerMatches(sb, (PropertyContainerMatch)m, (string)(DEFAULT_INDENTATION + indentationPadding));
+                    AddPropertyContainerMatches(sb, (PropertyContainerMatch)m, DEFAULT_INDENTATION + indentationPadding);
                 }
                 else
                 {

@@ -27,7 +27,7 @@ namespace ImpressionScribe.Dialogs
 			this.DataContext = this;
 
 			WindowStartupLocation = WindowStartupLocation.CenterOwner;
-			Owner = (Window)Application.Current.MainWindow;
+			Owner = Application.Current.MainWindow;
 			
 			// A null lesson leaves the window disabled and _lesson null, so Refresh would throw.
 			if (lesson == null)

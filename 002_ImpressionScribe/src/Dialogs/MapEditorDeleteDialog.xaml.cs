@@ -23,7 +23,7 @@ namespace ImpressionScribe.Dialogs
 			// Window Location
 			WindowStartupLocation = WindowStartupLocation.CenterOwner;
 			// Always owned by the main window, which must be loaded before the dialog is shown.
-			Owner = (Window)Application.Current.MainWindow;
+			Owner = Application.Current.MainWindow;
 
 			// Action
 			StoryboardTitle = selectedStoryboard.Title;

@@ -13,7 +13,7 @@ namespace ImpressionScribe.Dialogs
 			// Init
 			WindowStartupLocation = WindowStartupLocation.CenterOwner;
 			// The owner is set before InitializeComponent, and the main window must already exist.
-			Owner = (Window)Application.Current.MainWindow;
+			Owner = Application.Current.MainWindow;
 			InitializeComponent();
 			DataContext = this;
 

@@ -233,7 +233,7 @@ namespace ImpressionScribe.AI.Help
                 if (rows != null)
                 {
                     lines.AddRange(rows.Select(r => "• " + (string)r["title"] + (string.IsNullOrWhiteSpace((string)r["identifier"]) ? "" : " (" + (string)r["identifier"] + ")") + ((string)r["entity"] == "storyboards" ? " — " + (string)r["lesson_title"] + ", " + (string)r["type"] + ", " + (string)r["category"] : "") + ((bool?)r["is_selected"] == true ? " [selected]" : "")));
-                    if ((bool?)result["truncated"] == true) lines.Add("Showing the first " + ((JArray)rows).Count + " of " + ((int)result["matched_count"]) + " matches.");
+                    if ((bool?)result["truncated"] == true) lines.Add("Showing the first " + rows.Count + " of " + ((int)result["matched_count"]) + " matches.");
                 }
                 lines.Add("");
             }

@@ -204,7 +204,7 @@ namespace ImpressionScribe.AI.OpenAI
 
                 // Search the whole storyboard JSON for any "location"-typed object,
                 // whatever its nesting.
-                foreach (JObject node in ((JContainer)storyboard).Descendants().OfType<JObject>())
+                foreach (JObject node in storyboard.Descendants().OfType<JObject>())
                 {
                     // The match on "location" is case-sensitive, unlike the sbid comparisons
                     // elsewhere in this method.

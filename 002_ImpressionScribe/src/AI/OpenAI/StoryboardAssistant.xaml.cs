@@ -823,12 +823,12 @@ namespace ImpressionScribe.AI.OpenAI
             }
             if (_commonLayoutSummary != null)
             {
-                foreach (PropertyDefinition property in (System.Collections.Generic.IEnumerable<PropertyDefinition>)(_commonLayoutSummary.properties ?? (System.Collections.Generic.IEnumerable<PropertyDefinition>)Array.Empty<PropertyDefinition>()))
+                foreach (PropertyDefinition property in (_commonLayoutSummary.properties ?? (System.Collections.Generic.IEnumerable<PropertyDefinition>)Array.Empty<PropertyDefinition>()))
                 {
                     if (IsGraphicPropertyDefinition(property))
                         AddStoryboardGraphicTarget(targets, seenKeys, sb.Properties, property.propertyName, "Common / " + property.propertyName);
                 }
-                foreach (ChildElementCollectionDefinition collection in (System.Collections.Generic.IEnumerable<ChildElementCollectionDefinition>)(_commonLayoutSummary.childElementCollections ?? (System.Collections.Generic.IEnumerable<ChildElementCollectionDefinition>)Array.Empty<ChildElementCollectionDefinition>()))
+                foreach (ChildElementCollectionDefinition collection in (_commonLayoutSummary.childElementCollections ?? (System.Collections.Generic.IEnumerable<ChildElementCollectionDefinition>)Array.Empty<ChildElementCollectionDefinition>()))
                 {
                     if (string.IsNullOrWhiteSpace(collection.propertyName))
                         continue;
@@ -840,7 +840,7 @@ namespace ImpressionScribe.AI.OpenAI
                         ChildElementDefinition cefd = ResolveCommonChildDefinition(collection, child2);
                         if (cefd == null)
                             continue;
-                        foreach (PropertyDefinition property in (System.Collections.Generic.IEnumerable<PropertyDefinition>)(cefd.properties ?? (System.Collections.Generic.IEnumerable<PropertyDefinition>)Array.Empty<PropertyDefinition>()))
+                        foreach (PropertyDefinition property in (cefd.properties ?? (System.Collections.Generic.IEnumerable<PropertyDefinition>)Array.Empty<PropertyDefinition>()))
                         {
                             if (IsGraphicPropertyDefinition(property))
                                 AddStoryboardGraphicTarget(targets, seenKeys, child2, property.propertyName, "Common / " + collection.propertyName + " / " + child2.Name + " / " + property.propertyName);

@@ -262,7 +262,7 @@ namespace ImpressionScribe.Dialogs.Pages
                     // Check if we have anything to overwrite, and confirm with the user if necessary...
                     if (storyboardCount > 0)
                     {
-                        if (MessageBox.Show(string.Format("The current lesson contains {0} storyboards." + "\n\nThese storyboards will be ERASED and overwritten with the imported data.  Are you sure you want to proceed?", (object)storyboardCount), "Import Warning", MessageBoxButton.YesNo, MessageBoxImage.Exclamation) == MessageBoxResult.No)
+                        if (MessageBox.Show(string.Format("The current lesson contains {0} storyboards." + "\n\nThese storyboards will be ERASED and overwritten with the imported data.  Are you sure you want to proceed?", storyboardCount), "Import Warning", MessageBoxButton.YesNo, MessageBoxImage.Exclamation) == MessageBoxResult.No)
                         {
                             // Answering No returns before any milestone, change or save, so the
                             // lesson stays exactly as it was.
