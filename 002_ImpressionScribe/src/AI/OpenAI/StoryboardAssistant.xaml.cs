@@ -835,15 +835,15 @@ namespace ImpressionScribe.AI.OpenAI
                     ChildElementCollection cec = sb.Properties.GetCEC(collection.propertyName, null);
                     if (cec == null)
                         continue;
-                    foreach (ChildElement child2 in (System.Collections.Generic.List<ChildElement>)cec)
+                    foreach (ChildElement commonChild in (System.Collections.Generic.List<ChildElement>)cec)
                     {
-                        ChildElementDefinition cefd = ResolveCommonChildDefinition(collection, child2);
+                        ChildElementDefinition cefd = ResolveCommonChildDefinition(collection, commonChild);
                         if (cefd == null)
                             continue;
                         foreach (PropertyDefinition property in (cefd.properties ?? (System.Collections.Generic.IEnumerable<PropertyDefinition>)Array.Empty<PropertyDefinition>()))
                         {
                             if (IsGraphicPropertyDefinition(property))
-                                AddStoryboardGraphicTarget(targets, seenKeys, child2, property.propertyName, "Common / " + collection.propertyName + " / " + child2.Name + " / " + property.propertyName);
+                                AddStoryboardGraphicTarget(targets, seenKeys, commonChild, property.propertyName, "Common / " + collection.propertyName + " / " + commonChild.Name + " / " + property.propertyName);
                         }
                     }
                 }
