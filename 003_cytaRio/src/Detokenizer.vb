@@ -531,7 +531,7 @@ Public Class Detokenizer
     classification = classification.ToLower
     Dim classifcationChildren As ChildElementCollection = CType(CType(projectProps.GetValue("Classification", New PersistedPropertiesCollection("properties")), PersistedPropertiesCollection).GetValue("Levels", New ChildElementCollection("children")), ChildElementCollection)
     For i As Integer = 0 To classifcationChildren.Length - 1
-      If CType(classifcationChildren(i), PersistedPropertiesCollection).Name.ToLower = classification Then
+      If classifcationChildren(i).Name.ToLower = classification Then
         Return i
       End If
     Next
@@ -548,7 +548,7 @@ Public Class Detokenizer
 
     Dim classifcationChildren As ChildElementCollection = CType(CType(projectProps.GetValue("Classification", New PersistedPropertiesCollection("properties")), PersistedPropertiesCollection).GetValue("Levels", New ChildElementCollection("children")), ChildElementCollection)
     If index < classifcationChildren.Count Then
-      Return CType(classifcationChildren(index), PersistedPropertiesCollection).Name
+      Return classifcationChildren(index).Name
     End If
     Return ""
   End Function

@@ -201,7 +201,7 @@ Friend Class PackageHelper
                 End With
 
                 ' Tokens are set on the result of Lesson.Clone, not on Lesson itself.
-                Dim temp As Lesson = DirectCast(Lesson.Clone, Lesson)
+                Dim temp As Lesson = Lesson.Clone
                 temp.Properties.SetPPC("Tokens", pt, EncodingTypes.none)
                 Return temp
             Else
