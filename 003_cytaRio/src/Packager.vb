@@ -600,7 +600,6 @@ Public Class Packager
             ' Send the informational message here, because if the form is cancelled we'll never get it.
             Try
                 Dim completeTime As DateTime = Now
-                Dim packagingTimeSpan As New TimeSpan(completeTime.Ticks - beginTime.Ticks)
 
                 NotifyProgress(emptyHelper, _
                                PackageProgressEventTypes.Information, _

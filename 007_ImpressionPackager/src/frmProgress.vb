@@ -16,7 +16,6 @@ Public Class frmProgress
 
     Private Sub frmProgress_Load(sender As Object, e As EventArgs) Handles Me.Load
         Me.packagerObject = modMain.PackagerObject
-        LogObject = LogObject
         FixListviewCursor(Me.lvw)
         InitializeDisplay()
     End Sub
