@@ -707,7 +707,7 @@ Public Class Optimizer
         If fields(i).GetString("PropertyName", "").ToLower = propertyName.ToLower Then
           ' A definition without PropertyType reads as 0, which is Unknown and keeps any value.
           ' When several definitions share a name, the first one wins.
-          Return fields(i).GetInt("PropertyType", 0)
+          Return fields(i).GetInt("PropertyType", CommandFieldTypes.Unknown)
         End If
       End If
     Next

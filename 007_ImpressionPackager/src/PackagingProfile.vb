@@ -178,7 +178,7 @@ Public Class PackagingProfile
     Get
       ' The stored integer is returned without range checking, so an unknown value comes back as
       ' an undefined ManifestTypes value.
-      Return _ppc.GetInt("ManifestType", 0)
+      Return _ppc.GetInt("ManifestType", ManifestTypes.standard)
     End Get
     Set(ByVal Value As ManifestTypes)
       _ppc.SetInt("ManifestType", Value)

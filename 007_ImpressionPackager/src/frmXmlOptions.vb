@@ -56,13 +56,13 @@ Public Class frmXmlOptions
         ' ticked. Optimize bits are 1 to 8 and output bits are 64 to 512.
         Dim opts As New ArrayList
         With opts
-            .Add(New FlagInfo("Remove Blank Properties", 1, _
+            .Add(New FlagInfo("Remove Blank Properties", cytaRio.LessonOptimizeFlags.removeBlankProps, _
                               "Removes blank string properties and assets with no assigned filename."))
-            .Add(New FlagInfo("Remove Empty Maps", 2, _
+            .Add(New FlagInfo("Remove Empty Maps", cytaRio.LessonOptimizeFlags.removeEmptyMaps, _
                               "Removes maps with no storyboards."))
-            .Add(New FlagInfo("Remove ""Last Modified"" Property", 4, _
+            .Add(New FlagInfo("Remove ""Last Modified"" Property", cytaRio.LessonOptimizeFlags.removeLastModified, _
                               "Removes the LastModified property from each storyboard."))
-            .Add(New FlagInfo("Remove Deleted/Orphaned Storyboards", 8, _
+            .Add(New FlagInfo("Remove Deleted/Orphaned Storyboards", cytaRio.LessonOptimizeFlags.removeOrphanedStoryboards, _
                               "Removes storyboards not found in any map, including deleted items."))
         End With
         With lstOptimizeFlags
@@ -75,13 +75,13 @@ Public Class frmXmlOptions
 
         Dim outputOpts As New ArrayList
         With outputOpts
-            .Add(New FlagInfo("PrettyPrint Output", 64, _
+            .Add(New FlagInfo("PrettyPrint Output", cytaRio.XMLOutputFlags.prettyPrint, _
                               "Format XML output for readability."))
-            .Add(New FlagInfo("Include Processing Instructions", 128, _
+            .Add(New FlagInfo("Include Processing Instructions", cytaRio.XMLOutputFlags.includeProcessingInstructions, _
                               "Add the UTF-8 XML processing instruction to the beginning of the document."))
-            .Add(New FlagInfo("Don't Base64 Encode Properties", 256, _
+            .Add(New FlagInfo("Don't Base64 Encode Properties", cytaRio.XMLOutputFlags.dontEncodeProperties, _
                               "Don't Base64-encode question-related properties."))
-            .Add(New FlagInfo("Include Lesson Tokens", 512, _
+            .Add(New FlagInfo("Include Lesson Tokens", cytaRio.XMLOutputFlags.includeLessonTokens, _
                               "Add token values to the lesson's properties collection."))
         End With
         With lstOutputFlags
