@@ -64,7 +64,7 @@ Public Class Detokenizer
     InitializeMetadataTokens(If(_contentDB Is Nothing OrElse lessonID = "", Nothing, _contentDB.Lessons.GetLesson(lessonID)))
   End Sub
 #End Region
-#Region "Properties 0f the Detokenizer"
+#Region "Properties of the Detokenizer"
   Public ReadOnly Property LessonID As String
     Get
       Return _lessonID
@@ -491,21 +491,21 @@ Public Class Detokenizer
   ''' </summary>
   Friend Shared Function GetCalculatedClassification(descriptions As LessonDescriptionCollection, projectProps As PersistedPropertiesCollection) As String
     Dim index As Integer = -1
-    Dim index2 As Integer = -1
+    Dim levelIndex As Integer = -1
     Dim classification As String = ""
     Dim duplicateClassification As Boolean = False
 
     For Each ld As LessonDescription In descriptions
       If Not String.IsNullOrEmpty(ld.Classification) Then
-        index2 = IndexOfClassification(ld.Classification, projectProps)
-        If index2 = -1 Then
+        levelIndex = IndexOfClassification(ld.Classification, projectProps)
+        If levelIndex = -1 Then
           If String.IsNullOrEmpty(classification) Then
             classification = ld.Classification
           ElseIf classification.ToLower <> ld.Classification.ToLower Then
             duplicateClassification = True
           End If
         Else
-          index = Math.Max(index2, index)
+          index = Math.Max(levelIndex, index)
         End If
       End If
     Next ld
@@ -529,9 +529,9 @@ Public Class Detokenizer
       Return -1
     End If
     classification = classification.ToLower
-    Dim classifcationChildren As ChildElementCollection = CType(CType(projectProps.GetValue("Classification", New PersistedPropertiesCollection("properties")), PersistedPropertiesCollection).GetValue("Levels", New ChildElementCollection("children")), ChildElementCollection)
-    For i As Integer = 0 To classifcationChildren.Length - 1
-      If classifcationChildren(i).Name.ToLower = classification Then
+    Dim classificationLevels As ChildElementCollection = CType(CType(projectProps.GetValue("Classification", New PersistedPropertiesCollection("properties")), PersistedPropertiesCollection).GetValue("Levels", New ChildElementCollection("children")), ChildElementCollection)
+    For i As Integer = 0 To classificationLevels.Length - 1
+      If classificationLevels(i).Name.ToLower = classification Then
         Return i
       End If
     Next
@@ -546,9 +546,9 @@ Public Class Detokenizer
       Return ""
     End If
 
-    Dim classifcationChildren As ChildElementCollection = CType(CType(projectProps.GetValue("Classification", New PersistedPropertiesCollection("properties")), PersistedPropertiesCollection).GetValue("Levels", New ChildElementCollection("children")), ChildElementCollection)
-    If index < classifcationChildren.Count Then
-      Return classifcationChildren(index).Name
+    Dim classificationLevels As ChildElementCollection = CType(CType(projectProps.GetValue("Classification", New PersistedPropertiesCollection("properties")), PersistedPropertiesCollection).GetValue("Levels", New ChildElementCollection("children")), ChildElementCollection)
+    If index < classificationLevels.Count Then
+      Return classificationLevels(index).Name
     End If
     Return ""
   End Function

@@ -1559,7 +1559,7 @@ Public Class Packager
                            PackageProgressEventTypes.Information, _
                            "Creating metadata")
 
-            Dim manifestSuccess As Boolean = False
+            Dim metadataSuccess As Boolean = False
 
             Try
                 ' Uses the same detokenizer as the manifest, so both files see identical token
@@ -1567,7 +1567,7 @@ Public Class Packager
                 Dim metadata As String = ManifestGenerator.GenerateMetadata(.MetadataTemplate, .Detokenizer)
                 My.Computer.FileSystem.CreateDirectory(.MetadataFullPath)
                 WriteTextFile(.MetadataFullName, metadata)
-                manifestSuccess = True
+                metadataSuccess = True
             Catch ex As Exception
                 NotifyProgress(helper, _
                                PackageProgressEventTypes.Error, _
@@ -1575,7 +1575,7 @@ Public Class Packager
                                ex)
             End Try
 
-            If manifestSuccess = True _
+            If metadataSuccess = True _
              Then NotifyProgress(helper, _
                                  PackageProgressEventTypes.Information, _
                                  "Metadata creation complete.")
