@@ -51,9 +51,9 @@ Public Class PackagingProfilesCollection
 
     For Each p As PackagingProfile In ToArray()
 
-      ' Only these nine keys are written back for the default profile. Its other properties,
-      ' such as ManifestFilename, ManifestType, ZipFilename and DontPackageMedia, are not stored
-      ' by this method.
+      ' Only these thirteen keys are written back for the default profile. Its other properties,
+      ' such as AdditionalSource, AdditionalPath and MediaSourcePath, are not stored by this
+      ' method.
       If p.IsDefaultProfile Then
         exportPPC.SetString("OtherSource", p.OtherFilesSource)
         exportPPC.SetString("RootPath", p.PackageRootPath)
@@ -64,6 +64,10 @@ Public Class PackagingProfilesCollection
         exportPPC.SetString("ManifestTemplate", p.ManifestTemplate)
         exportPPC.SetInt("LessonOptimizeFlags", p.OptimizeFlags)
         exportPPC.SetInt("LessonXMLOutputFlags", p.LessonXMLOutputFlags)
+        exportPPC.SetString("ManifestFilename", p.ManifestFilename)
+        exportPPC.SetInt("ManifestType", p.ManifestType)
+        exportPPC.SetString("ZipFilename", p.ZipFilename)
+        exportPPC.SetBoolean("DontPackageMedia", p.DontPackageMedia)
       Else
         ' Any non-default profile must wrap a ChildElement, or this cast throws.
         profileCEC.Add(CType(DirectCast(p.PPC, ChildElement).Clone, ChildElement))

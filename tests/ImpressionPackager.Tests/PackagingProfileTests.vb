@@ -40,19 +40,25 @@ Public Class PackagingProfileTests
     End Sub
 
     <Fact>
-    Public Sub SaveStoresTheDefaultsNineKeysAndTheAlternates()
+    Public Sub SaveStoresTheDefaultsKeysAndTheAlternates()
         Dim ppc = ProjectProperties()
         Dim profiles As New PackagingProfilesCollection(ppc)
         Dim def = profiles.Item("")
         def.PackageRootPath = "/out/changed"
-        def.ZipFilename = "not-kept.zip"
+        def.ZipFilename = "kept.zip"
+        def.ManifestType = ManifestTypes.unified
+        def.ManifestFilename = "unified.xml"
+        def.DontPackageMedia = True
         profiles.Add(def.Clone("Copy"))
 
         profiles.Save(ppc)
         Dim reloaded = New PackagingProfilesCollection(ppc)
 
         Assert.Equal("/out/changed", reloaded.Item("").PackageRootPath)
-        Assert.Equal("", reloaded.Item("").ZipFilename)
+        Assert.Equal("kept.zip", reloaded.Item("").ZipFilename)
+        Assert.Equal(ManifestTypes.unified, reloaded.Item("").ManifestType)
+        Assert.Equal("unified.xml", reloaded.Item("").ManifestFilename)
+        Assert.True(reloaded.Item("").DontPackageMedia)
         Assert.Equal("/out/changed", reloaded.Item("Copy").PackageRootPath)
         Assert.Equal("/out/scorm", reloaded.Item("SCORM").PackageRootPath)
     End Sub
