@@ -387,10 +387,6 @@ namespace ImpressionScribe.Dialogs
         {
             try
             {
-                // Cleared first, so a failed save still leaves HasChanges false and closing gives
-                // no prompt.
-                HasChanges = false;
-
                 ChildElementCollection apps = _connectProps.GetCEC("Apps", new ChildElementCollection("children"));
                 // The stored list is rebuilt from scratch on each save, which keeps the saved
                 // order the same as the grid order.
@@ -419,6 +415,9 @@ namespace ImpressionScribe.Dialogs
 
                 //And to the variable that will be returned if we're keeping track of our settings.
                 ProjectProperties.SetCollection(ProjectProps);
+
+                // Cleared only once saved, so a failed save keeps the closing prompt.
+                HasChanges = false;
             }
             catch (Exception ex)
             {
