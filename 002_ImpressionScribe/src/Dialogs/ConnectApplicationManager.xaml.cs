@@ -345,13 +345,13 @@ namespace ImpressionScribe.Dialogs
         {
             if (HasChanges)
             {
-                // Yes saves and closes even if Save fails; No closes and drops the edits; Cancel
-                // keeps the window open.
+                // Yes saves and closes, or keeps the window open if Save fails; No closes and
+                // drops the edits; Cancel keeps the window open.
                 var res = System.Windows.MessageBox.Show("You may have unsaved changes.  Would you like to save now?", "Save Warning", MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation);
 
                 if (res == MessageBoxResult.Yes)
                 {
-                    Save();
+                    e.Cancel = !Save();
                     return;
                 }
                 else if (res == MessageBoxResult.Cancel)
