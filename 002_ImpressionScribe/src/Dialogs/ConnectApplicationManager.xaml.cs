@@ -243,9 +243,11 @@ namespace ImpressionScribe.Dialogs
 
         private void OnAddConnectApplication(object sender, RoutedEventArgs e)
         {
-            // Rows added here get no DataChanged handler, so later field edits on them do not set
-            // HasChanges; the Add itself does, through the collection handler.
-            Applications.Add(new ConnectApplication("New Application", "", Guid.NewGuid().ToString(), 1, 1));
+            // The Add sets HasChanges through the collection handler, and the row's DataChanged
+            // handler does so for later field edits, as for loaded rows.
+            ConnectApplication app = new ConnectApplication("New Application", "", Guid.NewGuid().ToString(), 1, 1);
+            app.DataChanged += OnApplicationChange;
+            Applications.Add(app);
 
             // Selecting the new last row makes the detail fields edit it right away.
             ApplicationsList.SelectedIndex = Applications.Count - 1;
