@@ -24,14 +24,15 @@ namespace ImpressionScribe.Dialogs
 			if (StateData.Database == null)
 			{
 				MessageBox.Show("No database found.");
-				Close();
+				// A window closed before it is shown cannot be shown, so it closes once the caller shows it.
+				Loaded += (s, e) => Close();
 				return;
 			}
 
 			if (StateData.Lesson == null)
 			{
 				MessageBox.Show("No lesson selected.");
-				Close();
+				Loaded += (s, e) => Close();
 				return;
 			}
 
@@ -58,7 +59,7 @@ namespace ImpressionScribe.Dialogs
 			if (StateData.Database == null)
 			{
 				MessageBox.Show("No database found.");
-				Close();
+				Loaded += (s, e) => Close();
 				return;
 			}
 
@@ -67,7 +68,7 @@ namespace ImpressionScribe.Dialogs
 			if (dbLesson == null)
 			{
 				MessageBox.Show(string.Format("Lesson not found in Database: {0}.", StateData.Database.Title));
-				Close();
+				Loaded += (s, e) => Close();
 				return;
 			}
 
@@ -93,7 +94,7 @@ namespace ImpressionScribe.Dialogs
 			if (database == null)
 			{
 				MessageBox.Show("No database found.");
-				Close();
+				Loaded += (s, e) => Close();
 				return;
 			}
 
