@@ -243,9 +243,11 @@ namespace ImpressionScribe.Dialogs
 
         private void OnAddConnectApplication(object sender, RoutedEventArgs e)
         {
-            // Rows added here get no DataChanged handler, so later field edits on them do not set
-            // HasChanges; the Add itself does, through the collection handler.
-            Applications.Add(new ConnectApplication("New Application", "", Guid.NewGuid().ToString(), 1, 1));
+            // The Add sets HasChanges through the collection handler, and the row's DataChanged
+            // handler does so for later field edits, as for loaded rows.
+            ConnectApplication app = new ConnectApplication("New Application", "", Guid.NewGuid().ToString(), 1, 1);
+            app.DataChanged += OnApplicationChange;
+            Applications.Add(app);
 
             // Selecting the new last row makes the detail fields edit it right away.
             ApplicationsList.SelectedIndex = Applications.Count - 1;
@@ -345,13 +347,13 @@ namespace ImpressionScribe.Dialogs
         {
             if (HasChanges)
             {
-                // Yes saves and closes even if Save fails; No closes and drops the edits; Cancel
-                // keeps the window open.
+                // Yes saves and closes, or keeps the window open if Save fails; No closes and
+                // drops the edits; Cancel keeps the window open.
                 var res = System.Windows.MessageBox.Show("You may have unsaved changes.  Would you like to save now?", "Save Warning", MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation);
 
                 if (res == MessageBoxResult.Yes)
                 {
-                    Save();
+                    e.Cancel = !Save();
                     return;
                 }
                 else if (res == MessageBoxResult.Cancel)
@@ -387,10 +389,6 @@ namespace ImpressionScribe.Dialogs
         {
             try
             {
-                // Cleared first, so a failed save still leaves HasChanges false and closing gives
-                // no prompt.
-                HasChanges = false;
-
                 ChildElementCollection apps = _connectProps.GetCEC("Apps", new ChildElementCollection("children"));
                 // The stored list is rebuilt from scratch on each save, which keeps the saved
                 // order the same as the grid order.
@@ -419,6 +417,9 @@ namespace ImpressionScribe.Dialogs
 
                 //And to the variable that will be returned if we're keeping track of our settings.
                 ProjectProperties.SetCollection(ProjectProps);
+
+                // Cleared only once saved, so a failed save keeps the closing prompt.
+                HasChanges = false;
             }
             catch (Exception ex)
             {
