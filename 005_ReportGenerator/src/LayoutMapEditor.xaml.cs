@@ -809,9 +809,10 @@ namespace ReportGenerator
             if (insertLocation == TreeViewEx.InsertMarkLocations.AboveNode && sourceItem.DocumentElement is ColumnElement)
                 return false;
 
-            // The original index is saved before removal, so the catch block can put the element
-            // back where it was if the insert fails.
+            // The original indexes are saved before removal, so the catch block can put the element
+            // back where it was, in the tree and in its document container, if the insert fails.
             int sourceIndex;
+            int documentIndex = -1;
 
             if (sourceParent != null)
                 sourceIndex = sourceParent.Children.IndexOf(sourceItem);
@@ -833,6 +834,7 @@ namespace ReportGenerator
                         // document out of sync with the tree.
                         if (sourceParent.DocumentElement is iDocumentContainer container)
                         {
+                            documentIndex = container.Children.IndexOf(sourceItem.DocumentElement);
                             container.Children.Remove(sourceItem.DocumentElement);
                         }
                     }
@@ -874,9 +876,9 @@ namespace ReportGenerator
                             {
                                 // A column can only be placed after another column when that
                                 // column has a parent row. A top-level column has no row to insert
-                                // into, so the move is refused after the source has already been
-                                // removed.
-                                return false;
+                                // into, so the move is refused through the catch block, which puts
+                                // the source back where it was.
+                                throw new InvalidOperationException("A column can only follow a column inside a row.");
                             }
                         }
                         else
@@ -933,11 +935,13 @@ namespace ReportGenerator
             catch (Exception ex)
             {
                 Console.WriteLine("Move Failed: " + ex.Message);
-                // The rollback restores only the tree collection. The document container's entry,
-                // removed above, is not added back here.
+                // The rollback restores the tree collection and the document container's entry
+                // removed above.
                 if (sourceParent != null)
                 {
                     sourceParent.Children.Insert(sourceIndex, sourceItem);
+                    if (documentIndex >= 0)
+                        ((iDocumentContainer)sourceParent.DocumentElement).Children.Insert(documentIndex, sourceItem.DocumentElement);
                 }
                 else
                 {
