@@ -231,8 +231,9 @@ namespace ReportGenerator
             {
                 string filePath = sf.FileName;
                 Save(filePath);
-                // A failed save leaves IsDirty set; the report is then neither listed nor reloaded.
-                if (IsDirty)
+                // A failed save leaves IsDirty as it was and the report's path unchanged; the report
+                // is then neither listed nor reloaded.
+                if (IsDirty || CurrentProjectFilePath != filePath)
                 {
                     return;
                 }
