@@ -433,8 +433,10 @@ namespace ReportGenerator
                                 if (node.Parent.NextItem != null)
                                 {
                                     //Check if we are in the second column
+                                    // The next container must take the node's type, as for Up;
+                                    // else the report model could not hold the moved element.
                                     if (node.Parent.Parent != null)
-                                        return true;
+                                        return CanMoveType(node, moveType);
                                     else
                                         return false;
                                 }
@@ -447,12 +449,13 @@ namespace ReportGenerator
                             return true;
                         }                        
                     case MoveTypes.Indent:
-                        // Indent needs a previous sibling, which becomes the new parent.
-                        return (node.PrevItem != null);                                         
+                        // Indent needs a previous sibling, which becomes the new parent, so it
+                        // must be a container to hold the node in the report model.
+                        return (node.PrevItem?.DocumentElement is iDocumentContainer);                                         
                     case MoveTypes.Outdent:
-                        // Outdent needs a parent, and MoveNode also dereferences the grandparent,
-                        // so a child of a root throws there and returns false.
-                        return (node.Parent != null);
+                        // Outdent needs a parent and a grandparent, which MoveNode dereferences
+                        // after the node has been removed.
+                        return (node.Parent?.Parent != null);
                     case MoveTypes.NextRoot:
                         if(node.Parent != null)
                         {
