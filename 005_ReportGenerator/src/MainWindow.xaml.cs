@@ -1328,7 +1328,7 @@ namespace ReportGenerator
         /// deserialized with TypeNameHandling.Auto, so loading a file can only create known report
         /// types. A "$type" that is not a string, or that Type.GetType cannot resolve, also throws.
         /// </summary>
-        private static void EnsureReportTypes(string json)
+        internal static void EnsureReportTypes(string json)
         {
             if (string.IsNullOrWhiteSpace(json))
             {

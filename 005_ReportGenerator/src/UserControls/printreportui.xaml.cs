@@ -93,6 +93,7 @@ namespace ReportGenerator.UserControls
             {
                 var reportData = _reportListBox.SelectedItem as ReportData;
                 var json = _jsonToBinarySaver.LoadFromIrpt(reportData.Filename);
+                MainWindow.EnsureReportTypes(json);
                 ProjectData data = JsonConvert.DeserializeObject<ProjectData>(json, new JsonSerializerSettings
                 {
                     TypeNameHandling = TypeNameHandling.Auto,
