@@ -85,6 +85,7 @@ namespace ReportGenerator
                 }
 
                 iconImage.EndInit();
+                _cursor.Source = iconImage;
             }
         }
     }
