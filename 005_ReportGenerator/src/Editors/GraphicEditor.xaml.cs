@@ -28,8 +28,8 @@ namespace ReportGenerator.Editors
         public GraphicEditor(GraphicElement graphicElement)
         {
             InitializeComponent();
-            this.DataContext = this;
             _graphicElement = graphicElement;
+            this.DataContext = this;
         }
 
         public GraphicElement GraphicElement

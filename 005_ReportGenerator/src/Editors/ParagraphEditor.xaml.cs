@@ -27,13 +27,13 @@ namespace ReportGenerator.Editors
         public ParagraphEditor(ParagraphElement paragraphElement, string canvasColor = null)
         {
             InitializeComponent();
-            this.DataContext = this;
 
             // The passed element replaces the placeholder created by the field initializer.
             // Everything below reads from it, so a null argument fails at the next line.
             _paragraphElement = paragraphElement;
 
             AdditionalText = _paragraphElement.Text;
+            this.DataContext = this;
             _richTextEditorToolbar.SetOptions(new RichTextBoxToolBar.RichTextOptions()
             {
                 ShowFontSelector = true,
