@@ -25,8 +25,8 @@ namespace ReportGenerator.Editors
         public ColumnEditor(ColumnElement columnElement)
         {
             InitializeComponent();
-            this.DataContext = this;
             _columnElement = columnElement;
+            this.DataContext = this;
         }
 
         public ColumnElement ColumnElement

@@ -23,8 +23,8 @@ namespace ReportGenerator.Editors
         public RowEditor(RowElement rowElement)
         {
             InitializeComponent();
-            this.DataContext = this;
             _rowElement = rowElement;
+            this.DataContext = this;
         }
         
         public RowElement RowElement
