@@ -278,7 +278,7 @@ namespace ImpressionScribe
             if (sbGeneralProps.GetBoolean("SupportsUser1", false))
             {
                 var xUser1 = XElement.Parse(GetMarkUpForPropertyType(2));
-                xUser1.SetAttributeValue("propertyName", "References");
+                xUser1.SetAttributeValue("propertyName", "User1");
                 xUser1.SetAttributeValue("caption", sbGeneralProps.GetString("User1Caption", "User 1:"));
                 commonLayout.Add(xUser1);
             }

@@ -70,6 +70,46 @@ namespace ImpressionScribe.Tests
             Assert.Contains(common.Elements(), e => (string)e.Attribute("propertyName") == "ObjectiveID");
         }
 
+        /// <summary>Saves the legacy settings as a project, converts its reloaded settings and
+        /// waits for the end: the conversion's result, the converted settings, the layouts by title.</summary>
+        private async Task<(bool Success, PersistedPropertiesCollection Props, ConcurrentDictionary<string, StoryboardLayoutConversionCompleteEventArgs> Layouts)> ConvertLegacy(PersistedPropertiesCollection legacy)
+        {
+            var layouts = new ConcurrentDictionary<string, StoryboardLayoutConversionCompleteEventArgs>();
+            var done = new TaskCompletionSource<bool>();
+            var props = NewProject(legacy).Course.GetProjectProperties();
+            new TemplateLayoutConverter(props)
+            {
+                StoryboardLayoutConversionComplete = (s, e) => layouts[e.StoryboardTitle] = e,
+                DatabaseConversionComplete = (s, e) => done.TrySetResult(e.Success)
+            }.BeginConversion();
+            return (await done.Task.WaitAsync(TimeSpan.FromSeconds(30)), props, layouts);
+        }
+
+        /// <summary>Legacy settings with these storyboard types and an sbGeneral section, given out too.</summary>
+        private static PersistedPropertiesCollection Legacy(string storyboardTypes, out PersistedPropertiesCollection sbGeneral)
+        {
+            var legacy = new PersistedPropertiesCollection("properties");
+            Section(legacy, "General").SetString("StoryboardTypes", storyboardTypes);
+            sbGeneral = Section(legacy, "sbGeneral");
+            return legacy;
+        }
+
+        [Fact]
+        public async Task LegacyUser1Field_KeepsItsOwnProperty_BesideReferences()
+        {
+            var legacy = Legacy("Menu;", out var sbGeneral);
+            sbGeneral.SetBoolean("SupportsReferences", true);
+            sbGeneral.SetBoolean("SupportsUser1", true);
+            sbGeneral.SetString("User1Caption", "Reviewer:");
+
+            var result = await ConvertLegacy(legacy);
+
+            Assert.True(result.Success);
+            var common = XElement.Parse(result.Props.GetPPC("sbGeneral").GetString("CommonLayout", ""));
+            Assert.Equal(new[] { "References", "User1" }, common.Elements().Select(e => (string)e.Attribute("propertyName")));
+            Assert.Equal("Reviewer:", (string)common.Elements().Last().Attribute("caption"));
+        }
+
         [Fact]
         public void TemplateLayout_ParsedForTheAssistant_KeepsDescribedFieldsOnly()
         {
