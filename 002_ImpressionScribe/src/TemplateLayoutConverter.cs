@@ -309,12 +309,12 @@ namespace ImpressionScribe
                     case "singleselect":
                         xConfiguration = XElement.Parse(GetMarkUpForPropertyType(5));
                         for(int i = 0; i < configurations.Length; i++)
-                            xConfiguration.Add(XElement.Parse(string.Format("<listItem>{0}</listItem>", configurations[i])));
+                            xConfiguration.Add(new XElement("listItem", configurations[i]));
                         break;
                     case "multiselect":
                         xConfiguration = XElement.Parse(GetMarkUpForPropertyType(6));
                         for (int i = 0; i < configurations.Length; i++)
-                            xConfiguration.Add(XElement.Parse(string.Format("<listItem>{0}</listItem>", configurations[i])));
+                            xConfiguration.Add(new XElement("listItem", configurations[i]));
                         break;
                     default:
                         // Any other configuration type, including a missing one, becomes a plain
@@ -1769,10 +1769,10 @@ namespace ImpressionScribe
             placeholderType.SetAttributeValue("propertyName", "PlaceholderType");
             placeholderType.SetAttributeValue("caption", "Placeholder type");
             // The type list is split without trimming, so a trailing ';' adds an empty listItem.
-            // Each value is parsed as markup and must be well-formed XML text.
+            // Each value is kept as text, so it need not be valid markup.
             string[] phTypes = ppc.GetString("PlaceholderTypes", "").Split(';');
             for (int i = 0; i < phTypes.Length; i++)
-                placeholderType.Add(XElement.Parse(string.Format("<listItem>{0}</listItem>", phTypes[i])));
+                placeholderType.Add(new XElement("listItem", phTypes[i]));
             newLayout.Add(placeholderType);
 
             if (ppc.GetBoolean("SupportsPlaceholderData", false))
@@ -1844,7 +1844,7 @@ namespace ImpressionScribe
                 // empty listItem.
                 string[] simTypes = ppc.GetString("SimulationTypes", "").Split(';');
                 for (int i = 0; i < simTypes.Length; i++)
-                    simulationType.Add(XElement.Parse(string.Format("<listItem>{0}</listItem>", simTypes[i])));
+                    simulationType.Add(new XElement("listItem", simTypes[i]));
                 newLayout.Add(simulationType);
             }
             if (ppc.GetBoolean("SupportsEvaluationMode", false))
@@ -1963,8 +1963,7 @@ namespace ImpressionScribe
                                 {
                                     XElement list = new XElement("ListItem");
                                     // Setting Value escapes the text, so list values here need not
-                                    // be valid markup, unlike the listItem strings parsed
-                                    // elsewhere.
+                                    // be valid markup.
                                     list.Value = item;
                                     childItem.Add(list);
                                 }

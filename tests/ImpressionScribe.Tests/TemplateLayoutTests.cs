@@ -111,6 +111,28 @@ namespace ImpressionScribe.Tests
         }
 
         [Fact]
+        public async Task LegacyListNamesWithAmpersandOrBrackets_BecomeListItems()
+        {
+            var legacy = Legacy("Placeholder;Simulation;", out var sbGeneral);
+            sbGeneral.SetBoolean("SupportsConfiguration", true);
+            sbGeneral.SetString("ConfigurationType", "SingleSelect");
+            sbGeneral.SetString("Configurations", "R&D;Sales <EU>;");
+            var specific = Section(legacy, "sbTypeSpecific");
+            Section(specific, "Placeholder").SetString("PlaceholderTypes", "Drag & drop;Hot spot");
+            var simulation = Section(specific, "Simulation");
+            simulation.SetBoolean("SupportsSimulationTypes", true);
+            simulation.SetString("SimulationTypes", "Show <me>;Try me");
+
+            var result = await ConvertLegacy(legacy);
+
+            Assert.True(result.Success);
+            var common = XElement.Parse(result.Props.GetPPC("sbGeneral").GetString("CommonLayout", ""));
+            Assert.Equal(new[] { "R&D", "Sales <EU>" }, common.Descendants("listItem").Select(e => e.Value));
+            Assert.Equal(new[] { "Drag & drop", "Hot spot" }, XElement.Parse(result.Layouts["Placeholder"].Layout).Descendants("listItem").Select(e => e.Value));
+            Assert.Equal(new[] { "Show <me>", "Try me" }, XElement.Parse(result.Layouts["Simulation"].Layout).Descendants("listItem").Select(e => e.Value));
+        }
+
+        [Fact]
         public void TemplateLayout_ParsedForTheAssistant_KeepsDescribedFieldsOnly()
         {
             var props = new PersistedPropertiesCollection("properties");
