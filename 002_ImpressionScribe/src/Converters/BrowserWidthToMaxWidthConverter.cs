@@ -16,9 +16,8 @@ namespace ImpressionScribe.Converters
             if (value == null)
                 return double.PositiveInfinity;
 
-            // A double passes through unchanged, so 0.0 stays 0. Only an int 0 means no cap.
             if (value is double d)
-                return d;
+                return d == 0 ? double.PositiveInfinity : d;
 
             if (value is int i)
                 return i == 0 ? double.PositiveInfinity : i;
@@ -32,7 +31,7 @@ namespace ImpressionScribe.Converters
 
                 // Invariant parsing, so " 800 " becomes 800.0 on any locale.
                 if (double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out double parsed))
-                    return parsed;
+                    return parsed == 0 ? double.PositiveInfinity : parsed;
             }
 
             // UnsetValue makes the binding use its FallbackValue or the target's default.
